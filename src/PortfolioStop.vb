@@ -3,7 +3,7 @@ Imports pmInterface
 Imports pmEngineWrapper
 Imports System.IO
 Imports System.Reflection
-Imports dspBase
+Imports pmDataSetProviders.dspBase
 Imports System.Linq
 
 Public Class PortfolioStop

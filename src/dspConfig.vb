@@ -948,7 +948,7 @@ Public Class dspConfig
     ''' after a restart. Any non-zero value enables the flag, and 0 is passed as the fallback.
     ''' </summary>
     Shared Sub New()
-        s_IsEnabledAutomatedTesing = dspQuadaRo.GetRegistryInt("AutomatedTesting", 0) <> 0
+        s_IsEnabledAutomatedTesing = dspTradeStation.GetRegistryInt("AutomatedTesting", 0) <> 0
     End Sub
 
     Public Shared ReadOnly Property IsAutomatedTestingAuthorized As Boolean

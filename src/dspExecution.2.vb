@@ -18,10 +18,6 @@ Imports System.Data.Sql
 Partial Public Class dspExecution
     Inherits dspBase
 
-    Private CurrentRecord As ExecutionRecord
-    Private PortfolioDSP As dspPortfolio
-    Private ExecTypes As ArrayList
-
     Public Overrides Sub CheckNameForDupe(ByVal sName As String)
         Dim cn As SqlCeConnection = Connection
         ' Names need only be unique within the current portfolio and the current execution type;
@@ -738,10 +734,6 @@ Partial Public Class dspExecution
         End Get
 
     End Property
-
-    Public Event SymbolProcessed As SymbolProcessedEventHandler
-
-    Private WithEvents priceretrieveDSP As dspPrice
 
     ''' <summary>
     ''' Progress from dspPrice is re-raised unchanged. The Handles clause is attached only while

@@ -12,6 +12,7 @@ Imports TSMixedModeUtils
 
 Partial Public Class dspExecution
     Inherits dspBase
+    Implements pmInterface.IEntityName
 
     Public Sub PrepareExchangeRates(ByRef cExchangeRates() As pmStruct.pmData.CurrencyExchangeRecord, _
                                     ByRef dStart As DateTime, _

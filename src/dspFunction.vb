@@ -36,15 +36,13 @@ Public Class dspFunction
         End Get
     End Property
 
-    Public Overloads Overrides ReadOnly Property PrettyType(Optional ByVal plural As Boolean = False) As String
-        Get
+    Public Overloads Overrides Function PrettyType(Optional ByVal plural As Boolean = False) As String
             If plural Then
                 Return "Functions"
             Else
                 Return "Function"
             End If
-        End Get
-    End Property
+    End Function
 
     Public Overloads Overrides Function DeleteDetailItem(Optional ByVal prompt As Boolean = True, Optional ByVal ID As Integer = -1) As DataSet
 

@@ -33,6 +33,7 @@ Public Class dspInstrumentList
         LoadFailed = 1
         Loaded = 2
         PartiallyLoaded = 3
+        IsNew = 4
     End Enum
 
     Public Overrides ReadOnly Property Type() As String

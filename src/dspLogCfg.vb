@@ -17,16 +17,16 @@ Public Module dspLogCfg
     Private ReadOnly m_IsEnabledWalkForwardQALogs As Boolean = False
 
     Sub New()
-        m_EnableLogging = dspQuadaRo.GetRegistryInt("EnableQALogs", 0) <> 0
-        m_EnableDetailRankingLogging = dspQuadaRo.GetRegistryInt("EnableDetailedRankingQALogs", 0) <> 0
-        m_EnablePriceLogging = dspQuadaRo.GetRegistryInt("EnablePriceQALogs", 0) <> 0
+        m_EnableLogging = dspTradeStation.GetRegistryInt("EnableQALogs", 0) <> 0
+        m_EnableDetailRankingLogging = dspTradeStation.GetRegistryInt("EnableDetailedRankingQALogs", 0) <> 0
+        m_EnablePriceLogging = dspTradeStation.GetRegistryInt("EnablePriceQALogs", 0) <> 0
         ' Raw integer rather than a switch, defaulting to 0.
-        m_BacktestingDebugLevel = dspQuadaRo.GetRegistryInt("BacktestDebugLevel", 0)
-        m_IsEnabledWriteTTestDebugInfo = dspQuadaRo.GetRegistryInt("WriteTTestDebugInfo", 0) <> 0
+        m_BacktestingDebugLevel = dspTradeStation.GetRegistryInt("BacktestDebugLevel", 0)
+        m_IsEnabledWriteTTestDebugInfo = dspTradeStation.GetRegistryInt("WriteTTestDebugInfo", 0) <> 0
         ' Same key as above, so IsEnabledDetailedRankingQALogs and DetailedRankingLogsEnabled
         ' always agree.
-        m_IsEnabledDetailedRankingQALogs = dspQuadaRo.GetRegistryInt("EnableDetailedRankingQALogs", 0) <> 0
-        m_IsEnabledWalkForwardQALogs = dspQuadaRo.GetRegistryInt("EnableWalkForwardQALogs", 0) <> 0
+        m_IsEnabledDetailedRankingQALogs = dspTradeStation.GetRegistryInt("EnableDetailedRankingQALogs", 0) <> 0
+        m_IsEnabledWalkForwardQALogs = dspTradeStation.GetRegistryInt("EnableWalkForwardQALogs", 0) <> 0
     End Sub
 
     ''' <summary>

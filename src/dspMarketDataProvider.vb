@@ -217,9 +217,9 @@ Partial Public NotInheritable Class dspMarketDataProvider
                 Select Case calEntitlement.Value
                     Case 1
                         'signify entitlement of both ESys and ELearn
-                        m_ProductID = ProductId.ProSystem
+                        m_ProductID = Global.pmStruct.pmData.ProductId.ProSystem
                     Case 17
-                        m_ProductID = ProductId.EasyLanguage
+                        m_ProductID = Global.pmStruct.pmData.ProductId.EasyLanguage
                     Case Else
                         m_ProductID = -2
                 End Select
@@ -228,7 +228,7 @@ Partial Public NotInheritable Class dspMarketDataProvider
             ' set the entitlement based on Customization dll for testing purposes 
             If m_ProductID < 0 AndAlso teldeviaCustomization.Instance.IsMaestroEnabled Then
                 PexErrorLog.Write("Entitlement set through Customization dll")
-                m_ProductID = ProductId.ProSystem
+                m_ProductID = Global.pmStruct.pmData.ProductId.ProSystem
             End If
 
             PexErrorLog.Write("Entitled to Product ID " & m_ProductID)
@@ -546,6 +546,21 @@ Partial Public NotInheritable Class dspMarketDataProvider
         End If
         ' return USD by default for backwards compatibility
         Return "USD"
+    End Function
+
+    ''' <summary>
+    ''' The quote fields that CommonQuoteToInstrumentRecord reads.
+    ''' </summary>
+    Private Function GetCALFieldArray() As CALField()
+        Return {CALField.Category, CALField.Currency, CALField.FullDescription, CALField.Exchange, CALField.DisplayType,
+                CALField.MinMove, CALField.PointValue, CALField.Root, CALField.SPANMargin}
+    End Function
+
+    ''' <summary>
+    ''' Looks symbols up by name, or by the given field, within an asset class.
+    ''' </summary>
+    Private Function Search(ByVal theText As String, ByVal theCategory As TradeStation.MarketData.Common.SymbolCategory, ByVal theField As LookupField?, ByVal theCancellationToken As Threading.CancellationToken) As IEnumerable(Of InstrumentRecord)
+        Throw New NotImplementedException()
     End Function
 
     Private Function CommonQuoteToInstrumentRecord(ByVal symb As Quote) As InstrumentRecord
@@ -1031,7 +1046,7 @@ Partial Public NotInheritable Class dspMarketDataProvider
     Public ReadOnly Property IsEntitled() As Boolean
         Get
             ' Check for both ProSystem and EL entitlement
-            Return m_ProductID = ProductId.ProSystem OrElse m_ProductID = ProductId.EasyLanguage
+            Return m_ProductID = Global.pmStruct.pmData.ProductId.ProSystem OrElse m_ProductID = Global.pmStruct.pmData.ProductId.EasyLanguage
         End Get
     End Property
 

@@ -929,7 +929,7 @@ Public Class dspStrategyInstance
         End Using
         ' EasyLanguage inputs are looked up by instance name. If none are found, the saved list is
         ' used as is; otherwise the two lists are merged.
-        Dim pList As List(Of pmStruct.pmData.ParameterRecord) = dspQuadaRo.GetELInputs(Me.CurrentRecord.Name, 0)
+        Dim pList As List(Of pmStruct.pmData.ParameterRecord) = dspTradeStation.GetELInputs(Me.CurrentRecord.Name, 0)
         If IsNothing(pList) OrElse pList.Count <= 0 Then
             'donot touch this
             Me.mParms = cpList.ToArray

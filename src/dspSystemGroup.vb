@@ -548,7 +548,7 @@ Public Class dspSystemGroup
 
         ' check if any of the lists are missing (ie. never saved to db) or empty
         For Each instlist As dspInstrumentList In Me.InstrumentLists
-            If instlist.Instruments Is Nothing AndAlso instlist.Status <> enumInstrumentListStatus.IsNew Then
+            If instlist.Instruments Is Nothing AndAlso instlist.Status <> dspInstrumentList.enumInstrumentListStatus.IsNew Then
                 names.Add(instlist.DetailName)
             End If
         Next

@@ -489,6 +489,57 @@ Partial Public Class dspVersion
         End If
     End Sub
 
+    Private m_CSRecList As List(Of InstrumentCommissionSlippageDefaultRecord1)
+
+    ''' <summary>
+    ''' Adds the fields of version 2.0.212.
+    ''' </summary>
+    Private Sub PerformMainUpdate2p0p212()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Adds the fields of version 2.0.213.
+    ''' </summary>
+    Private Sub PerformMainUpdate2p0p213()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Adds the LastProcessed field to the Portfolio table.
+    ''' </summary>
+    Private Sub PerformMainUpdate2p0p214()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Refreshes the stored descriptions of the registered components.
+    ''' </summary>
+    Private Sub UpdateComponentDescription()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Brings one run's results database to version 2.0.211.
+    ''' </summary>
+    Private Sub UpdateResultsDB2p0p211(ByVal executionID As Integer)
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' The number of positions held in instruments of a commission/slippage category.
+    ''' </summary>
+    Private Function GetTotalPositionsForCategory(ByVal category As Integer) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>
+    ''' The platform's definitions of the given symbols.
+    ''' </summary>
+    Private Function GetInstrumentRecords(ByVal symbols As List(Of String)) As IList(Of InstrumentRecord)
+        Return dspMarketDataProvider.Instance().GetInstrumentRecords(symbols, Threading.CancellationToken.None)
+    End Function
+
 #End Region
 
 End Class

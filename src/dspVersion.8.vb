@@ -13,6 +13,13 @@ Partial Public Class dspVersion
     Implements IDisposable
 
     ''' <summary>
+    ''' Releases the price manager plug-in.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        pMgr = Nothing
+    End Sub
+
+    ''' <summary>
     ''' Both steps have their own Try, so the list conversion still runs if adding ILType fails (for
     ''' example, when the column already exists). Adding the column must come first because
     ''' GetInstrumentLists selects ILType.

@@ -154,6 +154,20 @@ Partial Public Class dspVersion
     End Function
 
     ''' <summary>
+    ''' Moves the database of an earlier installation into this one's data folder.
+    ''' </summary>
+    Private Sub CheckDatabaseMigration()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
+    ''' Handles a database left behind by an earlier installation of this version.
+    ''' </summary>
+    Private Sub CheckForReinstallation()
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>
     ''' Migration runs before the version is read, so the version comes from the file that will
     ''' actually be upgraded. The update groups run in ascending order, and each group skips
     ''' itself when the stored version is already past it.

@@ -406,8 +406,8 @@ Public Class pcStrategyGroupProperties
     Private Sub LoadDefaultLimitOrderFillTypes(ByVal config As dspConfig)
 
         Dim c As IDictionary(Of String, String) = config.GetMultipleInfoValues( _
-            "LimitOrderFillType", "LimitOrderFillReqShares", _
-            "LimitOrderFillReqTrades")
+            {"LimitOrderFillType", "LimitOrderFillReqShares", _
+            "LimitOrderFillReqTrades"})
 
         ' GetMultipleInfoValues only tests which keys exist, and each present value is read
         ' again with GetInfoValue. Missing keys fall back to fill type 1, 500 shares and 5

@@ -53,7 +53,7 @@ Namespace Data
 
         End Function
 
-        Default Public ReadOnly Property Database(ByVal theDBName As String) As IPmDatabase
+        Default Public ReadOnly Property Item(ByVal theDBName As String) As IPmDatabase
             Get
 
                 Dim aResult As IPmDatabase = Nothing
