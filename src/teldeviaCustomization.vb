@@ -414,9 +414,9 @@ Public Class teldeviaCustomization
             System.Security.AccessControl.AccessControlType.Allow)
             Dim security As New System.Security.AccessControl.MutexSecurity()
             security.AddAccessRule(rule)
-            mutex.SetAccessControl(security)
 
             Try
+                mutex.SetAccessControl(security)
                 ' On AbandonedMutexException the wait has still acquired ownership, so
                 ' execution continues to the native call.
                 Try

@@ -1,0 +1,52 @@
+Imports System.Data.SqlServerCe
+Imports System.Text.RegularExpressions
+Imports pmDataSetProviders
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The host program's part for the tests: one platform folder for the whole run, with pmDB.sdf and
+''' pmResultDBTemplate.sdf installed from the library's scripts, as the installer put them on Windows.
+''' </summary>
+Public Module TestData
+
+    Private mRoot As String
+
+    ''' <summary>
+    ''' The platform folder of this run, set up on first use.
+    ''' </summary>
+    Public Function Root() As String
+        If mRoot Is Nothing Then
+            Dim aRoot As String = Path.Combine(Path.GetTempPath(), "pmTests-" & Guid.NewGuid().ToString("N"))
+            Environment.SetEnvironmentVariable("PM_PLATFORM_ROOT", aRoot)
+            Dim folders As dspDirectoryMapper = dspDirectoryMapper.Instance()
+            folders.CreateDataDirectories()
+            InstallDatabase(folders.DatabaseFileDir, "pmDB")
+            InstallDatabase(folders.DatabaseFileDir, "pmResultDBTemplate")
+            mRoot = aRoot
+        End If
+        Return mRoot
+    End Function
+
+    ''' <summary>
+    ''' Creates theName.sdf in theFolder and runs the script theName.sql on it.
+    ''' </summary>
+    Public Sub InstallDatabase(ByVal theFolder As String, ByVal theName As String)
+        Dim aConnectString As String = "Data Source='" & Path.Combine(theFolder, theName & ".sdf") & "'"
+        Using anEngine As New SqlCeEngine(aConnectString)
+            anEngine.CreateDatabase()
+        End Using
+        Dim aScript As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", theName & ".sql"))
+        Using aConnection As New SqlCeConnection(aConnectString)
+            aConnection.Open()
+            For Each aStatement As String In Regex.Split(aScript, "^\s*GO\s*$", RegexOptions.Multiline)
+                If Regex.Replace(aStatement, "^\s*--.*$", "", RegexOptions.Multiline).Trim() <> "" Then
+                    Using aCommand As New SqlCeCommand(aStatement, aConnection)
+                        aCommand.ExecuteNonQuery()
+                    End Using
+                End If
+            Next
+        End Using
+    End Sub
+
+End Module
