@@ -46,8 +46,9 @@ Module Program
         Dim script As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", theName & ".sql"))
         Using connection As New SqlCeConnection(connectString)
             connection.Open()
-            For Each statement As String In Regex.Split(script, "^\s*GO\s*$", RegexOptions.Multiline)
-                If Regex.Replace(statement, "^\s*--.*$", "", RegexOptions.Multiline).Trim() <> "" Then
+            For Each chunk As String In Regex.Split(script, "^\s*GO\s*$", RegexOptions.Multiline)
+                Dim statement As String = Regex.Replace(chunk, "^\s*--.*$", "", RegexOptions.Multiline).Trim()
+                If statement <> "" Then
                     Using command As New SqlCeCommand(statement, connection)
                         command.ExecuteNonQuery()
                     End Using

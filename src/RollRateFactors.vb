@@ -184,7 +184,7 @@ Public Class RollRateFactors
 
         Dim sFileName As String = Path.Combine( _
             fileDir, _
-            "pm-" & CStr(mRollRateID) & ".rr")
+            "pm-" & CStr(RollRateID) & ".rr")
         If File.Exists(sFileName) Then
             File.Delete(sFileName)
         End If

@@ -897,7 +897,7 @@ Public Class dspConfig
             Dim cmd As New SqlCeCommand("SELECT Description, CurrencySymbol, MarginPerContract, StandardRoot, DateModified From SymbolRootMargin WHERE SymbolRoot=@SymbolRoot")
             cmd.Parameters.Add("@SymbolRoot", SqlDbType.NVarChar, 50).Value = theRootSymbol
             Dim readAction = Function(ByVal reader As IDataReader) As Boolean
-                                 info = New MarginRecord(theRootSymbol, GetDBString(reader, "Description"), GetDBString(reader, "CurrencySymbol"), GetDBDouble(reader, "MarginPerContract"), GetDBBit(reader, "StandardRoot"), GetDBDate(reader, "DateModified", Date.MinValue))
+                                 info = New MarginRecord(theRootSymbol, GetDBString(reader, "Description"), GetDBString(reader, "CurrencySymbol"), GetDBDouble(reader, "MarginPerContract"), Not GetDBBit(reader, "StandardRoot"), GetDBDate(reader, "DateModified", Date.MinValue))
                                  Return False
                              End Function
 

@@ -42,9 +42,9 @@ Public Class dspInstrument
 
     Public Overrides Function PrettyType(Optional ByVal plural As Boolean = False) As String
         If plural Then
-            Return DISPLAY_COMPONENT_TYPE_INSTRUMENT
-        Else
             Return DISPLAY_COMPONENT_TYPE_INSTRUMENTS
+        Else
+            Return DISPLAY_COMPONENT_TYPE_INSTRUMENT
         End If
     End Function
 
@@ -1610,11 +1610,12 @@ Public Class dspInstrument
 
         Try
             Connection.Open()
-            sCmd = "UPDATE Instrument Modified = GetDate(),[FirstBarDate] = @FirstBarDate "
+            sCmd = "UPDATE Instrument SET Modified = GetDate(),[FirstBarDate] = @FirstBarDate "
             sCmd &= "WHERE ID = @ID"
             cmd = New SqlCeCommand(sCmd, Connection)
             cmd.Parameters.Add("@ID", SqlDbType.Int).Value = CurrentRecord.ID
             cmd.Parameters.Add("@FirstBarDate", SqlDbType.DateTime).Value = CurrentRecord.FirstBarDate
+            cmd.ExecuteNonQuery()
         Catch e As Exception
             Throw New Exception("Unable to update Instrument First Bar Date: " + e.Message)
         Finally

@@ -560,7 +560,12 @@ Partial Public NotInheritable Class dspMarketDataProvider
     ''' Looks symbols up by name, or by the given field, within an asset class.
     ''' </summary>
     Private Function Search(ByVal theText As String, ByVal theCategory As TradeStation.MarketData.Common.SymbolCategory, ByVal theField As LookupField?, ByVal theCancellationToken As Threading.CancellationToken) As IEnumerable(Of InstrumentRecord)
-        Throw New NotImplementedException()
+        Dim aRecords As New List(Of InstrumentRecord)
+        For Each aQuote As FullQuote In mCalMarketDataProvider.LookupSymbols(theText, theCategory, theField)
+            theCancellationToken.ThrowIfCancellationRequested()
+            aRecords.Add(FullQuoteToInstrumentRecord(aQuote))
+        Next
+        Return aRecords
     End Function
 
     Private Function CommonQuoteToInstrumentRecord(ByVal symb As Quote) As InstrumentRecord

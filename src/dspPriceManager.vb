@@ -421,9 +421,7 @@ Public Class dspPriceManager
         Dim reply As String
         Dim datadir As String
 
-        ' The path is relative to the process working directory, so a different current directory
-        ' writes elsewhere.
-        datadir = Path.Combine(Environment.CurrentDirectory, "Data\DataFiles\")
+        datadir = dspDirectoryMapper.Instance.DataCacheDir
         If Not Directory.Exists(datadir) Then
             Directory.CreateDirectory(datadir)
         End If

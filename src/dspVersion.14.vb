@@ -492,45 +492,131 @@ Partial Public Class dspVersion
     Private m_CSRecList As List(Of InstrumentCommissionSlippageDefaultRecord1)
 
     ''' <summary>
-    ''' Adds the fields of version 2.0.212.
+    ''' Adds the descriptions of the commission and slippage a backtest ran with to Execution. A
+    ''' failure, such as columns that already exist, is only logged.
     ''' </summary>
     Private Sub PerformMainUpdate2p0p212()
-        Throw New NotImplementedException()
+        Try
+            Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql("ALTER TABLE Execution ADD CommissionDesc nvarchar(500) NULL, SlippageDesc nvarchar(500) NULL")
+        Catch ex As Exception
+            PexErrorLog.Write("Update 212: Failed to add the commission and slippage descriptions to the Execution table.")
+            PexErrorLog.Write(ex)
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Adds the fields of version 2.0.213.
+    ''' Adds the portfolio's currency to Portfolio; existing portfolios get the user's currency,
+    ''' as a new portfolio does. If the column cannot be added, nothing is set.
     ''' </summary>
     Private Sub PerformMainUpdate2p0p213()
-        Throw New NotImplementedException()
+        Try
+            Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql("ALTER TABLE Portfolio ADD Currency nvarchar(10) NULL")
+            Using cmd As New SqlCeCommand("UPDATE Portfolio SET Currency=@Currency")
+                cmd.Parameters.Add("@Currency", SqlDbType.NVarChar, 10).Value = teldeviaCustomization.Instance().UserISOCurrencySymbol
+                Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQueryCmd(cmd)
+            End Using
+        Catch ex As Exception
+            PexErrorLog.Write("Update 213: Failed to add the Currency field to the Portfolio table.")
+            PexErrorLog.Write(ex)
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Adds the LastProcessed field to the Portfolio table.
+    ''' Adds the LastProcessed field to the Portfolio table; existing portfolios keep NULL until
+    ''' they are next processed. A failure is only logged.
     ''' </summary>
     Private Sub PerformMainUpdate2p0p214()
-        Throw New NotImplementedException()
+        Try
+            Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql("ALTER TABLE Portfolio ADD LastProcessed datetime NULL")
+        Catch ex As Exception
+            PexErrorLog.Write("Update 214: Failed to add the LastProcessed field to the Portfolio table.")
+            PexErrorLog.Write(ex)
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Refreshes the stored descriptions of the registered components.
+    ''' Stores the description each component reports in its own (regional) strings. A component
+    ''' whose DLL is not found reports no name and keeps its stored description.
     ''' </summary>
     Private Sub UpdateComponentDescription()
-        Throw New NotImplementedException()
+        Dim ids As New List(Of Integer)
+        Data.DatabasePool.Instance(DATABASENAME).ExecuteReader("SELECT ComponentID FROM Component", Function(dr)
+                                                                                                       ids.Add(GetDBInteger(dr, "ComponentID"))
+                                                                                                       Return True
+                                                                                                   End Function)
+        Dim strategies As New dspStrategy
+        Using cmd As New SqlCeCommand("UPDATE Component SET ComponentDescr=@ComponentDescr WHERE ComponentID=@ComponentID")
+            cmd.Parameters.Add("@ComponentDescr", SqlDbType.NVarChar, 1024)
+            cmd.Parameters.Add("@ComponentID", SqlDbType.Int)
+            For Each id As Integer In ids
+                Dim comp As ComponentInfo = strategies.ComponentByID(id)
+                If Not String.IsNullOrEmpty(comp.Name) Then
+                    cmd.Parameters("@ComponentDescr").Value = comp.Description
+                    cmd.Parameters("@ComponentID").Value = id
+                    Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQueryCmd(cmd)
+                End If
+            Next
+        End Using
     End Sub
 
     ''' <summary>
-    ''' Brings one run's results database to version 2.0.211.
+    ''' Brings one run's results database to version 2.0.211: the commission columns of
+    ''' Instrument, and each strategy group's commission keys turned into CommissionMethod,
+    ''' CommissionAmount and CommissionPercent as in the main database. A run without a results
+    ''' file is skipped.
     ''' </summary>
     Private Sub UpdateResultsDB2p0p211(ByVal executionID As Integer)
-        Throw New NotImplementedException()
+        Dim dbFile As String = IO.Path.Combine(dspDirectoryMapper.Instance().DatabaseFileDir, "Results", "pexResultDB" & executionID.ToString & ".sdf")
+        If Not IO.File.Exists(dbFile) Then Exit Sub
+        Using cn As New SqlCeConnection(ConnectString(dbFile))
+            cn.Open()
+            For Each column As String In {"CommissionAmount", "CommissionPercent"}
+                Try
+                    ExecuteSqlCeCommand(cn, "ALTER TABLE Instrument ADD " & column & " float")
+                Catch ex As Exception
+                    PexErrorLog.Write(ex.Message)
+                End Try
+            Next
+
+            ' ConfigKey DESC puts a group's per-trade key first, and the first row decides.
+            Dim groups As New Dictionary(Of Integer, Tuple(Of enumCommissionMethod, Double))
+            Using cmd As New SqlCeCommand("SELECT StrategyGroupID, ConfigKey, ConfigValue FROM StrategyGroup_Config Where ConfigKey IN ('CommissionPerTrade', 'CommissionPerContract') Order By StrategyGroupID, ConfigKey DESC", cn)
+                Using dr As SqlCeDataReader = cmd.ExecuteReader()
+                    While dr.Read()
+                        Dim amount As Double
+                        If Not groups.ContainsKey(dr.GetInt32(0)) AndAlso Double.TryParse(dr.GetString(2), amount) Then
+                            groups.Add(dr.GetInt32(0), Tuple.Create(If(dr.GetString(1).Trim.ToLower = pmStruct.pmConstants.ConfigTxtCommission, enumCommissionMethod.cmPerTrade, enumCommissionMethod.cmPerContract), amount))
+                        End If
+                    End While
+                End Using
+            End Using
+
+            ExecuteSqlCeCommand(cn, "DELETE FROM StrategyGroup_Config Where ConfigKey IN ('CommissionPerTrade', 'CommissionPerContract')")
+            Using cmd As New SqlCeCommand("Insert into StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) Values (@StrategyGroupID,@ConfKey,@ConfVal)", cn)
+                cmd.Parameters.Add("@StrategyGroupID", SqlDbType.Int)
+                cmd.Parameters.Add("@ConfKey", SqlDbType.NVarChar, 50)
+                cmd.Parameters.Add("@ConfVal", SqlDbType.NVarChar, 200)
+                For Each kvp As KeyValuePair(Of Integer, Tuple(Of enumCommissionMethod, Double)) In groups
+                    cmd.Parameters("@StrategyGroupID").Value = kvp.Key
+                    For Each setting As String() In {New String() {"CommissionMethod", Convert.ToString(kvp.Value.Item1)}, New String() {"CommissionAmount", Convert.ToString(kvp.Value.Item2)}, New String() {"CommissionPercent", "0"}}
+                        cmd.Parameters("@ConfKey").Value = setting(0)
+                        cmd.Parameters("@ConfVal").Value = setting(1)
+                        cmd.ExecuteNonQuery()
+                    Next
+                Next
+            End Using
+        End Using
     End Sub
 
     ''' <summary>
-    ''' The number of positions held in instruments of a commission/slippage category.
+    ''' The number of instruments (assets) whose category belongs to the given commission/slippage
+    ''' category.
     ''' </summary>
     Private Function GetTotalPositionsForCategory(ByVal category As Integer) As Integer
-        Throw New NotImplementedException()
+        Using cmd As New SqlCeCommand("SELECT COUNT(*) FROM Instrument INNER JOIN InstrumentCategory ON Instrument.InstrumentCategory=InstrumentCategory.InstrumentCategory WHERE InstrumentCategory.CSCategory=@CSCategory")
+            cmd.Parameters.Add("@CSCategory", SqlDbType.Int).Value = category
+            Return Convert.ToInt32(Data.DatabasePool.Instance(DATABASENAME).ExecuteScalar(cmd))
+        End Using
     End Function
 
     ''' <summary>

@@ -154,17 +154,31 @@ Partial Public Class dspVersion
     End Function
 
     ''' <summary>
-    ''' Moves the database of an earlier installation into this one's data folder.
+    ''' When the data folder has no database yet, imports the one of an earlier stand-alone
+    ''' installation. Without Windows Installer nothing is imported, and the missing database
+    ''' is then reported when its version is read.
     ''' </summary>
     Private Sub CheckDatabaseMigration()
-        Throw New NotImplementedException()
+        If File.Exists(Path.Combine(mInstallDataPath, DATABASENAME)) Then Exit Sub
+        Try
+            UpgradeFromStandaloneMaestro()
+        Catch ex As Exception
+            PexErrorLog.Write("No earlier installation to import the database from: " & ex.Message)
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Handles a database left behind by an earlier installation of this version.
+    ''' Logs the earlier installations found beside this one; the database in use stays the one
+    ''' whose version was just read. A failed search is logged and changes nothing.
     ''' </summary>
     Private Sub CheckForReinstallation()
-        Throw New NotImplementedException()
+        Try
+            For Each installation As String In GetPreviousPMInstalls()
+                PexErrorLog.Write("Earlier installation found: " & installation)
+            Next
+        Catch ex As Exception
+            PexErrorLog.Write("No earlier installation found: " & ex.Message)
+        End Try
     End Sub
 
     ''' <summary>

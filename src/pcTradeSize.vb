@@ -116,16 +116,14 @@ Public Structure pcTradeSize
             Dim pcTradeSize As pcTradeSize
 
             Dim dspConfig As New dspConfig
-            ' The fields below test the keys written beside them, so each falls back to its
-            ' default whenever that key is absent from this dictionary.
             Dim infoValues As IDictionary(Of String, String) _
                 = dspConfig.GetMultipleInfoValues( _
                 {
-                "OrderQtyTypeFutures", _
-                "DefaultQtyFutures", _
+                "OrderQtyTypeCurrency", _
+                "DefaultQtyCurrency", _
                 "DefaultDollarsPerTradeForex", _
-                "RoundedQtyFutures", _
-                "MinimumQtyFutures"
+                "RoundedQtyCurrency", _
+                "MinimumQtyUnits"
                 })
 
             'OrderQtyTypeCurrency

@@ -1,4 +1,6 @@
 ' Stands in for the trading platform's session manager (TSEngineWrapper).
+Imports System.IO
+
 Namespace TSEngineWrapper
 
     ''' <summary>
@@ -25,11 +27,26 @@ Namespace TSEngineWrapper
         End Sub
 
         ''' <summary>
-        ''' A session manager, or Nothing when none is available.
+        ''' A session manager over the platform's file Sessions.txt.
         ''' </summary>
         Public Function CreateTradeSessionMgr() As ITSSessionMgmtSession
-            Return Nothing
+            Return New SessionManager
         End Function
+
+        ''' <summary>
+        ''' Reads the session names, one a line, from &lt;PM_PLATFORM_ROOT&gt;\Sessions.txt.
+        ''' </summary>
+        Private Class SessionManager
+            Implements ITSSessionMgmtSession
+
+            Public Function ReadSessionNames() As IEnumerable(Of String) Implements ITSSessionMgmtSession.ReadSessionNames
+                Dim fileName As String = Path.Combine(TsShareNet.QuadaRoEnvironment.RootFolder, "Sessions.txt")
+                If Not File.Exists(fileName) Then
+                    Return New List(Of String)
+                End If
+                Return File.ReadAllLines(fileName).Select(Function(l) l.Trim()).Where(Function(l) l <> "").ToList()
+            End Function
+        End Class
 
     End Class
 

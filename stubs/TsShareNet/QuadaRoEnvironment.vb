@@ -48,7 +48,10 @@ Namespace TsShareNet
             End Get
         End Property
 
-        Private Shared ReadOnly Property RootFolder As String
+        ''' <summary>
+        ''' The platform folder all others lie under.
+        ''' </summary>
+        Friend Shared ReadOnly Property RootFolder As String
             Get
                 Dim root As String = Environment.GetEnvironmentVariable(RootVariable)
                 If String.IsNullOrEmpty(root) Then

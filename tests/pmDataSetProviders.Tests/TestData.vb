@@ -39,8 +39,9 @@ Public Module TestData
         Dim aScript As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", theName & ".sql"))
         Using aConnection As New SqlCeConnection(aConnectString)
             aConnection.Open()
-            For Each aStatement As String In Regex.Split(aScript, "^\s*GO\s*$", RegexOptions.Multiline)
-                If Regex.Replace(aStatement, "^\s*--.*$", "", RegexOptions.Multiline).Trim() <> "" Then
+            For Each aChunk As String In Regex.Split(aScript, "^\s*GO\s*$", RegexOptions.Multiline)
+                Dim aStatement As String = Regex.Replace(aChunk, "^\s*--.*$", "", RegexOptions.Multiline).Trim()
+                If aStatement <> "" Then
                     Using aCommand As New SqlCeCommand(aStatement, aConnection)
                         aCommand.ExecuteNonQuery()
                     End Using

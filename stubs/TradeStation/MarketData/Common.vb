@@ -12,10 +12,14 @@ Namespace TradeStation.MarketData.Common
     End Enum
 
     ''' <summary>
-    ''' Instrument category codes of a quote.
+    ''' Instrument category codes of a quote (the InstrumentCategory IDs of pmDB.sdf); a symbol
+    ''' search of a SymbolCategory finds the code of the same name.
     ''' </summary>
     Public Enum BBGLCategory
-        Index
+        Future = 0
+        Stock = 2
+        Index = 6
+        Currency = 12
     End Enum
 
     ''' <summary>
@@ -23,6 +27,20 @@ Namespace TradeStation.MarketData.Common
     ''' </summary>
     Public Enum TSCurrency
         cUSD = 0
+        cEUR
+        cGBP
+        cJPY
+        cCHF
+        cCAD
+        cAUD
+        cNZD
+        cHKD
+        cSGD
+        cSEK
+        cNOK
+        cDKK
+        cMXN
+        cZAR
     End Enum
 
     ''' <summary>
@@ -241,6 +259,10 @@ Namespace TradeStation.MarketData.Common.Exceptions
     ''' </summary>
     Public Class InvalidInstrumentException
         Inherits Exception
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
     End Class
 
 End Namespace

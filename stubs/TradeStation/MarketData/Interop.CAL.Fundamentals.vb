@@ -41,7 +41,7 @@ Namespace TradeStation.MarketData.Interop.CAL.Fundamentals
     End Class
 
     ''' <summary>
-    ''' Fundamental data of symbols.
+    ''' Fundamental data of symbols, from Fundamentals.csv.
     ''' </summary>
     Public Class CALFundamentalsProvider
 
@@ -49,17 +49,27 @@ Namespace TradeStation.MarketData.Interop.CAL.Fundamentals
         End Sub
 
         ''' <summary>
-        ''' All fields the service offers.
+        ''' All fields named in Fundamentals.csv.
         ''' </summary>
         Public Function GetAllFields(culture As CultureInfo, region As RegionInfo) As IEnumerable(Of FundamentalField)
-            Return New List(Of FundamentalField)
+            Return DataFiles.ReadRows("Fundamentals.csv").Select(Function(r) r(2)).Distinct().Select(Function(n) New FundamentalField With {.Name = n}).ToList()
         End Function
 
         ''' <summary>
-        ''' The records of the given fields of a symbol.
+        ''' The records of the given fields of a symbol whose date lies in the criteria's range. An
+        ''' unknown symbol throws InvalidInstrumentException.
         ''' </summary>
         Public Function GetFundamentalRecords(symbol As String, fields As IEnumerable(Of FundamentalField), criteria As FundamentalQueryCriteria) As IEnumerable(Of FundamentalRecord)
-            Return New List(Of FundamentalRecord)
+            Dim name As String = DataFiles.SymbolRow(symbol)(0)
+            Dim records As New List(Of FundamentalRecord)
+            For Each row As String() In DataFiles.ReadRows("Fundamentals.csv")
+                Dim field As FundamentalField = fields.FirstOrDefault(Function(f) f.Name = row(2))
+                Dim day As Date = DataFiles.UtcTime(row(1))
+                If String.Equals(row(0), name, StringComparison.OrdinalIgnoreCase) AndAlso field IsNot Nothing AndAlso day >= criteria.StartDate.Date AndAlso day <= criteria.EndDate.Date Then
+                    records.Add(New FundamentalRecord With {.Field = field, .ReportingPeriodDate = day, .Value = CDbl(DataFiles.Number(row(3)))})
+                End If
+            Next
+            Return records
         End Function
     End Class
 

@@ -1,5 +1,6 @@
 ' Stands in for the trading platform's market-data SDK: connection and providers (TradeStation.MarketData.Interop.CAL).
 Imports System.Globalization
+Imports System.IO
 Imports TradeStation.MarketData.Common
 
 Namespace TradeStation.MarketData.Interop.CAL
@@ -100,7 +101,7 @@ Namespace TradeStation.MarketData.Interop.CAL
     End Class
 
     ''' <summary>
-    ''' Bars, quotes and sessions.
+    ''' Bars, quotes, sessions and symbol lookup, from the data files.
     ''' </summary>
     Public Class CALMarketDataProvider
         Implements IDisposable
@@ -114,24 +115,87 @@ Namespace TradeStation.MarketData.Interop.CAL
         Public Property ContinueOnInvalidBars As Boolean
 
         ''' <summary>
-        ''' The bars of a symbol, pushed one by one, then completed.
+        ''' The bars of a symbol, computed from its bar data, pushed one by one, then completed. An
+        ''' unknown symbol throws InvalidInstrumentException.
         ''' </summary>
         Public Function GetBars(Of T)(symbol As String, criteria As BarQueryCriteria) As IObservable(Of T)
-            Return New ListObservable(Of T)(New List(Of T))
+            Return New ListObservable(Of T)(DataFiles.Bars(symbol, criteria).Cast(Of T)().ToList())
         End Function
 
         ''' <summary>
-        ''' One quote per symbol found.
+        ''' One quote per symbol with the asked fields from Symbols.csv; an unknown symbol's quote
+        ''' has an Error.
         ''' </summary>
         Public Function GetQuote(criteria As QuoteQueryCriteria, symbols As String()) As IList(Of Quote)
-            Return New List(Of Quote)
+            Dim rows As List(Of String()) = DataFiles.ReadRows("Symbols.csv")
+            Dim quotes As New List(Of Quote)
+            For Each symbol As String In symbols
+                Dim quote As New Quote With {.Symbol = symbol}
+                Dim row As String() = DataFiles.FindSymbol(rows, symbol)
+                If row Is Nothing Then
+                    quote.Error = symbol & " is not a known symbol"
+                Else
+                    For Each field As CALField In criteria.Fields
+                        Select Case field
+                            Case CALField.Category
+                                quote.Fields(field) = CInt(row(4))
+                            Case CALField.Currency
+                                quote.Fields(field) = CInt([Enum].Parse(GetType(TSCurrency), "c" & row(5), True))
+                            Case CALField.FullDescription
+                                quote.Fields(field) = row(2)
+                            Case CALField.Exchange
+                                quote.Fields(field) = row(3)
+                            Case CALField.DisplayType
+                                quote.Fields(field) = CInt(row(6))
+                            Case CALField.MinMove
+                                quote.Fields(field) = DataFiles.Number(row(7))
+                            Case CALField.PointValue
+                                quote.Fields(field) = CDbl(DataFiles.Number(row(8)))
+                            Case CALField.Root
+                                quote.Fields(field) = row(1)
+                            Case CALField.SPANMargin
+                                If row(9) <> "" Then
+                                    quote.Fields(field) = CDbl(DataFiles.Number(row(9)))
+                                End If
+                        End Select
+                    Next
+                End If
+                quotes.Add(quote)
+            Next
+            Return quotes
         End Function
 
         ''' <summary>
-        ''' The trading sessions of a symbol.
+        ''' The trading sessions of a symbol from Symbols.csv. An unknown symbol throws
+        ''' InvalidInstrumentException.
         ''' </summary>
         Public Function GetTradingSessions(symbol As String) As Sessions
-            Return New Sessions(SessionType.IntraDay)
+            Dim result As New Sessions(SessionType.IntraDay)
+            For Each text As String In DataFiles.SymbolRow(symbol)(10).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim parts As String() = text.Split("/"c)
+                Dim start As Integer = CInt(parts(1))
+                result.Add_Sessions(New List(Of DayOfWeek) From {CType(CInt(parts(0)), DayOfWeek)},
+                                    New List(Of Session) From {New Session With {.Hour = start \ 100, .Minutes = start Mod 100, .Duration = CInt(parts(2))}})
+            Next
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' The symbols of an asset class whose name starts with text, or whose description
+        ''' contains it when field is Description (any case).
+        ''' </summary>
+        Public Function LookupSymbols(text As String, category As SymbolCategory, field As LookupField?) As IEnumerable(Of FullQuote)
+            Dim found As New List(Of FullQuote)
+            For Each row As String() In DataFiles.ReadRows("Symbols.csv")
+                Dim matches As Boolean = If(field.HasValue, row(2).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0,
+                                            row(0).StartsWith(text, StringComparison.OrdinalIgnoreCase))
+                If matches AndAlso CType(CInt(row(4)), BBGLCategory).ToString() = category.ToString() Then
+                    found.Add(New FullQuote With {.Symbol = row(0), .SymbolRoot = row(1), .Description = row(2), .Exchange = row(3),
+                              .Category = CType(CInt(row(4)), BBGLCategory), .Currency = row(5), .DisplayType = CInt(row(6)),
+                              .MinMove = CDbl(DataFiles.Number(row(7))), .PointValue = CDbl(DataFiles.Number(row(8)))})
+                End If
+            Next
+            Return found
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -139,7 +203,7 @@ Namespace TradeStation.MarketData.Interop.CAL
     End Class
 
     ''' <summary>
-    ''' The user's symbol lists.
+    ''' The user's symbol lists: the files Lists\&lt;name&gt;.txt.
     ''' </summary>
     Public Class CALSymbolListProvider
 
@@ -147,17 +211,31 @@ Namespace TradeStation.MarketData.Interop.CAL
         End Sub
 
         ''' <summary>
-        ''' All symbol lists of a type.
+        ''' All symbol lists, each with its name as ID and "name (count)" as path.
         ''' </summary>
         Public Function GetAllSymbolLists(listType As SymbolListType, culture As CultureInfo, region As RegionInfo) As IQueryable(Of SymbolList)
-            Return New List(Of SymbolList)().AsQueryable()
+            Dim lists As New List(Of SymbolList)
+            Dim folder As String = Path.Combine(DataFiles.Folder, "Lists")
+            If Directory.Exists(folder) Then
+                For Each fileName As String In Directory.GetFiles(folder, "*.txt")
+                    Dim name As String = Path.GetFileNameWithoutExtension(fileName)
+                    lists.Add(New SymbolList With {.ID = name, .Path = name & " (" & GetSymbols(name).Count() & ")"})
+                Next
+            End If
+            Return lists.AsQueryable()
         End Function
 
         ''' <summary>
-        ''' The symbols of one list.
+        ''' The symbols of one list, described from Symbols.csv.
         ''' </summary>
         Public Function GetSymbols(id As String) As IEnumerable(Of SymbolDescriptor)
-            Return New List(Of SymbolDescriptor)
+            Dim rows As List(Of String()) = DataFiles.ReadRows("Symbols.csv")
+            Dim symbols As New List(Of SymbolDescriptor)
+            For Each line As String() In DataFiles.ReadRows(Path.Combine("Lists", id & ".txt"))
+                Dim row As String() = DataFiles.FindSymbol(rows, line(0))
+                symbols.Add(New SymbolDescriptor With {.Name = line(0), .Description = If(row Is Nothing, "", row(2)), .Exchange = If(row Is Nothing, "", row(3))})
+            Next
+            Return symbols
         End Function
     End Class
 

@@ -1,0 +1,481 @@
+Imports pmDataSetProviders
+Imports pmInterface
+Imports pmInterface.pmExData
+Imports pmStruct.pmData
+Imports TradeStation.MarketData.Common
+Imports TradeStation.MarketData.Interop.CAL
+
+''' <summary>
+''' Instruments, symbol lists, price rows, bar, roll-rate and exchange-rate files, through the
+''' library's classes on the installed database and the data folder.
+''' </summary>
+Public Class InstrumentsTests
+
+    ''' <summary>The seeded instrument category "Stock" (asset class Stocks).</summary>
+    Private Const Stock As Integer = 2
+    Private Shared ReadOnly mRandom As New Random()
+    Private Shared ReadOnly mDay As New Date(2020, 1, 6)
+
+    Public Sub New()
+        TestData.Root()
+    End Sub
+
+    Private Shared Function Unique(ByVal prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
+    End Function
+
+    ''' <summary>An ID no row of the database uses, for files only.</summary>
+    Private Shared Function FileID() As Integer
+        Return mRandom.Next(100000, 900000)
+    End Function
+
+    ''' <summary>
+    ''' A stock of the platform's price source; its session is given, so saving it asks the platform
+    ''' nothing.
+    ''' </summary>
+    Private Shared Function NewStock(ByVal symbol As String) As InstrumentRecord
+        Return New InstrumentRecord With {.Symbol = symbol, .SymbolRoot = symbol, .Description = "Stock " & symbol,
+            .Exchange = "NYSE", .InstrumentCategory = Stock, .BaseCurrency = "USD", .PointValue = 1, .MinMove = 0.01,
+            .PriceSourceID = PriceSourceID.TradeStation, .RegularSession = "10930011600"}
+    End Function
+
+    ''' <summary>Daily bars from mDay on, closing at firstClose, firstClose + 1, ...</summary>
+    Private Shared Sub WriteBars(ByVal priceID As Integer, ByVal count As Integer, Optional ByVal firstClose As Double = 10)
+        Using bars As New PriceBar(priceID)
+            Assert.True(bars.CreatePriceFile())
+            For i As Integer = 0 To count - 1
+                bars.AppendBar(mDay.AddDays(i), firstClose, firstClose + 1, firstClose - 1, firstClose + i, 100 + i, 7)
+            Next
+            bars.ClosePriceFile()
+        End Using
+    End Sub
+
+    Private Shared Function Scalar(ByVal sql As String) As Integer
+        Return CInt(Data.DatabasePool.Instance("pmDB.sdf").ExecuteScalar(sql))
+    End Function
+
+    Private Shared Sub Execute(ByVal sql As String)
+        Data.DatabasePool.Instance("pmDB.sdf").ExecuteNonQuerySql(sql)
+    End Sub
+
+    Private Shared Function NewList(ByVal name As String) As Integer
+        Return New dspInstrumentList().Add(New InstrumentListRecord With {.ID = -1, .Name = name, .Type = dspBase.enumSymbolListTypes.QuadaRoCustom})
+    End Function
+
+    <Fact>
+    Public Sub InstrumentIsAddedLoadedSavedListedAndDeletedWithWhatDependsOnIt()
+        Dim symbol As String = Unique("J16")
+        Dim instruments As New dspInstrument
+        Dim record As InstrumentRecord = NewStock(symbol)
+        Dim id As Integer = instruments.Add(record)
+        Assert.True(id > 0)
+
+        instruments.LoadDetails(id)
+        Assert.Equal(symbol, instruments.DetailName)
+        Assert.Equal(50.0, instruments.Margin)
+        instruments.Description = "Edited"
+        instruments.FirstBarDate = mDay
+        Assert.True(instruments.SaveDetails(prompt:=False))
+        instruments.FirstBarDate = mDay.AddDays(-3)
+        instruments.UpdateInstrumentFirstBarDate()
+        Dim stored As InstrumentRecord = New dspInstrument().InstrumentByID(id)
+        Assert.Equal("Edited", stored.Description)
+        Assert.Equal(mDay.AddDays(-3), stored.FirstBarDate)
+        Assert.Contains(instruments.DetailList(Stock).Tables(0).Rows.Cast(Of DataRow), Function(r) CStr(r("Name")) = symbol)
+        Assert.Equal(pmResources.Properties.Resources.DISPLAY_COMPONENT_TYPE_INSTRUMENT, instruments.PrettyType())
+
+        Dim listID As Integer = NewList(Unique("J16L"))
+        Execute("INSERT INTO InstrumentList_Instrument (InstrumentListID, InstrumentID) VALUES (" & listID & "," & id & ")")
+        Dim prices As New dspPrice
+        Dim priceID As Integer = prices.AddPrice(id, mDay, mDay.AddDays(2), 3, 0, 1, False)
+        WriteBars(priceID, 3)
+        instruments.saveInstrumentFile(New InstrumentFileRecord With {.InstrumentID = id, .CompressionID = 3, .FullFileName = "daily.txt"})
+
+        instruments.DeleteDetailItem(False, id)
+        Assert.False(instruments.DetailExists(id))
+        Assert.False(prices.DetailExists(priceID))
+        Assert.False(New PriceBar(priceID).PriceFileExists())
+        Assert.Equal(0, Scalar("SELECT COUNT(*) FROM InstrumentList_Instrument WHERE InstrumentID=" & id))
+        Assert.Equal(-1, instruments.InstrumentFileByCompression(id, 3, 0).InstrumentID)
+    End Sub
+
+    <Fact>
+    Public Sub AddIsAnUpsertOnNameAndPriceSourceAndDeleteReportsListMemberships()
+        Dim symbol As String = Unique("UPS")
+        Dim instruments As New dspInstrument
+        Dim record As InstrumentRecord = NewStock(symbol)
+        Dim id As Integer = instruments.Add(record)
+        record.Description = "Again"
+        Assert.Equal(id, instruments.Add(record))
+        Assert.Equal("Again", instruments.InstrumentByID(id).Description)
+
+        Dim sourceID As Integer = instruments.GetDefinedInstrumentPriceSources().Values.Max() + 1
+        instruments.SavePriceSource(sourceID, Unique("Source"))
+        record.PriceSourceID = sourceID
+        Dim other As Integer = instruments.Add(record)
+        Assert.NotEqual(id, other)
+        Assert.Equal(other, instruments.GetInstrumentBySymbol(symbol, sourceID).ID)
+
+        Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() instruments.CheckNameForDupe(symbol))
+        instruments.CheckNameForDupe(Unique("FREE"))
+        record.BaseCurrency = " "
+        Assert.Throws(Of Exception)(Function() instruments.Add(record))
+
+        Dim listName As String = Unique("DEP")
+        Dim listID As Integer = NewList(listName)
+        Execute("INSERT INTO InstrumentList_Instrument (InstrumentListID, InstrumentID) VALUES (" & listID & "," & id & ")")
+        Dim report As DataSet = instruments.DeleteDetailItem(True, id)
+        Assert.Equal(1, instruments.GetDependencyCount(report))
+        Assert.Equal(listID, CInt(report.Tables("Dependencies").Rows(0)("ID")))
+        Assert.Contains(listName, CStr(report.Tables("Dependencies").Rows(0)("Name")))
+        Assert.True(instruments.DetailExists(id))
+        Assert.Equal(1, instruments.GetDependencyCount(instruments.GetDependenciesForList({id, other})))
+    End Sub
+
+    <Fact>
+    Public Sub InstrumentsAreFoundByIdSymbolPriceSourceAndList()
+        Dim symbols As String() = {Unique("LKA"), Unique("LKB")}
+        Dim instruments As New dspInstrument
+        Dim ids As Integer() = symbols.Select(Function(s) instruments.Add(NewStock(s))).ToArray()
+
+        Assert.Equal(symbols(0), instruments.InstrumentByID(ids(0)).Symbol)
+        Assert.Equal(ids(1), instruments.GetInstrumentBySymbol(symbols(1), PriceSourceID.TradeStation).ID)
+        Assert.Throws(Of KeyNotFoundException)(Function() instruments.GetInstrumentBySymbol(Unique("NONE"), PriceSourceID.TradeStation))
+        Assert.Equal(ids, instruments.InstrumentsByIDList(ids(0) & "," & ids(1)).Select(Function(r) r.ID).OrderBy(Function(i) i))
+        Assert.Null(instruments.InstrumentsByIDList(""))
+        Assert.Equal(ids(0), instruments.GetInstrumentID(symbols(0), PriceSourceID.TradeStation, -1))
+        Assert.Equal(ids(0), instruments.IDFromSymbol(symbols(0), PriceSourceID.TradeStation, Stock))
+        Assert.Equal(0, instruments.GetInstrumentID(symbols(0), PriceSourceID.TradeStation, 0))
+
+        Dim listID As Integer = NewList(Unique("LKL"))
+        For Each id As Integer In ids
+            Execute("INSERT INTO InstrumentList_Instrument (InstrumentListID, InstrumentID) VALUES (" & listID & "," & id & ")")
+        Next
+        Assert.Equal(symbols.OrderBy(Function(s) s), instruments.InstrumentsByInstrumentLists({listID}).Select(Function(r) r.Symbol))
+    End Sub
+
+    <Fact>
+    Public Sub CategoriesAndCommissionDefaultsComeWithTheInstrument()
+        Dim instruments As New dspInstrument
+        Assert.Equal("Stock", dspInstrument.getInstrumentCategory(Stock).InstrumentCategoryName)
+        Assert.Contains(instruments.GetAllInstrumentCategories(), Function(c) c.InstrumentCategoryName = "Currency")
+        instruments.Add(NewStock(Unique("CAT")))
+        Assert.Contains(instruments.GetDefinedInstrumentCategories(), Function(c) c.InstrumentCategory = Stock)
+
+        Dim fx As New InstrumentRecord With {.InstrumentCategory = 12}
+        instruments.SetInvestmentType(fx)
+        Assert.Equal({100.0, 2, 0}, {fx.Margin, fx.MarginType, fx.InvestmentType})
+
+        Dim config As New dspConfig
+        Dim defaults As InstrumentCommissionSlippageDefaultRecord1() = config.CommissionSlippageList()
+        Dim stocks As InstrumentCommissionSlippageDefaultRecord1 = defaults.First(Function(c) c.CSCategory = enumCSCategory.Stock)
+        Dim saved As Double() = {stocks.CommissionAmount, stocks.SlippageTradeAmount}
+        Try
+            stocks.CommissionAmount = 7.5
+            stocks.SlippageTradeAmount = 2
+            config.SaveCommissionSlippage(defaults)
+            Dim record As InstrumentRecord = NewStock("ANY")
+            record.CommissionAmount = -1
+            record.CommissionPercent = 0.1
+            record.SlippageTradeAmount = -1
+            instruments.GetInstrumentCommissionSlippageValues(record)
+            Assert.Equal({7.5, 0.1, 2.0}, {record.CommissionAmount, record.CommissionPercent, record.SlippageTradeAmount})
+        Finally
+            stocks.CommissionAmount = saved(0)
+            stocks.SlippageTradeAmount = saved(1)
+            config.SaveCommissionSlippage(defaults)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SymbolsAreImportedFromTheSymbolFilesAndThroughThePlugIn()
+        Dim symbols As String() = {Unique("IMA"), Unique("IMB"), Unique("IMC")}
+        Dim instruments As New dspInstrument
+        Dim symbolFile As String = instruments.SymbolDataFileName
+        Dim lines As String() = symbols.Select(Function(s) s & "-" & s & "-NYSE-2-0.25-50-930-1600-3-2001-6-2002-Crude-Oil").ToArray()
+
+        File.WriteAllLines(symbolFile, {"  " & symbols(0) & " ", "", symbols(1)})
+        Assert.Equal(symbols.Take(2), instruments.ProcessSymbolListFile(symbolFile))
+        Assert.False(File.Exists(symbolFile))
+
+        ' The platform knows the symbols; the import asks it for each one's trading sessions.
+        Dim marketData As String = Path.Combine(TestData.Root(), "MarketData")
+        Directory.CreateDirectory(marketData)
+        File.AppendAllLines(Path.Combine(marketData, "Symbols.csv"),
+                            symbols.Select(Function(s) s & "," & s & ",Stock," & "NYSE," & CInt(BBGLCategory.Stock) & ",USD,0,0.25,50,,1/1430/390"))
+        dspMarketDataProvider.DisposeInstance()
+        CALUserEntitlements.Granted.Add(New Entitlements With {.AppId = 23, .Id = 200, .Value = 1})
+        dspMarketDataProvider.Instance.Logon("tester")
+        CALUserEntitlements.Granted.Clear()
+        Dim plugIn As String = Path.Combine(dspDirectoryMapper.Instance().Base, "PriceManager.dll")
+        Try
+            File.WriteAllLines(symbolFile, {lines(0), "too-short"})
+            instruments.ProcessSymbolInfoFile(symbolFile)
+            Dim imported As InstrumentRecord = instruments.GetInstrumentBySymbol(symbols(0), PriceSourceID.TradeStation)
+            Assert.Equal({"Crude-Oil", "0.25", "50", "2001-03-01"},
+                         {imported.Description, imported.MinMove.ToString(), imported.PointValue.ToString(), imported.FirstBarDate.ToString("yyyy-MM-dd")})
+            Assert.False(File.Exists(symbolFile))
+
+            ' The plug-in lives in the program folder (the test host's here); the library's closing
+            ' message box needs a display, which a test run lacks, so it ends each call with an exception.
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PriceManager.dll"), plugIn, True)
+            File.WriteAllLines(symbolFile, lines.Skip(1))
+            Assert.ThrowsAny(Of Exception)(Function() instruments.GetInstrumentsFromSymbolManager({symbols(1), Unique("NONE")}, PriceSourceID.TradeStation, Stock))
+            Assert.Equal("Crude-Oil", instruments.GetInstrumentBySymbol(symbols(1), PriceSourceID.TradeStation).Description)
+            Assert.Equal(0, instruments.GetInstrumentID(symbols(2), PriceSourceID.TradeStation, -1))
+            Assert.ThrowsAny(Of Exception)(Function() instruments.importInstrumentsWithoutExecution(PriceSourceID.TradeStation))
+            Assert.True(instruments.GetInstrumentID(symbols(2), PriceSourceID.TradeStation, Stock) > 0)
+        Finally
+            dspMarketDataProvider.DisposeInstance()
+            File.Delete(symbolFile)
+            If Path.GetDirectoryName(plugIn) <> AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) Then File.Delete(plugIn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PriceFilesAreRegisteredOncePerCompressionAndTheInstrumentExportsAsXml()
+        Dim symbol As String = Unique("XML")
+        Dim instruments As New dspInstrument
+        Dim id As Integer = instruments.Add(NewStock(symbol))
+        Dim record As New InstrumentFileRecord With {.InstrumentID = id, .CompressionID = 2, .Minutes = 5, .FullFileName = "a.txt", .FileFormatID = 1}
+        Dim fileID As Integer = instruments.saveInstrumentFile(record)
+        record.FullFileName = "b.txt"
+        Assert.Equal(fileID, instruments.saveInstrumentFile(record))
+        Dim found As InstrumentFileRecord = instruments.InstrumentFileByCompression(id, 2, 5)
+        Assert.Equal({fileID.ToString(), "b.txt"}, {found.InstrumentFileID.ToString(), found.FullFileName})
+        Assert.Equal(-1, instruments.InstrumentFileByCompression(id, 2, 15).InstrumentID)
+        instruments.ClearInstrumentFile(fileID)
+        Assert.Equal(-1, instruments.InstrumentFileByCompression(id, 2, 5).InstrumentID)
+
+        instruments.LoadDetails(id)
+        Dim node As Xml.XmlNode = instruments.ToXML()
+        Assert.Equal({id.ToString(), symbol, "Stock " & symbol, "USD"},
+                     {node("InstrumentID").InnerText, node("Symbol").InnerText, node("Description").InnerText, node("Currency").InnerText})
+    End Sub
+
+    <Fact>
+    Public Sub SymbolListIsAddedLoadedRenamedSavedAndDeletedAfterItsDependencyCheck()
+        Dim name As String = Unique("J21")
+        Dim symbol As String = Unique("MEM")
+        Dim instrumentID As Integer = New dspInstrument().Add(NewStock(symbol))
+        Dim lists As New dspInstrumentList
+        Dim listID As Integer = NewList(name)
+        Dim members As New DataTable
+        members.Columns.Add("Symbol")
+        members.Columns.Add("Exchange")
+        members.Rows.Add(symbol, "NYSE")
+        lists.SaveCustomList(name, members)
+
+        lists.LoadDetails(listID)
+        Assert.Equal(name, lists.DetailName)
+        Assert.Equal(dspInstrumentList.enumInstrumentListStatus.Loaded, lists.Status)
+        Assert.Equal({instrumentID}, lists.InstrumentIDs)
+        Assert.Contains(lists.DetailList().Tables(0).Rows.Cast(Of DataRow), Function(r) CInt(r("ID")) = listID)
+        Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() lists.CheckNameForDupe(name))
+
+        lists.RenameList(name, name & "X")
+        Assert.Equal(name & "X", lists.SymbolLists()(listID))
+        lists.LoadDetails(listID, True)
+        Assert.True(lists.SaveDetails(prompt:=False))
+        Assert.Equal(listID, lists.DetailId)
+        Execute("INSERT INTO InstrumentList_Instrument (InstrumentListID, InstrumentID) VALUES (" & listID & "," & instrumentID & ")")
+        Assert.Equal(symbol, CStr(lists.InstrumentsByID(listID).Tables(0).Rows(0)("Name")))
+
+        Dim group As String = Unique("GRP")
+        Execute("INSERT INTO SystemGroup (Name) VALUES ('" & group & "')")
+        Dim groupID As Integer = Scalar("SELECT Max(ID) FROM SystemGroup")
+        Execute("INSERT INTO SystemGroup_InstrumentList (SystemGroupID, InstrumentListID) VALUES (" & groupID & "," & listID & ")")
+        Dim report As DataSet = lists.DeleteDetailItem(True, listID)
+        Assert.Equal({groupID.ToString(), group}, {report.Tables("Dependencies").Rows(0)("ID").ToString(), CStr(report.Tables("Dependencies").Rows(0)("Name"))})
+        Assert.True(lists.DetailExists(listID))
+        Assert.Equal(1, lists.GetDependencyCount(lists.HasDependency(listID)))
+        lists.DeleteDetailItem(False, listID)
+        Assert.False(lists.DetailExists(listID))
+        Assert.Equal(0, lists.GetDependencyCount(lists.HasDependency(listID)))
+    End Sub
+
+    <Fact>
+    Public Sub SymbolListFilesAreWrittenReadAndRegistered()
+        Dim name As String = Unique("CSL")
+        Dim lists As New dspInstrumentList
+        Dim symbols As New DataTable
+        symbols.Columns.Add("Symbol")
+        symbols.Columns.Add("Exchange")
+        symbols.Rows.Add("AAA", "NYSE")
+        symbols.Rows.Add("BBB", "NASDAQ")
+        lists.SaveCustomList(name, symbols)
+        lists.SaveCustomList(name, symbols, 5)
+
+        Assert.Equal({"AAA", "BBB"}, lists.CustomListSymbols(name))
+        Assert.Equal({"AAA", "BBB"}, lists.CustomListSymbols(name, 5))
+        Assert.Equal("NASDAQ", CStr(lists.CustomListSymbolsDataTable(name).Rows(1)("Exchange")))
+        Assert.Throws(Of FileNotFoundException)(Function() lists.CustomListSymbols(Unique("NONE")))
+
+        Dim listID As Integer = CInt(lists.LoadCustomSymbolLists().Select("Name='" & name & "'").Single()("ID"))
+        Assert.True(listID > 0)
+        Assert.Equal(listID, lists.InstrumentListIDByName(enumSymbolListType.QuadaRoCustom, name))
+        Assert.Equal(listID, CInt(lists.LoadCustomSymbolLists().Select("Name='" & name & "'").Single()("ID")))
+        Dim openData As DataRow = lists.LoadCustomSymbolLists(True).Select("Name='" & name & "'").Single()
+        Assert.Equal({CInt(enumSymbolListType.OpenData), 5}, {CInt(openData("ILType")), CInt(openData("ComponentID"))})
+
+        lists.SaveCachedList(listID, New List(Of InstrumentRecord) From {New InstrumentRecord With {.Symbol = "AAA", .Exchange = "NYSE"}})
+        Assert.Equal("""AAA"",""NYSE""", File.ReadAllLines(Path.Combine(dspDirectoryMapper.Instance().TempDir, "CSL", "StdList" & listID & ".csl")).Last())
+    End Sub
+
+    <Fact>
+    Public Sub PriceRowsAreAddedFoundListedAndRemoved()
+        Dim symbol As String = Unique("PRC")
+        Dim instrumentID As Integer = New dspInstrument().Add(NewStock(symbol))
+        Dim prices As New dspPrice
+        Dim priceID As Integer = prices.AddPrice(instrumentID, mDay, mDay.AddDays(5), 2, 5, 1, False)
+        Assert.True(priceID > 0)
+        Assert.Equal(priceID, prices.AddPrice(instrumentID, mDay, mDay.AddDays(9), 2, 5, 1, False))
+        Assert.Equal(priceID, prices.PriceIdByCompression(instrumentID, "Min", 5, 1).ID)
+        Assert.Equal(0, prices.PriceIdByCompressionID(instrumentID, 2, 15, 1).ID)
+        Assert.NotEqual(0, prices.PriceIdByCompressionID(instrumentID, 2, 15, 1, True).ID)
+        Assert.Equal(mDay.AddDays(9), prices.PriceByID(priceID).EndDate)
+        Dim row As DataRow = prices.PriceList(priceID).Tables("Prices").Rows(0)
+        Assert.Equal({symbol, "5"}, {CStr(row("Symbol")), row("Minutes").ToString()})
+        prices.RemoveBadPrice(priceID)
+        Assert.True(prices.DetailExists(priceID))
+        prices.RemovePrice(priceID)
+        Assert.False(prices.DetailExists(priceID))
+
+        prices.OpenPersistentConnection()
+        Dim quickID As Integer = prices.AddPriceQuick(instrumentID, symbol, 3, "Daily", 0, 1)
+        Assert.Equal(quickID, prices.GetPriceID(instrumentID, 3, 0, 1))
+        WriteBars(quickID, 4)
+        Dim quick As PriceRecord = prices.PriceIdByCompressionQuick(instrumentID, 3, 0, 1)
+        Assert.Equal({mDay, mDay.AddDays(3)}, {quick.StartDate, quick.EndDate})
+        Assert.Equal(0, prices.GetPriceID(instrumentID, 4, 0, 1))
+        Assert.True(prices.GetPriceID(instrumentID, 4, 0, 1, True) > 0)
+        prices.ClosePersistentConnection()
+        prices.RemoveBadPrice(quickID)
+        Assert.False(prices.DetailExists(quickID))
+    End Sub
+
+    <Fact>
+    Public Sub BarFilesAreWrittenAndReadByIndexAndDateRange()
+        Dim priceID As Integer = FileID()
+        WriteBars(priceID, 5)
+        Using bars As New PriceBar(priceID)
+            Assert.Equal({mDay.AddDays(2).ToString(), "12"}, {bars.GetBar(2).PriceDate.ToString(), bars.GetBar(2).closePrice.ToString()})
+            Assert.Equal(5, bars.GetAllBars().Length)
+            Assert.Equal({11.0, 12.0, 13.0}, bars.GetBars(1, 3).Select(Function(b) b.closePrice))
+            Assert.Equal({mDay.AddDays(1), mDay.AddDays(2)}, bars.GetBarsForDateRange(mDay.AddDays(1), mDay.AddDays(3)).Select(Function(b) b.PriceDate))
+        End Using
+        Dim startDate, endDate As Date
+        Dim prices As New dspPrice
+        prices.GetAvailablePrices(priceID, startDate, endDate)
+        Assert.Equal({mDay, mDay.AddDays(4)}, {startDate, endDate})
+
+        Dim extract As Integer = FileID()
+        Dim extractBars As New List(Of exPriceBarRecord) From {New exPriceBarRecord With {.PriceDate = mDay, .closePrice = 3, .vol = 9}}
+        Dim extractFile As String = New PriceBar(extract).PriceFileName
+        New PriceBar().savePriceExtract(extractFile, extract, extractBars, mDay, mDay)
+        Assert.Equal({3.0, 9.0}, New PriceBar(extract).GetAllBars().SelectMany(Function(b) {b.closePrice, b.vol}))
+
+        Dim liveFolder As String = Path.Combine(TestData.Root(), "Live")
+        Directory.CreateDirectory(liveFolder)
+        Using live As New PriceBar(priceID, liveFolder)
+            File.WriteAllBytes(live.LivePriceFileName, {})
+            Assert.True(live.OpenLivePriceFile(False))
+            live.AppendBar(mDay.AddDays(5), 1, 2, 0.5, 1.5, 10, 0)
+            live.CloseLivePriceFile()
+            Assert.Equal(1.5, live.GetLiveBars().Single().closePrice)
+        End Using
+
+        Dim neighbour As Integer = priceID * 10
+        WriteBars(neighbour, 1)
+        New PriceBar().Delete(priceID)
+        Assert.False(New PriceBar(priceID).PriceFileExists())
+        Assert.True(New PriceBar(neighbour).PriceFileExists())
+    End Sub
+
+    <Fact>
+    Public Sub BarIndexLookupHoldsAtTheEdgesOfTheFile()
+        Dim priceID As Integer = FileID()
+        WriteBars(priceID, 5)
+        Dim inside As New PriceBar(priceID, mDay.AddDays(1).AddHours(1), mDay.AddDays(3).AddHours(1))
+        Assert.Equal({2, 3}, {inside.StartPriceIdx, inside.EndPriceIdx})
+        Assert.Equal({mDay.AddDays(2), mDay.AddDays(3)}, inside.GetDates())
+        Dim outside As New PriceBar(priceID, mDay.AddDays(-10), mDay.AddDays(10))
+        Assert.Equal({0, 4}, {outside.StartPriceIdx, outside.EndPriceIdx})
+        Dim bars As New PriceBar(priceID)
+        Assert.Equal({mDay}, bars.GetBarsForDateRange(mDay.AddDays(-10), mDay.AddDays(1)).Select(Function(b) b.PriceDate))
+        Assert.Null(bars.GetBarsForDateRange(mDay.AddDays(5), mDay.AddDays(9)))
+        Dim startDate, endDate As Date
+        bars.GetPriceFileDateRange(FileID(), startDate, endDate)
+        Assert.Equal({Date.MaxValue, Date.MaxValue}, {startDate, endDate})
+    End Sub
+
+    <Fact>
+    Public Sub RollRateFilesAreWrittenReadAndDeleted()
+        Dim rateID As Integer = FileID()
+        Using rates As New RollRateFactors(rateID)
+            Assert.True(rates.CreateRollRateFile())
+            For i As Integer = 0 To 4
+                rates.AppendRollRate(New RollRateRecord With {.RateDate = mDay.AddDays(i), .LongRate = i, .ShortRate = -i})
+            Next
+            rates.CloseRollRateFile()
+            Assert.Equal({1.0, 2.0, 3.0}, rates.GetRollRatesForDateRange(mDay.AddDays(2), mDay.AddDays(4)).Select(Function(r) r.LongRate))
+            Assert.Equal(5, rates.GetAllBars().Length)
+
+            Dim found As Date
+            Assert.Equal(2, rates.GetRollRateFileStartIdx(mDay.AddDays(2).AddHours(1), 0, True, found))
+            Assert.Equal(3, rates.GetRollRateFileStartIdx(mDay.AddDays(2).AddHours(1), 0, False, found))
+            Assert.Equal(mDay.AddDays(3), found)
+            Assert.Equal(-1, rates.GetRollRateFileStartIdx(mDay.AddDays(-1), 0, True, found))
+            Assert.Equal(4, rates.GetRollRateFileEndIdx(mDay.AddDays(9), found))
+            Assert.Equal(3, rates.GetEffectiveBarIdxForDate(mDay.AddDays(3).AddHours(1), 1))
+            Assert.True(rates.RollDataExistsForDateRange(rateID, mDay.AddDays(1), mDay.AddDays(3)))
+            Assert.False(rates.RollDataExistsForDateRange(rateID, mDay.AddDays(-1), mDay.AddDays(3)))
+        End Using
+        Dim other As New RollRateFactors()
+        other.Delete(rateID)
+        Assert.False(New RollRateFactors(rateID).RollRateFileExists())
+    End Sub
+
+    <Fact>
+    Public Sub ExchangeRatesAreBuiltFromBidAndAskFilesAndReadByDate()
+        Dim bid As Integer = FileID()
+        Dim ask As Integer = FileID()
+        Dim rateID As Integer = FileID()
+        WriteBars(bid, 5, 2)
+        WriteBars(ask, 5, 4)
+        Dim currency As New dspCurrency
+        currency.CalculateExchangeRateDates(New CurrencyExchangeRecord With {.ExchangeRateID = rateID, .IsDailyRate = True,
+                                            .PriceID1 = bid, .PriceAskID1 = ask, .InversePrice1 = True}, mDay, mDay.AddDays(4))
+        Assert.True(currency.ExchangeDataExistsForDateRange(rateID, True, mDay.AddHours(1), mDay.AddDays(4)))
+        Assert.False(currency.ExchangeDataExistsForDateRange(rateID, True, mDay, mDay.AddDays(4)))
+
+        currency.InitializeExchangeRate(rateID, True, mDay, mDay.AddDays(4))
+        currency.GetEffectiveRatesForDate(mDay.AddDays(1))
+        Assert.Equal({1 / 5, 1 / 3}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
+        currency.GetEffectiveRatesForDate(mDay.AddDays(1).AddHours(12))
+        Assert.Equal(1 / 5, currency.WinningExchangeRate)
+        currency.GetEffectiveRatesForDate(mDay.AddDays(-1))
+        Assert.Equal({1 / 4, 1 / 2}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
+        currency.TerminateExchangeRate()
+    End Sub
+
+    <Fact>
+    Public Sub CrossRatesMultiplyBothPairsOverTheirCommonDates()
+        Dim pair1 As Integer = FileID()
+        Dim pair2 As Integer = FileID()
+        Dim rateID As Integer = FileID()
+        WriteBars(pair1, 3, 2)
+        Using bars As New PriceBar(pair2)
+            bars.CreatePriceFile()
+            bars.AppendBar(mDay.AddDays(1), 5, 5, 5, 5, 0, 0)
+            bars.ClosePriceFile()
+        End Using
+        Dim currency As New dspCurrency
+        currency.CalculateExchangeRateDates(New CurrencyExchangeRecord With {.ExchangeRateID = rateID, .IsDailyRate = True,
+                                            .PriceID1 = pair1, .PriceAskID1 = pair1, .PriceID2 = pair2, .PriceAskID2 = pair2}, mDay, mDay.AddDays(2))
+        currency.InitializeExchangeRate(rateID, True, mDay, mDay.AddDays(2))
+        currency.GetEffectiveRatesForDate(mDay.AddDays(1))
+        Assert.Equal({15.0, 15.0}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
+    End Sub
+
+End Class

@@ -1,0 +1,93 @@
+Imports pmDataSetProviders
+Imports pmDataSetProviders.Data
+
+''' <summary>
+''' The upgrade of the main database as the host program runs it at start: New dspVersion, a handler
+''' on ApplyingDBUpdate, then CheckDBUpdates.
+''' </summary>
+Public Class VersionTests
+
+    Private Shared Function Db() As IPmDatabase
+        TestData.Root()
+        Return DatabasePool.Instance("pmDB.sdf")
+    End Function
+
+    Private Shared Function Count(ByVal theSql As String) As Integer
+        Return Convert.ToInt32(Db().ExecuteScalar(theSql))
+    End Function
+
+    Private Shared Sub SetVersion(ByVal theMajor As Integer, ByVal theMinor As Integer, ByVal theRelease As Integer)
+        Db().ExecuteNonQuerySql(String.Format("UPDATE Version SET MajorVersionNumber={0}, MinorVersionNumber={1}, ReleaseNumber={2}", theMajor, theMinor, theRelease))
+    End Sub
+
+    Private Shared Function StoredVersion() As String
+        Dim aVersion As String = ""
+        Db().ExecuteReader("SELECT MajorVersionNumber, MinorVersionNumber, ReleaseNumber, Descr FROM Version",
+                           Function(r)
+                               aVersion &= String.Format("{0}.{1}.{2} {3};", r(0), r(1), r(2), r(3))
+                               Return True
+                           End Function)
+        Return aVersion
+    End Function
+
+    ''' <summary>Runs the upgrade as the host does and returns the events it raised, as "source|message".</summary>
+    Private Shared Function RunUpgrade() As List(Of String)
+        Dim anEvents As New List(Of String)
+        Using aVersion As New dspVersion()
+            AddHandler aVersion.ApplyingDBUpdate, Sub(s, m) anEvents.Add(s & "|" & m)
+            aVersion.CheckDBUpdates()
+        End Using
+        Return anEvents
+    End Function
+
+    Private Const Current As String = "2.0.214 Add LastProcessed field to Portfolio Table;"
+
+    <Fact>
+    Public Sub CurrentDatabaseIsLeftAsItIs()
+        Dim aHistory As Integer = Count("SELECT COUNT(*) FROM VersionHistory")
+        Assert.Equal(Current, StoredVersion())
+
+        Assert.Equal({"|"}, RunUpgrade())
+
+        Assert.Equal(Current, StoredVersion())
+        Assert.Equal(aHistory, Count("SELECT COUNT(*) FROM VersionHistory"))
+    End Sub
+
+    <Fact>
+    Public Sub OlderDatabaseGetsTheMissingStepsInOrder()
+        Dim aName As String = "Upgrade" & Guid.NewGuid().ToString("N")
+        Using aCommand As New SqlServerCe.SqlCeCommand("INSERT INTO Portfolio (Modified, [Name], Currency) VALUES (GETDATE(), @Name, 'XXX')")
+            aCommand.Parameters.Add("@Name", SqlDbType.NVarChar, 100).Value = aName
+            Db().ExecuteNonQueryCmd(aCommand)
+        End Using
+        For Each aColumn As String In {"Portfolio DROP COLUMN LastProcessed", "Portfolio DROP COLUMN Currency", "Execution DROP COLUMN CommissionDesc", "Execution DROP COLUMN SlippageDesc"}
+            Db().ExecuteNonQuerySql("ALTER TABLE " & aColumn)
+        Next
+        SetVersion(2, 0, 211)
+        Dim aHistory As Integer = Count("SELECT COUNT(*) FROM VersionHistory")
+
+        Assert.Equal({"Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
+
+        Assert.Equal(Current, StoredVersion())
+        Assert.Equal(aHistory + 1, Count("SELECT COUNT(*) FROM VersionHistory"))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM VersionHistory WHERE MajorVersionNumber=2 AND MinorVersionNumber=0 AND ReleaseNumber=214"))
+        Assert.Equal(0, Count("SELECT COUNT(CommissionDesc) + COUNT(SlippageDesc) FROM Execution"))
+        Dim aRow As DataRow = Db().ExecuteDataSet("SELECT Currency, LastProcessed FROM Portfolio WHERE [Name]='" & aName & "'", "Portfolio").Tables(0).Rows(0)
+        Assert.Equal(teldeviaCustomization.Instance().UserISOCurrencySymbol, aRow("Currency"))
+        Assert.True(IsDBNull(aRow("LastProcessed")))
+    End Sub
+
+    <Fact>
+    Public Sub LaterMinorVersionSkipsTheSteps()
+        Dim aHistory As Integer = Count("SELECT COUNT(*) FROM VersionHistory")
+        SetVersion(2, 1, 0)
+        Try
+            Assert.Equal({"|"}, RunUpgrade())
+            Assert.Equal("2.1.0 Add LastProcessed field to Portfolio Table;", StoredVersion())
+            Assert.Equal(aHistory, Count("SELECT COUNT(*) FROM VersionHistory"))
+        Finally
+            SetVersion(2, 0, 214)
+        End Try
+    End Sub
+
+End Class
