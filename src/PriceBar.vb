@@ -585,8 +585,8 @@ Public Class PriceBar
     If md * priceBarFileRecSize = mFileStream.Length Then
       md = md - 1
     End If
-    If md >= mx Then
-      md = mx - 1
+    If md * priceBarFileRecSize > mFileStream.Length Then
+      md = CLng(mFileStream.Length / priceBarFileRecSize) - 1
     End If
     barDateFound = GetBarDateFromFile(md)
 

@@ -968,7 +968,7 @@ Public Class dspCurrency
     bAdvance1 = True
     bAdvance2 = True
 
-    If numRates1 = 0 Or numRates2 = 1 Then Exit Sub
+    If numRates1 = 0 Or numRates2 = 0 Then Exit Sub
 
     ' This is a two-way walk over both temp files. The side with the earlier date advances, both
     ' advance on equal dates, and the loop ends when neither can advance. A record is appended

@@ -332,13 +332,13 @@ Partial Public Class dspExecution
             If whereClause2 = "" Then
                 whereClause2 = "Where "
             Else
-                whereClause2 = "And "
+                whereClause2 &= "And "
             End If
-            whereClause2 = "Type='" & t.ToString & "' "
+            whereClause2 &= "Type='" & t.ToString & "' "
 
 
             strSQL = "SELECT [Name] FROM Execution "
-
+            strSQL &= whereClause2
             strSQL &= "ORDER BY Name "
 
             ' Open connection to database

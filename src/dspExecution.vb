@@ -487,10 +487,8 @@ Partial Public Class dspExecution
             DatabasePool.Instance("pmDB.sdf").ExecuteReader(cmd, _
                 Function(dataReader As IDataReader) As Boolean
                     Dim iIDIndex As Integer = dataReader.GetOrdinal("ID")
-                    If dataReader.Read Then
-                        foundID = dataReader.GetInt32(iIDIndex)
-                    End If
-                    Return True
+                    foundID = dataReader.GetInt32(iIDIndex)
+                    Return False
                 End Function)
         End Using
         Return foundID

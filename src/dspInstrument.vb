@@ -621,7 +621,7 @@ Public Class dspInstrument
     Private Sub DeleteAssociatedPrices(ByVal ID As Integer)
         ' Each price row is deleted without a prompt. Rows with an ID of 0 or less are skipped.
         Dim aprc As dspPrice = New dspPrice(True, 400, 250)
-        Dim ds As DataSet = aprc.PriceList(ID, -1)
+        Dim ds As DataSet = aprc.PriceList(-1, ID)
         Dim idel As Integer
 
         For Each r As DataRow In ds.Tables(0).Rows
@@ -1023,8 +1023,8 @@ Public Class dspInstrument
 
     ''' <summary>
     ''' Nothing, an empty array, or lists with no members all give Nothing. DISTINCT returns an
-    ''' instrument that sits in several of the lists as one row. There is no PriceSources join, so
-    ''' instruments from disabled sources are included.
+    ''' instrument that sits in several of the lists as one row. The PriceSources join does not test
+    ''' SourceEnabled, so instruments from disabled sources are included.
     ''' </summary>
     Public Function InstrumentsByInstrumentLists( _
                                ByVal instlistIDs() As Integer) As InstrumentRecord()
@@ -1052,9 +1052,10 @@ Public Class dspInstrument
         Dim sdr As SqlCeDataReader = Nothing
         Dim sSql As String
         Try
-            sSql = "SELECT DISTINCT Instrument.*,InstrumentCategory.CSCategory, InstrumentCategory.CatName, InstrumentCategory.MarginType "
+            sSql = "SELECT DISTINCT Instrument.*,InstrumentCategory.CSCategory, InstrumentCategory.CatName, InstrumentCategory.MarginType,PriceSources.PriceSource "
             sSql &= "FROM InstrumentList_Instrument inner join Instrument on InstrumentList_Instrument.InstrumentID=Instrument.ID "
             sSql &= "Inner Join InstrumentCategory on Instrument.InstrumentCategory=InstrumentCategory.InstrumentCategory "
+            sSql &= "INNER JOIN PriceSources ON PriceSources.PriceSourceID=Instrument.PriceSourceID "
             sSql &= "Where InstrumentList_Instrument.InstrumentListId in (" & sListIDs & ") "
             sSql &= "Order By Instrument.Name"
 

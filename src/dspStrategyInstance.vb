@@ -176,10 +176,12 @@ Public Class dspStrategyInstance
         End Select
     End Function
     Public Overrides Function SetInfoValue(ByVal sColumn As String, ByVal sValue As Object) As Boolean
-        ' Only these three columns are written; any other name is ignored.
+        ' Only these four columns are written; any other name is ignored.
         Select Case sColumn.ToUpper
             Case "NAME"
                 Me.CurrentRecord.Name = CType(sValue, String)
+            Case "STRATEGYID"
+                Me.CurrentRecord.StrategyID = CType(sValue, Integer)
             Case "RANGED"
                 Me.CurrentRecord.Ranged = CType(sValue, Boolean)
             Case "MMTYPE"

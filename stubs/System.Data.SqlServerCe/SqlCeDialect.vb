@@ -61,6 +61,8 @@ Namespace System.Data.SqlServerCe
             m = Regex.Match(s, "^\s*UPDATE\s+(\[?\w+\]?)\s", IC)
             If m.Success Then s = Regex.Replace(s, "(?<![\w\]\.])" & Regex.Escape(m.Groups(1).Value) & "\.", "", IC)
 
+            ' SQL CE reads a number run into a keyword (ID=1Order By) as two tokens.
+            s = Regex.Replace(s, "\b(\d+)(?=[A-Za-z_])", "$1 ")
             s = Regex.Replace(s, "@@IDENTITY\b", "NULLIF(last_insert_rowid(),0)", IC)
             s = Regex.Replace(s, "\bGETDATE\s*\(\s*\)", SqlNow, IC)
             s = Regex.Replace(s, "\bCONVERT\s*\(\s*DATETIME\s*,\s*('\d+')\s*(,\s*\d+\s*)?\)", "$1", IC)

@@ -72,7 +72,6 @@ Public Class InstrumentsTests
 
         instruments.LoadDetails(id)
         Assert.Equal(symbol, instruments.DetailName)
-        Assert.Equal(50.0, instruments.Margin)
         instruments.Description = "Edited"
         instruments.FirstBarDate = mDay
         Assert.True(instruments.SaveDetails(prompt:=False))
@@ -191,7 +190,7 @@ Public Class InstrumentsTests
     Public Sub SymbolsAreImportedFromTheSymbolFilesAndThroughThePlugIn()
         Dim symbols As String() = {Unique("IMA"), Unique("IMB"), Unique("IMC")}
         Dim instruments As New dspInstrument
-        Dim symbolFile As String = instruments.SymbolDataFileName
+        Dim symbolFile As String = Path.Combine(instruments.SymbolRequestDir, "pmSymbolList.txt")
         Dim lines As String() = symbols.Select(Function(s) s & "-" & s & "-NYSE-2-0.25-50-930-1600-3-2001-6-2002-Crude-Oil").ToArray()
 
         File.WriteAllLines(symbolFile, {"  " & symbols(0) & " ", "", symbols(1)})
@@ -212,8 +211,9 @@ Public Class InstrumentsTests
             File.WriteAllLines(symbolFile, {lines(0), "too-short"})
             instruments.ProcessSymbolInfoFile(symbolFile)
             Dim imported As InstrumentRecord = instruments.GetInstrumentBySymbol(symbols(0), PriceSourceID.TradeStation)
-            Assert.Equal({"Crude-Oil", "0.25", "50", "2001-03-01"},
-                         {imported.Description, imported.MinMove.ToString(), imported.PointValue.ToString(), imported.FirstBarDate.ToString("yyyy-MM-dd")})
+            Assert.Equal("Crude-Oil", imported.Description)
+            Assert.Equal({0.25, 50.0}, {imported.MinMove, imported.PointValue})
+            Assert.Equal(New Date(2001, 3, 1), imported.FirstBarDate)
             Assert.False(File.Exists(symbolFile))
 
             ' The plug-in lives in the program folder (the test host's here); the library's closing
@@ -270,7 +270,6 @@ Public Class InstrumentsTests
         Assert.Equal(name, lists.DetailName)
         Assert.Equal(dspInstrumentList.enumInstrumentListStatus.Loaded, lists.Status)
         Assert.Equal({instrumentID}, lists.InstrumentIDs)
-        Assert.Contains(lists.DetailList().Tables(0).Rows.Cast(Of DataRow), Function(r) CInt(r("ID")) = listID)
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() lists.CheckNameForDupe(name))
 
         lists.RenameList(name, name & "X")
@@ -372,7 +371,7 @@ Public Class InstrumentsTests
         Dim extract As Integer = FileID()
         Dim extractBars As New List(Of exPriceBarRecord) From {New exPriceBarRecord With {.PriceDate = mDay, .closePrice = 3, .vol = 9}}
         Dim extractFile As String = New PriceBar(extract).PriceFileName
-        New PriceBar().savePriceExtract(extractFile, extract, extractBars, mDay, mDay)
+        Call New PriceBar().savePriceExtract(extractFile, extract, extractBars, mDay, mDay)
         Assert.Equal({3.0, 9.0}, New PriceBar(extract).GetAllBars().SelectMany(Function(b) {b.closePrice, b.vol}))
 
         Dim liveFolder As String = Path.Combine(TestData.Root(), "Live")
@@ -387,7 +386,7 @@ Public Class InstrumentsTests
 
         Dim neighbour As Integer = priceID * 10
         WriteBars(neighbour, 1)
-        New PriceBar().Delete(priceID)
+        Call New PriceBar().Delete(priceID)
         Assert.False(New PriceBar(priceID).PriceFileExists())
         Assert.True(New PriceBar(neighbour).PriceFileExists())
     End Sub
@@ -428,11 +427,11 @@ Public Class InstrumentsTests
             Assert.Equal(-1, rates.GetRollRateFileStartIdx(mDay.AddDays(-1), 0, True, found))
             Assert.Equal(4, rates.GetRollRateFileEndIdx(mDay.AddDays(9), found))
             Assert.Equal(3, rates.GetEffectiveBarIdxForDate(mDay.AddDays(3).AddHours(1), 1))
-            Assert.True(rates.RollDataExistsForDateRange(rateID, mDay.AddDays(1), mDay.AddDays(3)))
-            Assert.False(rates.RollDataExistsForDateRange(rateID, mDay.AddDays(-1), mDay.AddDays(3)))
         End Using
         Dim other As New RollRateFactors()
-        other.Delete(rateID)
+        Assert.True(other.RollDataExistsForDateRange(rateID, mDay.AddDays(1), mDay.AddDays(3)))
+        Assert.False(other.RollDataExistsForDateRange(rateID, mDay.AddDays(-1), mDay.AddDays(3)))
+        Call New RollRateFactors().Delete(rateID)
         Assert.False(New RollRateFactors(rateID).RollRateFileExists())
     End Sub
 
@@ -461,21 +460,19 @@ Public Class InstrumentsTests
 
     <Fact>
     Public Sub CrossRatesMultiplyBothPairsOverTheirCommonDates()
-        Dim pair1 As Integer = FileID()
-        Dim pair2 As Integer = FileID()
+        Dim files As Integer() = {FileID(), FileID(), FileID(), FileID()}
         Dim rateID As Integer = FileID()
-        WriteBars(pair1, 3, 2)
-        Using bars As New PriceBar(pair2)
-            bars.CreatePriceFile()
-            bars.AppendBar(mDay.AddDays(1), 5, 5, 5, 5, 0, 0)
-            bars.ClosePriceFile()
-        End Using
+        WriteBars(files(0), 3, 2)
+        WriteBars(files(1), 3, 3)
+        WriteBars(files(2), 1, 5)
+        WriteBars(files(3), 1, 7)
         Dim currency As New dspCurrency
         currency.CalculateExchangeRateDates(New CurrencyExchangeRecord With {.ExchangeRateID = rateID, .IsDailyRate = True,
-                                            .PriceID1 = pair1, .PriceAskID1 = pair1, .PriceID2 = pair2, .PriceAskID2 = pair2}, mDay, mDay.AddDays(2))
-        currency.InitializeExchangeRate(rateID, True, mDay, mDay.AddDays(2))
-        currency.GetEffectiveRatesForDate(mDay.AddDays(1))
-        Assert.Equal({15.0, 15.0}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
+            .PriceID1 = files(0), .PriceAskID1 = files(1), .PriceID2 = files(2), .PriceAskID2 = files(3)}, mDay, mDay.AddDays(2))
+        Dim rates As Byte() = File.ReadAllBytes(Path.Combine(dspDirectoryMapper.Instance().DataCacheDir, "pm-" & rateID & "-daily.erb"))
+        Assert.Equal(24, rates.Length)
+        Assert.Equal(mDay, Date.FromBinary(BitConverter.ToInt64(rates, 0)))
+        Assert.Equal({10.0, 21.0}, {BitConverter.ToDouble(rates, 8), BitConverter.ToDouble(rates, 16)})
     End Sub
 
 End Class

@@ -57,7 +57,8 @@ Public Class SettingsTests
         Dim anotherKey As String = NewKey("h11Key")
 
         Assert.Equal("", aConfig.GetInfoValue(aKey))
-        Assert.Equal("errorreport@vendor.example", aConfig.GetInfoValue("ErrorReportEmail"))
+        Assert.Equal("Monthly", aConfig.GetInfoValue("SharpeRatioPeriod"))
+        Assert.Equal("60", aConfig.GetInfoValue("AutoPurgePeriod"))
         Assert.True(aConfig.SetInfoValue(aKey, 5))
         Assert.True(aConfig.SetInfoValue(aKey, "7"))
         Assert.Equal("7", aConfig.GetInfoValue(aKey))
@@ -207,8 +208,16 @@ Public Class SettingsTests
         Dim aRecord As MarginRecord = dspConfig.ReadMarginInfo(aRoot)
         Assert.Equal(2500, aRecord.Margin)
         Assert.False(aRecord.IsUserOverride)
-        ' Never refreshed: older than 23 hours, and the market-data service grants no entitlement.
+        Assert.True(Math.Abs((Date.Now - aRecord.Modified).TotalHours) < 1)
+        ' Older than 23 hours: the refresh finds no entitlement, so the stored margin stays as it is.
+        Dim anOld As Date = Date.Now.AddDays(-2)
+        Using anAging As New SqlCeCommand("UPDATE SymbolRootMargin SET DateModified=@Modified WHERE SymbolRoot=@Root")
+            anAging.Parameters.Add("@Modified", SqlDbType.DateTime).Value = anOld
+            anAging.Parameters.Add("@Root", SqlDbType.NVarChar, 50).Value = aRoot
+            Data.DatabasePool.Instance("pmDB.sdf").ExecuteNonQueryCmd(anAging)
+        End Using
         Assert.Equal(2500, dspConfig.GetSymbolRootMargin(aRoot))
+        Assert.Equal(anOld.ToString("s"), dspConfig.ReadMarginInfo(aRoot).Modified.ToString("s"))
 
         Assert.True(dspConfig.SaveSymbolRootMargin(aRoot, 3000, True))
         Assert.True(dspConfig.IsSymbolRootMarginUserOverride(aRoot))
