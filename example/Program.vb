@@ -33,6 +33,10 @@ Module Program
                 Console.WriteLine("Database version:  {0}.{1}.{2} {3}", row("MajorVersionNumber"), row("MinorVersionNumber"), row("ReleaseNumber"), row("Descr"))
                 Return True
             End Function)
+
+        Dim config As New dspConfig()
+        config.SetInfoValue("PeriodsToPrint", "60")
+        Console.WriteLine("PeriodsToPrint:    " & CStr(config.GetInfoValue("PeriodsToPrint")))
     End Sub
 
     ''' <summary>

@@ -248,7 +248,7 @@ Public Class PortfolioStop
                 cmd2.CommandType = CommandType.Text
 
                 ' One command is reused for every parameter; only its values change per row.
-                Using parmEnumerator As List(Of pmStruct.pmData.ParameterRecord).Enumerator = Parms.GetEnumerator()
+                Dim parmEnumerator As List(Of pmStruct.pmData.ParameterRecord).Enumerator = Parms.GetEnumerator()
                     While parmEnumerator.MoveNext()
                         With parmEnumerator.Current
                             cmd2.Parameters("@PortfolioId").Value = portfolioid
@@ -260,7 +260,6 @@ Public Class PortfolioStop
                             Data.DatabasePool.Instance("pmDB.sdf").ExecuteNonQueryCmd(cmd2)
                         End With
                     End While
-                End Using
             End Using
         End If
     End Sub

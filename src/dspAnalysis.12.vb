@@ -262,8 +262,10 @@ Partial Public Class dspAnalysis
     End Function
 
     Private Function existResTable(ByVal conn As SqlCeConnection) As Boolean
-        ' True when a table named ResultData exists in the pmDB.sdf database.
-        Return CInt(DatabasePool.Instance("pmDB.sdf").ExecuteScalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'ResultData'")) > 0
+        ' True when a table named ResultData exists in the database of conn.
+        Using cmd As New SqlCeCommand("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'ResultData'", conn)
+            Return CInt(cmd.ExecuteScalar()) > 0
+        End Using
 
     End Function
     ''' <summary>

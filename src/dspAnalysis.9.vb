@@ -111,7 +111,7 @@ Partial Public Class dspAnalysis
             MyPortfolioCommand.Dispose()
 
             'the second table in the hierarchy is the Execution result set
-            MySelectQuery = "Select Execution.PortfolioID, Execution.ID, Execution.Name as ExecutionName,"
+            MySelectQuery = "Select Distinct Execution.PortfolioID, Execution.ID, Execution.Name as ExecutionName,"
             MySelectQuery &= "Execution.Type as ExecutionType, Execution.InitialCapital, Execution.RiskFreeRate, "
             MySelectQuery &= "Execution.StartDate,Execution.EndDate, Execution.IntradayTrading "
             MySelectQuery &= "From Analysis inner Join Execution on Analysis.ExecutionID = Execution.ID "

@@ -325,9 +325,9 @@ Partial Public Class dspAnalysis
                 ' deleted even if the folder cannot be listed.
                 Try
                     ' Files are matched in the execution's external files folder by
-                    ' "<execution>_*_<DetailId>*.*". For example, execution 12 with DetailId 5
+                    ' "<execution>_*_<analysis>*.*". For example, execution 12 with analysis 5
                     ' gives the pattern "12_*_5*.*".
-                    Dim files As String() = Directory.GetFiles(dspBase.ResultsExternalFilesPath(iExecutionCount), iExecutionCount.ToString() + "_*_" + DetailId.ToString() + "*.*")
+                    Dim files As String() = Directory.GetFiles(dspBase.ResultsExternalFilesPath(iExecutionCount), iExecutionCount.ToString() + "_*_" + iAnalysis.ToString() + "*.*")
                     For Each fileName As String In files
                         ' Each file is deleted in its own Try, so one file that cannot be deleted
                         ' does not stop the rest.
@@ -344,7 +344,7 @@ Partial Public Class dspAnalysis
 
                 Try
                     ' Chart file failures are also logged only, for the same reason.
-                    DeleteExternalChartFiles(iExecutionCount, DetailId)
+                    DeleteExternalChartFiles(iExecutionCount, iAnalysis)
                 Catch ex As Exception
                     PexErrorLog.WriteArgs("Purge: Failed purge external chart files; ", ex.Message)
                 End Try
@@ -399,7 +399,7 @@ Partial Public Class dspAnalysis
     End Function
 
     ''' <summary>
-    ''' DetailId is the current record's ID. DeleteDetailItem builds its file patterns from it.
+    ''' DetailId is the current record's ID.
     ''' </summary>
     Public Overrides Property DetailId() As Integer
         Get

@@ -439,7 +439,7 @@ Partial Public Class dspExecution
 
         Try
             cSQL = "SELECT pg.SystemGroupID,pga.AllocationType FROM SystemGroups pg LEFT OUTER JOIN Portfolio_SystemGroup_AllocationType pga ON pga.SystemGroupId=pg.SystemGroupId WHERE PortfolioID=" & portfolioID.ToString
-            cSQL = cSQL & " ORDER BY pg.TradeOrder "
+            cSQL = cSQL & " ORDER BY pg.TradingOrder "
             aCommand = New SqlCeCommand(cSQL, local_connection)
             aReader = aCommand.ExecuteReader()
             Dim recordCount As Integer = 0

@@ -1093,7 +1093,7 @@ Public Class dspSystemGroup
             cmd.Parameters.Add("@RankingCalcCompression", SqlDbType.Int).Value = sg.RankingCalcCompression
             cmd.Parameters.Add("@RankingCalcMinuteBars", SqlDbType.Int).Value = sg.RankingCalcMinuteBars
             cmd.Parameters.Add("@RankingFilterMethod", SqlDbType.Int).Value = sg.RankingFilterMethod
-            cmd.Parameters.Add("@RankingFilterLimit", SqlDbType.Int).Value = sg.RankingFilterLimit
+            cmd.Parameters.Add("@RankingFilterLimit", SqlDbType.Float).Value = sg.RankingFilterLimit
             cmd.Parameters.Add("@AssetClass", SqlDbType.Int).Value = sg.AssetClass
             cmd.Parameters.Add("@RankingBarsRequired", SqlDbType.Int).Value = sg.RankingBarsRequired
             cmd.Parameters.Add("@SessionStartTime", SqlDbType.Int).Value = sg.SessionStartTime

@@ -428,6 +428,8 @@ Partial Public Class dspVersion
                                             ' continues past rows that fail.
                                             Return True
                                         End Function)
+            ' The last group has no next group to flush it, so it is added here.
+            If currentSTGID > 0 Then dicSTGroups.Add(currentSTGID, New Tuple(Of enumCommissionMethod, Double)(If(currentCommissionType = pmStruct.pmConstants.ConfigCommission, enumCommissionMethod.cmPerContract, enumCommissionMethod.cmPerTrade), currentCommissionValue))
 
             PexErrorLog.Write("Update 211: onvert Strategy Groups to update commission for : " & Convert.ToString(dicSTGroups.Count))
 
@@ -449,8 +451,8 @@ Partial Public Class dspVersion
                 For Each kvp As KeyValuePair(Of Integer, Tuple(Of enumCommissionMethod, Double)) In dicSTGroups
                     fSqlCmd.Parameters("@StrategyGroupID").Value = kvp.Key
                     fSqlCmd.Parameters("@ConfKey").Value = "CommissionMethod"
-                    ' Convert.ToString on the enum stores the member name, for example cmPerTrade,
-                    ' not its integer value.
+                    ' Convert.ToString takes its Integer overload for the enum, so the number is
+                    ' stored (0 or 1), as pcStrategyGroupProperties reads it back.
                     fSqlCmd.Parameters("@ConfVal").Value = Convert.ToString(kvp.Value.Item1)
                     Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQueryCmd(fSqlCmd)
 

@@ -507,7 +507,9 @@ INSERT INTO config_Compression (Id, Name, DisplayOrder) VALUES (5, 'Monthly', 5)
 GO
 INSERT INTO config_Compression (Id, Name, DisplayOrder) VALUES (6, 'Seconds', 1)
 GO
--- config_ComponentType: steps 1.0.115, 1.6.126, 1.7.132, 2.0.162; type 11 (ranking components) has no step
+-- config_ComponentType: steps 1.0.115, 1.6.126, 1.7.132, 2.0.162; types 1 (trading strategies, read by GetTradingComponents) and 11 (ranking components) have no step
+INSERT INTO config_ComponentType (ComponentTypeID, ComponentTypeName, TradingStrategy) VALUES (1, 'Strategy', 1)
+GO
 INSERT INTO config_ComponentType (ComponentTypeID, ComponentTypeName, TradingStrategy) VALUES (11, 'Entry Ranking', 0)
 GO
 INSERT INTO config_ComponentType (ComponentTypeID, ComponentTypeName, TradingStrategy) VALUES (22, 'Portfolio Stop', 0)

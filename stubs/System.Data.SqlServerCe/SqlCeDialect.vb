@@ -68,6 +68,13 @@ Namespace System.Data.SqlServerCe
             s = Regex.Replace(s, "\bCONVERT\s*\(\s*DATETIME\s*,\s*('\d+')\s*(,\s*\d+\s*)?\)", "$1", IC)
             s = Regex.Replace(s, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name AS TABLE_NAME FROM sqlite_master WHERE type='table')", IC)
 
+            ' SQL CE takes a bare ORDER BY name for the one select-list column of that name, even when joined tables share it.
+            m = Regex.Match(s, "^\s*SELECT\s+(?<list>.*?)\s+FROM\s.*\bORDER\s+BY\s+(?<term>\[?(?<name>\w+)\]?)\s*$", IC Or RegexOptions.Singleline)
+            If m.Success Then
+                Dim aColumns As MatchCollection = Regex.Matches(m.Groups("list").Value, "(?<=^|,)\s*(\w+\.\[?" & m.Groups("name").Value & "\]?)\s*(?=,|$)", IC)
+                If aColumns.Count = 1 Then s = s.Substring(0, m.Groups("term").Index) & aColumns(0).Groups(1).Value & s.Substring(m.Groups("term").Index + m.Groups("term").Length)
+            End If
+
             m = Regex.Match(s, "\bSELECT\s+(DISTINCT\s+)?TOP\s*\(?\s*(\d+)\s*\)?", IC)
             If m.Success Then
                 s = s.Substring(0, m.Index) & "SELECT " & m.Groups(1).Value & s.Substring(m.Index + m.Length)

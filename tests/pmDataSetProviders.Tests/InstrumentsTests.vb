@@ -270,6 +270,7 @@ Public Class InstrumentsTests
         Assert.Equal(name, lists.DetailName)
         Assert.Equal(dspInstrumentList.enumInstrumentListStatus.Loaded, lists.Status)
         Assert.Equal({instrumentID}, lists.InstrumentIDs)
+        Assert.Contains(lists.DetailList().Tables(0).Rows.Cast(Of DataRow), Function(r) CInt(r("ID")) = listID)
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() lists.CheckNameForDupe(name))
 
         lists.RenameList(name, name & "X")

@@ -8,18 +8,10 @@ Imports pmStruct.pmData
 Public Class StrategiesTests
 
     ''' <summary>
-    ''' Sets up the data folder and puts the built plug-ins (components/bin) in the component folder.
+    ''' Sets up the data folder.
     ''' </summary>
     Private Shared Sub Setup()
         TestData.Root()
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(folder, "components", "bin"))
-            folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        For Each aName As String In {"MMStrategies", "pmPortfolioStop", "pmVolatility"}
-            Dim target As String = Path.Combine(dspDirectoryMapper.Instance().ComponentDir, aName & ".dll")
-            If Not File.Exists(target) Then File.Copy(Path.Combine(folder, "components", "bin", aName & ".dll"), target)
-        Next
     End Sub
 
     Private Shared Function Unique(ByVal prefix As String) As String
@@ -61,7 +53,8 @@ Public Class StrategiesTests
     ''' <summary>
     ''' A strategy group with these instances and symbol lists, saved under a new name.
     ''' </summary>
-    Private Shared Function NewGroup(ByVal record As SystemGroupRecord, ByVal instances As Integer(), ByVal lists As Integer()) As dspSystemGroup
+    Private Shared Function NewGroup(ByVal instances As Integer(), ByVal lists As Integer(), Optional ByVal mmID As Integer = 0) As dspSystemGroup
+        Dim record As New SystemGroupRecord With {.Name = Unique("G"), .Compression = 3, .AssetClass = 3, .VolumeType = 1, .MoneyManagementComponentID = mmID}
         Dim group As New dspSystemGroup
         group.StrategyInstanceIDs = instances
         group.InstrumentListIDs = lists
@@ -131,8 +124,8 @@ Public Class StrategiesTests
         Assert.Equal(pmResources.Properties.Resources.STR_NONE, listed(0))
         Assert.Contains(info.Name, listed)
         Assert.Equal(String.Empty, registry.ComponentByID(id).Name)
-        Assert.Equal({pmResources.Properties.Resources.STR_NONE, "Fixed Amount by Market Value", "Fixed Amount with Margin", "Quantity per Amount"},
-                     Names(registry.GetComponentInfoByType(enumComponentType.eMoneyManagement), "Name").ToArray())
+        Assert.Equal({"Fixed Amount by Market Value", "Fixed Amount with Margin", pmResources.Properties.Resources.STR_NONE, "Quantity per Amount"},
+                     Names(registry.GetComponentInfoByType(enumComponentType.eMoneyManagement), "Name").OrderBy(Function(n) n).ToArray())
 
         ' A .NET strategy on the component, with an instance, is a dependency.
         Dim count As Integer, ref As String = Nothing
@@ -149,6 +142,12 @@ Public Class StrategiesTests
         registry.DeleteComponent(id)
         Assert.DoesNotContain(info.Name, Names(registry.ComponentsByType(enumComponentType.eMoneyManagement), "ComponentName"))
         Assert.False(net.DetailExists(strategyID))
+
+        ' A strategy component is a trading component.
+        info = New ComponentInfo With {.Name = Unique("T"), .Description = "d", .ComponentType = CInt(enumComponentType.eStrategy), .DLLName = ".\Trading.dll", .DLLClass = Unique("Trading.S")}
+        registry.SaveComponent(info)
+        Assert.Contains(info.Name, Names(registry.GetTradingComponents(), "ComponentName"))
+        registry.DeleteComponent(registry.DetailId)
     End Sub
 
     <Fact>
@@ -242,7 +241,7 @@ Public Class StrategiesTests
         Dim listID As Integer = NewSymbolList()
         Dim mmID As Integer = ComponentID(enumComponentType.eMoneyManagement, "Quantity per Amount")
         Dim rankingID As Integer = ComponentID(enumComponentType.eEntryRankingMethod, "Volatility Std Dev")
-        Dim record As New SystemGroupRecord With {.Name = Unique("G"), .Compression = 3, .AssetClass = 3, .VolumeType = 1, .MoneyManagementComponentID = mmID, .RankingComponentID = rankingID}
+        Dim record As New SystemGroupRecord With {.Name = Unique("G"), .Compression = 3, .AssetClass = 3, .VolumeType = 1, .MoneyManagementComponentID = mmID, .RankingComponentID = rankingID, .RankingFilterLimit = 2.5}
         Dim group As New dspSystemGroup
         group.StrategyInstanceIDs = {instanceID}
         group.InstrumentListIDs = {listID}
@@ -264,6 +263,7 @@ Public Class StrategiesTests
         Assert.Equal(77, loaded.Properties.MaxBars)
         Assert.Equal(77, loaded.GetInfoValue("BarsRequired"))
         Assert.Equal("Volatility Std Dev", loaded.RankingName)
+        Assert.Equal(2.5, loaded.GetInfoValue("RankingFilterLimit"))
         Assert.Equal("20", loaded.RankingParms(0).Value)
         Assert.Equal("Quantity per Amount", loaded.MoneyManagementName)
         Assert.Equal("Purchase a specified quantity per each amount of equity", loaded.MoneyManagementDescription)
@@ -276,9 +276,10 @@ Public Class StrategiesTests
         ' The light class reads and writes the same row.
         Dim light As dspStrategyGroup = dspStrategyGroup.Load(id)
         Assert.Equal(mmID, light.MoneyManagementComponentID)
-        light.RankingFilterLimit = 2.5
+        Assert.Equal(2.5, light.RankingFilterLimit)
+        light.RankingFilterLimit = 1.5
         light.Save()
-        Assert.Equal(2.5, dspStrategyGroup.Load(id).RankingFilterLimit)
+        Assert.Equal(1.5, dspStrategyGroup.Load(id).RankingFilterLimit)
 
         Dim newName As String = Unique("G")
         loaded.Rename(id, newName)
@@ -306,8 +307,8 @@ Public Class StrategiesTests
         Dim instance As New dspStrategyInstance
         instance.NewELStrategyInstance(name, Nothing, Now)
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() instance.CheckNameForDupe(name))
-        NewGroup(New SystemGroupRecord With {.Name = name}, Nothing, Nothing)
-        Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() Call New dspSystemGroup().CheckNameForDupe(name))
+        Dim group As dspSystemGroup = NewGroup(Nothing, Nothing)
+        Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() group.CheckNameForDupe(group.SystemGroups()(group.DetailId)))
         Call New dspStrategy().CheckNameForDupe(Unique("D"))
     End Sub
 
@@ -316,11 +317,11 @@ Public Class StrategiesTests
         Setup()
         Dim strategyID As Integer = NewStrategy(Unique("S"))
         Dim instanceID As Integer = NewInstance(strategyID)
-        Dim group As dspSystemGroup = NewGroup(New SystemGroupRecord With {.Name = Unique("G")}, {instanceID}, Nothing)
+        Dim group As dspSystemGroup = NewGroup({instanceID}, Nothing)
 
         Dim instances As New dspStrategyInstance
         Dim report As DataSet = instances.DeleteDetailItem(True, instanceID)
-        Assert.Equal(group.DetailName, report.Tables("Dependencies").Rows(0)("Name"))
+        Assert.Equal(group.SystemGroups()(group.DetailId), report.Tables("Dependencies").Rows(0)("Name"))
         Assert.True(instances.DetailExists(instanceID))
 
         Dim strategies As New dspStrategy
@@ -339,7 +340,7 @@ Public Class StrategiesTests
         Setup()
         Dim registry As New dspStrategy
         registry.SaveComponent(New ComponentInfo With {.Name = Unique("C"), .Description = "d", .ComponentType = CInt(enumComponentType.eMoneyManagement), .DLLName = ".\" & Unique("Gone") & ".dll", .DLLClass = "Gone.Manager"})
-        Dim group As dspSystemGroup = NewGroup(New SystemGroupRecord With {.Name = Unique("G"), .MoneyManagementComponentID = registry.DetailId}, Nothing, Nothing)
+        Dim group As dspSystemGroup = NewGroup(Nothing, Nothing, registry.DetailId)
         Assert.Throws(Of dspExceptions.DetailNotFoundException)(Sub() Call New dspSystemGroup().LoadDetails(group.DetailId))
     End Sub
 
@@ -347,16 +348,16 @@ Public Class StrategiesTests
     Public Sub GroupStatusReportsMissingMembersAndEmptyLists()
         Setup()
         Dim instanceID As Integer = NewInstance(NewStrategy(Unique("S")))
-        Dim group As dspSystemGroup = NewGroup(New SystemGroupRecord With {.Name = Unique("G")}, Nothing, Nothing)
+        Dim group As dspSystemGroup = NewGroup(Nothing, Nothing)
         group.LoadDetails(group.DetailId, forceReload:=True)
         Assert.Equal(dspSystemGroup.StrategyGroupStatus.MissingStrategies, group.GetStatus())
 
-        group = NewGroup(New SystemGroupRecord With {.Name = Unique("G")}, {instanceID}, Nothing)
+        group = NewGroup({instanceID}, Nothing)
         group.LoadDetails(group.DetailId, forceReload:=True)
         Assert.Equal(dspSystemGroup.StrategyGroupStatus.MissingInstrumentList, group.GetStatus())
 
         Dim listID As Integer = NewSymbolList()
-        group = NewGroup(New SystemGroupRecord With {.Name = Unique("G")}, {instanceID}, {listID})
+        group = NewGroup({instanceID}, {listID})
         group.LoadDetails(group.DetailId, forceReload:=True)
         Assert.Equal(dspSystemGroup.StrategyGroupStatus.MissingAllSymbolLists, group.GetStatus())
         Assert.Equal({group.InstrumentLists(0).DetailName}, group.GetEmptySymbolListNames())

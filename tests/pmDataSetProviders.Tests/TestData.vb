@@ -6,7 +6,8 @@ Imports pmDataSetProviders
 
 ''' <summary>
 ''' The host program's part for the tests: one platform folder for the whole run, with pmDB.sdf and
-''' pmResultDBTemplate.sdf installed from the library's scripts, as the installer put them on Windows.
+''' pmResultDBTemplate.sdf installed from the library's scripts and the built-in plug-ins in the component
+''' folder, as the installer put them on Windows.
 ''' </summary>
 Public Module TestData
 
@@ -23,6 +24,9 @@ Public Module TestData
             folders.CreateDataDirectories()
             InstallDatabase(folders.DatabaseFileDir, "pmDB")
             InstallDatabase(folders.DatabaseFileDir, "pmResultDBTemplate")
+            For Each aComponent As String In {"MMStrategies", "pmPortfolioStop", "pmVolatility"}
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, aComponent & ".dll"), Path.Combine(folders.ComponentDir, aComponent & ".dll"))
+            Next
             mRoot = aRoot
         End If
         Return mRoot
