@@ -37,6 +37,33 @@ Module Program
         Dim config As New dspConfig()
         config.SetInfoValue("PeriodsToPrint", "60")
         Console.WriteLine("PeriodsToPrint:    " & CStr(config.GetInfoValue("PeriodsToPrint")))
+
+        Dim instruments As New dspInstrument
+        Dim instrumentID As Integer = instruments.Add(New pmStruct.pmData.InstrumentRecord With {.Symbol = "IBM", .Description = "IBM", .InstrumentCategory = 2,
+            .BaseCurrency = "USD", .PointValue = 1, .MinMove = 0.01, .PriceSourceID = 1, .RegularSession = "10930011600"})
+        Dim prices As New dspPrice
+        Dim priceID As Integer = prices.AddPrice(instrumentID, New Date(2024, 1, 2), New Date(2024, 1, 4), 3, 0, 1, False)
+        Using bars As New PriceBar(priceID)
+            bars.CreatePriceFile()
+            For day As Integer = 0 To 2
+                bars.AppendBar(New Date(2024, 1, 2).AddDays(day), 100, 101, 99, 100.5 + day, 1000, 0)
+            Next
+            bars.ClosePriceFile()
+        End Using
+        Dim firstBar, lastBar As Date
+        prices.GetAvailablePrices(priceID, firstBar, lastBar)
+        Console.WriteLine("Bars of {0}:       {1:yyyy-MM-dd} - {2:yyyy-MM-dd}", instruments.InstrumentByID(instrumentID).Symbol, firstBar, lastBar)
+
+        Dim strategy As New dspStrategy
+        strategy.SetStrategy(New pmStruct.pmData.StrategyRecord With {.Name = "Demo strategy", .Type = "EasyLanguage", .Version = "TS 8 or above", .EasyLanguage = ""}, Nothing)
+        strategy.SaveDetails(prompt:=False)
+        Dim instance As New dspStrategyInstance
+        instance.NewStrategyInstance("Demo instance", strategy.DetailId)
+        Dim group As New dspSystemGroup
+        group.StrategyInstanceIDs = {instance.DetailId}
+        group.Save(New pmStruct.pmData.SystemGroupRecord With {.Name = "Demo group", .Compression = 3, .AssetClass = 3, .VolumeType = 1})
+        group.LoadDetails(group.DetailId, forceReload:=True)
+        Console.WriteLine("Strategy group:    " & group.DetailName & ", status " & group.GetStatus().ToString())
     End Sub
 
     ''' <summary>
