@@ -1,6 +1,8 @@
 Imports pmDataSetProviders
 Imports pmDataSetProviders.Data
 Imports pmStruct.pmData
+Imports TradeStation.MarketData.Common
+Imports TradeStation.MarketData.Interop.CAL
 
 ''' <summary>
 ''' Executions: their records in pmDB.sdf, a run's results database, the engine's readers and the
@@ -119,6 +121,188 @@ Public Class ExecutionsTests
         Dim aNames As String() = aChecker.existingExecutionNames(aPortfolio.DetailId, AnalysisType.Price)
         Assert.Equal({aFirst.DetailName, aSecond.DetailName}.OrderBy(Function(n) n), aNames)
         Assert.Null(aChecker.existingExecutionNames(aPortfolio.DetailId, AnalysisType.WalkForward))
+    End Sub
+
+    Private Shared Function Parm(ByVal theName As String, ByVal theValue As String, Optional ByVal theMin As Double = 0,
+                                 Optional ByVal theMax As Double = 0, Optional ByVal theStep As Double = 0) As ParameterRecord
+        Return New ParameterRecord With {.Name = theName, .Description = theName, .Type = enumParamType.IntValue, .Value = theValue,
+            .DefaultValue = theValue, .Ranged = theStep <> 0, .Min = theMin, .Max = theMax, .ParmStep = theStep}
+    End Function
+
+    ''' <summary>
+    ''' A portfolio as the host program builds one: a EUR stock with a daily price row, in a symbol list,
+    ''' traded by one strategy group with one strategy of two inputs.
+    ''' </summary>
+    Private Shared Function NewRunPortfolio(ByRef thePriceID As Integer) As dspPortfolio
+        TestData.Root()
+        Dim aSymbol As String = Unique("S").Replace(" ", "")
+        Dim anInstrumentID As Integer = New dspInstrument().Add(New InstrumentRecord With {.Symbol = aSymbol, .SymbolRoot = aSymbol,
+            .Description = "Stock", .Exchange = "XETR", .InstrumentCategory = 2, .BaseCurrency = "EUR", .PointValue = 1, .MinMove = 0.01,
+            .AssetClass = dspSystemGroup.DEFAULT_ASSETCLASS, .PriceSourceID = 1, .RegularSession = "10930011600", .CommissionMethod = 2, .CommissionAmount = 1.5})
+        thePriceID = New dspPrice(True, 400, 250).AddPrice(anInstrumentID, New Date(2024, 1, 2), New Date(2024, 1, 31), 3, 0, 1, False)
+        Dim aListName As String = Unique("List")
+        Dim aLists As New dspInstrumentList
+        Dim aListID As Integer = aLists.Add(New InstrumentListRecord With {.ID = -1, .Name = aListName, .Type = dspBase.enumSymbolListTypes.QuadaRoCustom})
+        Dim aMembers As New DataTable
+        aMembers.Columns.Add("Symbol")
+        aMembers.Columns.Add("Exchange")
+        aMembers.Rows.Add(aSymbol, "XETR")
+        aLists.SaveCustomList(aListName, aMembers)
+
+        Dim aStrategy As New dspStrategy
+        aStrategy.InitializeCurrentRecord()
+        aStrategy.SetStrategy(New StrategyRecord With {.Name = Unique("Cross"), .Type = "EasyLanguage", .Version = "TS 8 or above",
+            .EasyLanguage = "Buy next bar at market;"}, {Parm("Len", "10"), Parm("Mode", "1")})
+        aStrategy.SaveDetails(prompt:=False)
+        Dim anInstance As New dspStrategyInstance
+        anInstance.NewStrategyInstance(Unique("Fast"), aStrategy.DetailId)
+
+        Dim aGroup As New dspSystemGroup
+        aGroup.InitializeCurrentRecord()
+        aGroup.DetailName = Unique("Group")
+        aGroup.InstrumentListIDs = {aListID}
+        aGroup.StrategyInstanceIDs = {anInstance.DetailId}
+        aGroup.DetailId = 0
+        aGroup.SaveDetails(prompt:=False)
+
+        Dim aPortfolio As dspPortfolio = NewPortfolio()
+        aPortfolio.SystemGroupIDs = {aGroup.DetailId}
+        aPortfolio.SaveDetails(prompt:=False)
+        Dim aLoaded As New dspPortfolio
+        aLoaded.LoadDetails(aPortfolio.DetailId)
+        Return aLoaded
+    End Function
+
+    <Fact>
+    Public Sub PrepareExecutionCopiesThePortfolioSetupThatTheReadersReadBack()
+        Dim aPriceID As Integer
+        Dim aPortfolio As dspPortfolio = NewRunPortfolio(aPriceID)
+        Dim aGroupID As Integer = aPortfolio.SystemGroupIDs.Single()
+        aPortfolio.Constraints = New List(Of PortfolioConstraint) From {New PortfolioConstraint(enumConstraintType.PositionLimit, 3)}
+        aPortfolio.PortfolioStops = New List(Of PortfolioStop) From {New PortfolioStop(New PortfolioStopStrategy With {.ComponentID = 9,
+            .ComponentName = "Stop", .DLLName = "stop.dll", .DLLClass = "Stops.Loss", .ComponentDescr = "Loss", .Parms = {Parm("Loss", "1")}})}
+
+        ' Overrides: Len ranged over 1, 3, 5; Mode set to 7; a parameter of another group is left out.
+        Dim aParameters As New List(Of PortfolioParameterRecord)(aPortfolio.GetAllStrategyParameters())
+        Dim anInstanceID As Integer = aParameters(0).StrategyInstanceId
+        aParameters(0) = New PortfolioParameterRecord With {.SystemGroupId = aGroupID, .StrategyInstanceId = anInstanceID, .Parm = Parm("Len", "1", 1, 5, 2)}
+        aParameters(1) = New PortfolioParameterRecord With {.SystemGroupId = aGroupID, .StrategyInstanceId = anInstanceID, .Parm = Parm("Mode", "7")}
+        aParameters.Add(New PortfolioParameterRecord With {.SystemGroupId = aGroupID + 1, .StrategyInstanceId = anInstanceID, .Parm = Parm("Other", "1", 1, 9, 1)})
+        Dim aMM As PortfolioParameterRecord() = {New PortfolioParameterRecord With {.SystemGroupId = aGroupID, .Parm = Parm("Risk", "0.1", 0.1, 0.3, 0.1)}}
+        Dim aRanking As PortfolioParameterRecord() = {New PortfolioParameterRecord With {.SystemGroupId = aGroupID, .Parm = Parm("Top", "4", 1, 4, 0)}}
+        Dim aPortParams As PortfolioParameterRecord() = {
+            New PortfolioParameterRecord With {.SystemGroupId = 0, .StrategyInstanceId = enumConstraintType.PositionLimit, .StrategyName = "Limit", .Parm = Parm("Limit", "3", 2, 4, 1)},
+            New PortfolioParameterRecord With {.SystemGroupId = 1, .StrategyInstanceId = 9, .Parm = Parm("Loss", "1", 1, 2, 1)}}
+        Dim aRates As CurrencyExchangeRecord() = {New CurrencyExchangeRecord With {.ExchangeRateID = 4, .ExchangeSymbol = "USD", .BaseSymbol = "EUR",
+            .IsDailyRate = True, .Symbol1 = "EURUSD", .PriceID1 = 51}}
+        Dim aRolls As RollRateRequest() = {New RollRateRequest With {.rrID = 11, .Symbol = "ESH24"}}
+
+        Dim anExecution As dspExecution = NewExecution(aPortfolio, Unique("Optimize"))
+        Assert.Equal(anExecution.DetailId, anExecution.PrepareExecution(aParameters.ToArray(), aMM, aRanking, aPortParams,
+                                                                         aPortfolio.Instruments, aRates, aRolls))
+
+        ' 3 (Len) x 3 (Risk) x 1 (Top, step 0) x 3 (Limit) x 2 (Loss)
+        Dim aRecord As PortfolioExecutionRecord = anExecution.GetPortfolioExecutionRecord()
+        Assert.Equal({aPortfolio.DetailId, 54}, {aRecord.PortfolioID, aRecord.ParameterIterations})
+        Assert.Equal(aPortfolio.DetailName, aRecord.Name)
+        Assert.Equal(25000.0, aRecord.InitCapital)
+        Assert.Equal({aGroupID}, anExecution.GetExecSystemGroupIDS())
+        Dim aGroup As ExecSystemGroup = anExecution.GetExecSysGrp(aGroupID)
+        Assert.Equal(aPortfolio.SystemGroups(0).DetailName, aGroup.SGName)
+        Assert.Equal(3, aGroup.DataCompression)
+
+        Dim aStrategy As SystemGroupStrategy = anExecution.GetSysGrpStrategies(aGroupID).Single()
+        Assert.Equal(anInstanceID, aStrategy.StrategyInstId)
+        Assert.Equal({"Len:1:3", "Mode:7:1"}, aStrategy.Parameters.Select(Function(p) p.Name & ":" & p.InstanceValue & ":" & p.Iterations))
+        anExecution.ResultsConnection.Open()
+        Assert.Empty(anExecution.GetSysGrpStrategyParameters(anExecution.ResultsConnection, aGroupID + 1, anInstanceID))
+        Assert.Equal(3, anExecution.GetSysGrpMMParameters(anExecution.ResultsConnection, aGroupID).Single().Max * 10, 6)
+        Assert.Equal("4", anExecution.GetSysGrpRankingParameters(anExecution.ResultsConnection, aGroupID).Single().Value)
+        Assert.Single(anExecution.GetExecPortfolioGroupAllocation())
+        anExecution.CloseResultsConnection()
+        Assert.True(anExecution.GetStrategyGroupConfig(aGroupID).ContainsKey("PosLimMax"))
+
+        Dim aStop As PortfolioStopStrategy = anExecution.GetPortfolioStops().Single()
+        Assert.Equal({"9", "Stops.Loss", "Loss"}, {aStop.ComponentID.ToString(), aStop.DLLClass, aStop.Parms.Single().Name})
+        Assert.Equal(enumConstraintType.PositionLimit, anExecution.GetExecPortfolioConstraints().Single().ConstraintType)
+
+        Assert.Equal({aPriceID}, anExecution.GetSysGrpTradingInsts(aGroupID))
+        Dim anInstrument As InstrumentRecord = anExecution.GetPortfolioInstruments().Single()
+        Assert.Equal(anExecution.GetSysGrpPrices(aGroupID).Single().InstrumentID, anInstrument.ID)
+        Assert.Equal({"EUR", "4", "2", "1.5"}, {anInstrument.BaseCurrency, anInstrument.ConversionRateID.ToString(),
+                                                anInstrument.CommissionMethod.ToString(), anInstrument.CommissionAmount.ToString(Globalization.CultureInfo.InvariantCulture)})
+        Assert.Equal("EURUSD", anExecution.GetPortfolioConversionRates().Single().Symbol1)
+        Assert.Equal("ESH24", anExecution.GetPortfolioRollRates().Single().Symbol)
+        Assert.Equal({"Len:3", "Risk:3", "Loss:2", "Limit:3"},
+                     anExecution.GetPortfolioOptimizationParameters().Select(Function(p) p.PName & ":" & p.Iterations))
+    End Sub
+
+    <Fact>
+    Public Sub ReadersReturnWhatTheEngineStoredInTheResultsDatabase()
+        Dim anExecution As dspExecution = NewExecution(NewPortfolio(), Unique("Engine"))
+        Dim anID As Integer = anExecution.DetailId
+        anExecution.ResultsID = anID
+        Dim aResults As IPmDatabase = DatabasePool.Instance().ResultDatabase(anID)
+        For Each aSql As String In {"INSERT INTO Bars (BarID, BarDate) VALUES (1, '2024-01-02')", "INSERT INTO Bars (BarID, BarDate) VALUES (2, '2024-01-03')",
+                                    "INSERT INTO SystemGroupBars (SystemGroupID, SystemGroupBarID, BarID) VALUES (5, 1, 1)",
+                                    "INSERT INTO SystemGroupBars (SystemGroupID, SystemGroupBarID, BarID) VALUES (5, 2, 2)",
+                                    "INSERT INTO SystemGroupPriceBars (SystemGroupID, SystemGroupBarID, PriceID, OpenPrice, HighPrice, LowPrice, ClosePrice, Volume, OpenInterest) VALUES (5, 2, 8, 1, 3, 0.5, 2, 100, 7)",
+                                    "ALTER TABLE WalkForwardBacktestResults ADD [Net Profit] float",
+                                    "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (1, 2, 50)",
+                                    "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (1, 3, 75.5)",
+                                    "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (2, 4, 99)"}
+            aResults.ExecuteNonQuerySql(aSql)
+        Next
+        aResults.Disconnect()
+
+        Assert.Equal({Date.MinValue, New Date(2024, 1, 2), New Date(2024, 1, 3)}, anExecution.GetExecPortfolioBarDates())
+        Dim aDates As Date() = Nothing
+        Assert.Equal({0, 1, 2}, anExecution.GetSysGrpBars(5, aDates))
+        Assert.Equal(New Date(2024, 1, 3), aDates(2))
+        Dim aBars As SystemGroupPBar() = anExecution.GetSysGrpPriceBars(5, 8)
+        Assert.True(aBars(1).IsMissing)
+        Assert.Equal({False, True}, {aBars(2).IsMissing, aBars(2).Close = 2 AndAlso aBars(2).OpenInterest = 7})
+        Assert.Null(anExecution.GetSysGrpBars(6, aDates))
+
+        Dim anObjective As String = "Best "
+        Assert.Equal(3, anExecution.GetWFBacktestOptimumParameters(1, "Net Profit", anObjective))
+        Assert.Equal("Best 75.5", anObjective)
+
+        anExecution.AddExecTraceLog(12, 1, 2, 3, "traced")
+        Assert.Equal("traced", CStr(DatabasePool.Instance().ResultDatabase(anID).ExecuteScalar("SELECT LogText FROM TraceLog WHERE AnalysisID=12")))
+    End Sub
+
+    <Fact>
+    Public Sub PrepareExchangeRatesFetchesTheRateBarsAndStopsAtAFailedFetch()
+        Dim aFolder As String = Path.Combine(TestData.Root(), "MarketData")
+        Directory.CreateDirectory(Path.Combine(aFolder, "Bars"))
+        File.AppendAllLines(Path.Combine(aFolder, "Symbols.csv"),
+            {"EURGBP,EURGBP,Euro / Pound,FX," & CInt(BBGLCategory.Currency) & ",EUR,0,0.0001,100000,,0/2200/7200"})
+        File.WriteAllLines(Path.Combine(aFolder, "Bars", "EURGBP.csv"),
+            Enumerable.Range(0, 30).Select(Function(d) New Date(2024, 1, 2).AddDays(d).ToString("yyyy-MM-dd") & " 10:00:00,0.85,0.86,0.84,0.855,5,7"))
+        Dim aRate As New CurrencyExchangeRecord With {.ExchangeRateID = New Random().Next(100000, 900000), .IsDailyRate = True,
+            .ExchangeSymbol = "GBP", .BaseSymbol = "EUR", .Symbol1 = "EURGBP", .SymbolAsk1 = "EURGBP", .PriceID1 = .ExchangeRateID, .PriceAskID1 = .ExchangeRateID + 1}
+        Dim aStart As New Date(2024, 1, 10)
+        Dim anEnd As New Date(2024, 1, 20)
+        Dim anExecution As New dspExecution(Nothing)
+
+        dspMarketDataProvider.DisposeInstance()
+        CALUserEntitlements.Granted.Add(New Entitlements With {.AppId = 23, .Id = 200, .Value = 1})
+        Try
+            dspMarketDataProvider.Instance.Logon("tester")
+            Assert.False(New dspCurrency().ExchangeDataExistsForDateRange(aRate.ExchangeRateID, True, aStart, anEnd))
+            anExecution.PrepareExchangeRates({aRate}, aStart, anEnd)
+            Assert.True(New dspCurrency().ExchangeDataExistsForDateRange(aRate.ExchangeRateID, True, aStart, anEnd))
+
+            Dim aMissing As CurrencyExchangeRecord = aRate
+            aMissing.ExchangeRateID += 2
+            aMissing.Symbol1 = "NOSUCH"
+            Assert.ThrowsAny(Of Exception)(Sub() anExecution.PrepareExchangeRates({aMissing}, aStart, anEnd))
+            Assert.False(New dspCurrency().ExchangeDataExistsForDateRange(aMissing.ExchangeRateID, True, aStart, anEnd))
+        Finally
+            CALUserEntitlements.Granted.Clear()
+            dspMarketDataProvider.DisposeInstance()
+        End Try
     End Sub
 
     Private Shared Function NewTrade(ByVal theNumber As Integer, ByVal theType As String) As TradeRecord

@@ -310,11 +310,12 @@ Public Class MarketDataTests
 
         Dim loaded As StrategyRecord = dspTradeStation.LoadElStrategies({"Gap Open"})(0)
         Assert.Equal({"Gap Open", "EasyLanguage", "gap"}, {loaded.Name, loaded.Type, CStr(loaded.InputParameters(0).Value)})
-        Dim all As StrategyRecord() = dspTradeStation.LoadAllELStrategies(dspTradeStation.StrategyFilterUsesOpenNextBar)
+        Dim mine As String() = {"Gap Open", "Locked", "MovAvg Cross"}
+        Dim all As StrategyRecord() = dspTradeStation.LoadAllELStrategies(dspTradeStation.StrategyFilterUsesOpenNextBar).Where(Function(s) mine.Contains(s.Name)).ToArray()
         Assert.Equal({"Locked", "MovAvg Cross"}, all.Select(Function(s) s.Name))
         Assert.Equal(pmResources.Properties.Resources.STR_STATUS_PROTECTED, all(0).Status)
         Assert.True(all(1).Buy AndAlso all(1).Sell AndAlso Not all(1).SellShort)
-        Assert.Equal(3, dspTradeStation.LoadAllELStrategies(dspTradeStation.StrategyFilterNone).Length)
+        Assert.Equal(3, dspTradeStation.LoadAllELStrategies(dspTradeStation.StrategyFilterNone).Count(Function(s) mine.Contains(s.Name)))
         dspTradeStation.CloseMD()
 
         Assert.Equal({"US Equities", "CME Globex"}, dspTradeStation.GetCustomSessionList())

@@ -27,6 +27,7 @@ Public Class SettingsTests
         File.Copy(Path.Combine(dspDirectoryMapper.Instance().DatabaseFileDir, "pmDB.sdf"), aSource)
         Using aConnection As New SqlCeConnection("Data Source='" & aSource & "'")
             aConnection.Open()
+            Call New SqlCeCommand("DELETE FROM Price", aConnection).ExecuteNonQuery()
             Using aCommand As New SqlCeCommand("INSERT INTO Price (Modified, InstrumentID, StartDate, EndDate, Compression, Minutes, VolumeType) VALUES (GETDATE(), 1, @Start, @End, 3, 0, 1)", aConnection)
                 aCommand.Parameters.Add("@Start", SqlDbType.DateTime).Value = New DateTime(2010, 1, 4)
                 aCommand.Parameters.Add("@End", SqlDbType.DateTime).Value = New DateTime(2020, 6, 30)

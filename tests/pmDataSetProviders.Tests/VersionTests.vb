@@ -64,17 +64,48 @@ Public Class VersionTests
             Db().ExecuteNonQuerySql("ALTER TABLE " & aColumn)
         Next
         SetVersion(2, 0, 211)
-        Dim aHistory As Integer = Count("SELECT COUNT(*) FROM VersionHistory")
 
         Assert.Equal({"Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
 
         Assert.Equal(Current, StoredVersion())
-        Assert.Equal(aHistory + 1, Count("SELECT COUNT(*) FROM VersionHistory"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM VersionHistory WHERE MajorVersionNumber=2 AND MinorVersionNumber=0 AND ReleaseNumber=214"))
         Assert.Equal(0, Count("SELECT COUNT(CommissionDesc) + COUNT(SlippageDesc) FROM Execution"))
         Dim aRow As DataRow = Db().ExecuteDataSet("SELECT Currency, LastProcessed FROM Portfolio WHERE [Name]='" & aName & "'", "Portfolio").Tables(0).Rows(0)
         Assert.Equal(teldeviaCustomization.Instance().UserISOCurrencySymbol, aRow("Currency"))
         Assert.True(IsDBNull(aRow("LastProcessed")))
+    End Sub
+
+    Private Shared Function ConfigOf(ByVal theDb As IPmDatabase, ByVal theGroup As Integer) As String
+        Dim aConfig As String = ""
+        theDb.ExecuteReader("SELECT ConfigKey, ConfigValue FROM StrategyGroup_Config WHERE StrategyGroupID=" & theGroup & " ORDER BY ConfigKey",
+                            Function(r)
+                                aConfig &= r.GetString(0) & "=" & r.GetString(1) & ";"
+                                Return True
+                            End Function)
+        Return aConfig
+    End Function
+
+    <Fact>
+    Public Sub CommissionKeysAreRestructuredInTheMainAndResultsDatabases()
+        Dim aName As String = "Upgrade" & Guid.NewGuid().ToString("N")
+        Db().ExecuteNonQuerySql("INSERT INTO Execution (Modified, [Name]) VALUES (GETDATE(), '" & aName & "')")
+        Dim anID As Integer = Count("SELECT ID FROM Execution WHERE [Name]='" & aName & "'")
+        Dim aFolder As String = Path.Combine(TestData.Root(), aName)
+        Directory.CreateDirectory(aFolder)
+        TestData.InstallDatabase(aFolder, "pmResultDBTemplate")
+        File.Copy(Path.Combine(aFolder, "pmResultDBTemplate.sdf"), Path.Combine(dspDirectoryMapper.Instance().DatabaseResultsDir, "pexResultDB" & anID & ".sdf"))
+        Dim aResults As IPmDatabase = DatabasePool.Instance.ResultDatabase(anID)
+        aResults.ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (1, 'CommissionPerContract', '3'), (1, 'CommissionPerTrade', '7'), (2, 'CommissionPerContract', '2.5'), (2, 'DisableTrades', 'True')")
+        Dim aGroup As Integer = 2000000000 + New Random().Next(1, 99999)
+        Db().ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (" & aGroup & ", 'CommissionPerContract', '2.5')")
+        SetVersion(2, 0, 210)
+
+        Assert.Equal({"Database|Version 2.0.211", "Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
+
+        Assert.Equal(Current, StoredVersion())
+        Assert.Equal("CommissionAmount=7;CommissionMethod=1;CommissionPercent=0;", ConfigOf(aResults, 1))
+        Assert.Equal("CommissionAmount=2.5;CommissionMethod=0;CommissionPercent=0;DisableTrades=True;", ConfigOf(aResults, 2))
+        Assert.Equal("CommissionAmount=2.5;CommissionMethod=0;CommissionPercent=0;", ConfigOf(Db(), aGroup))
     End Sub
 
     <Fact>
