@@ -28,6 +28,10 @@ Module Program
             Install(folders.DatabaseFileDir, "pmDB")
             Install(folders.DatabaseFileDir, "pmResultDBTemplate")
         End If
+        Using version As New dspVersion()
+            AddHandler version.ApplyingDBUpdate, Sub(source, message) Console.WriteLine("ApplyingDBUpdate:  '{0}' '{1}'", source, message)
+            version.CheckDBUpdates()
+        End Using
         Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader("SELECT * FROM Version",
             Function(row)
                 Console.WriteLine("Database version:  {0}.{1}.{2} {3}", row("MajorVersionNumber"), row("MinorVersionNumber"), row("ReleaseNumber"), row("Descr"))
