@@ -119,12 +119,12 @@ Partial Public Class dspAnalysis
         For i As Integer = iStart To iEnd Step iStep
             oldRow = tblEquityCurve.Rows(i)
             bProcessRow = False
-            thisEquityDate = CInt(CDate(oldRow("EquityDate")).ToOADate)
+            thisEquityDate = CInt(CDate(oldRow("EquityDate")).Date.ToOADate)
             If Me.CurrentRecord.IntradayTrading Then
                 bProcessRow = True
             ElseIf bOrphanProcessing Then
                 ' On the first day each new row replaces the held one. The first row of a new day
-                ' writes the held row out and ends orphan mode.
+                ' writes the held row out, then itself, and ends orphan mode.
                 If thisEquityDate <> lastEquityDate Then
                     If orphanedIntradayLastRow Is Nothing Then
                         orphanedIntradayLastRow = tblNew.NewRow()
@@ -143,12 +143,10 @@ Partial Public Class dspAnalysis
             If bProcessRow Then
                 newRow = tblNew.NewRow()
                 If bOrphanProcessing Then
-                    newRow.ItemArray = orphanedIntradayLastRow.ItemArray
-                    orphanedIntradayLastRow.ItemArray = oldRow.ItemArray
+                    tblNew.Rows.Add(orphanedIntradayLastRow)
                     bOrphanProcessing = False
-                Else
-                    newRow.ItemArray = oldRow.ItemArray
                 End If
+                newRow.ItemArray = oldRow.ItemArray
                 tblNew.Rows.Add(newRow)
                 lastEquityDate = thisEquityDate
             End If
@@ -367,7 +365,7 @@ Partial Public Class dspAnalysis
             devD = Math.Sqrt(sumvarD / (periodsD - 1))
         End If
         Try
-            dT = (meanT - meanD) / Math.Sqrt((devT / periodsT) + (devD / periodsD))
+            dT = (meanT - meanD) / Math.Sqrt((devT ^ 2 / periodsT) + (devD ^ 2 / periodsD))
             ' Example: 20 and 20 daily periods give df = 38.
             df = periodsT + periodsD - 2
         Catch

@@ -744,8 +744,8 @@ Public Class dspPortfolioShare
                 End Using
                 ' Now Set the current strategy group's MMParams, but first set Row Filter to only get this instance's params
                 dvMM = ds.Tables("StrategyInstance_MMParameter").DefaultView
-                dv.RowFilter = "StrategyInstanceID=" & iStratInstId.ToString
-                InsertMMParms3(dvMM)
+                dvMM.RowFilter = "StrategyInstanceID=" & iStratInstId.ToString
+                InsertMMParms3(dvMM, iSGrpId)
             Next
         End If
     End Sub
@@ -764,10 +764,10 @@ Public Class dspPortfolioShare
 
     End Sub
 
-    Private Sub InsertMMParms3(ByVal dv As DataView)
+    Private Sub InsertMMParms3(ByVal dv As DataView, ByVal iSGrpId As Integer)
         Dim dt As DataTable = dv.Table
-        For i As Integer = 0 To dt.Rows.Count - 1
-            Dim dr As DataRow = dt.Rows(i)
+        For i As Integer = 0 To dv.Count - 1
+            Dim dr As DataRow = dv(i).Row
             Dim sql As String = "INSERT INTO StrategyGroup_MMParameter ( "
             Dim values As String = "Values( "
             Dim col As String = ""
@@ -784,7 +784,7 @@ Public Class dspPortfolioShare
                 End If
                 sql &= col
                 values &= "@" & col
-                params(i1) = CreateParameter("@" & col, GetSqlType(dr(dt.Columns(i1).ColumnName)), dr(dt.Columns(i1).ColumnName))
+                params(i1) = CreateParameter("@" & col, GetSqlType(dr(dt.Columns(i1).ColumnName)), If(col = "StrategyGroupID", iSGrpId, dr(dt.Columns(i1).ColumnName)))
             Next
             values &= ")"
             sql &= ") " & values
