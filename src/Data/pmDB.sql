@@ -111,7 +111,7 @@ CREATE TABLE Component (
     DLLClass nvarchar(256) NULL)
 GO
 CREATE TABLE Instrument (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     Name nvarchar(100) NOT NULL,
     SymbolRoot nvarchar(100) NULL,
@@ -159,7 +159,7 @@ GO
 CREATE UNIQUE INDEX IX_Instrument_Files ON Instrument_Files (InstrumentID, CompressionID, Minutes)
 GO
 CREATE TABLE InstrumentList (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     Name nvarchar(256) NOT NULL,
     ILType int NULL,
@@ -170,7 +170,7 @@ CREATE TABLE InstrumentList_Instrument (
     InstrumentID int NOT NULL)
 GO
 CREATE TABLE Price (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     InstrumentID int NOT NULL,
     StartDate datetime NULL,
@@ -206,7 +206,7 @@ CREATE TABLE ConversionRateDates (
     PRIMARY KEY (ConversionRateIntervalID, CRDate))
 GO
 CREATE TABLE Strategy (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Name nvarchar(100) NOT NULL,
     Modified datetime NULL,
     Type int NULL,
@@ -240,7 +240,7 @@ GO
 CREATE UNIQUE INDEX IX_StrategyFunction ON StrategyFunction (Name)
 GO
 CREATE TABLE StrategyInstance (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     Name nvarchar(100) NOT NULL,
     StrategyID int NULL,
@@ -286,7 +286,7 @@ CREATE TABLE StrategyInstance_RefInstPerTradingInst (
     PRIMARY KEY (StrategyInstanceID, DataIndex, TradingInstrumentID))
 GO
 CREATE TABLE SystemGroup (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     Name nvarchar(100) NOT NULL,
     Compression int NULL,
@@ -367,7 +367,7 @@ CREATE TABLE StrategyGroup_Config (
     PRIMARY KEY (StrategyGroupID, ConfigKey))
 GO
 CREATE TABLE Portfolio (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Modified datetime NULL,
     Name nvarchar(100) NOT NULL,
     Currency nvarchar(10) NULL,

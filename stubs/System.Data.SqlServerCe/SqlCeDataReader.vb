@@ -62,11 +62,17 @@ Namespace System.Data.SqlServerCe
             Return mTypes(ordinal)
         End Function
 
-        ''' <summary>The schema of the columns, with the types of GetFieldType.</summary>
+        ''' <summary>
+        ''' The schema of the columns, with the types of GetFieldType. Like SQL CE without KeyInfo it reports no
+        ''' keys, and text columns have no size limit (Mono cannot binary-serialize a DataSet whose columns have one).
+        ''' </summary>
         Public Overrides Function GetSchemaTable() As DataTable
             Dim aTable As DataTable = mReader.GetSchemaTable()
             For Each aRow As DataRow In aTable.Rows
                 aRow("DataType") = GetFieldType(CInt(aRow("ColumnOrdinal")))
+                If aRow("DataType") Is GetType(String) Then aRow("ColumnSize") = -1
+                aRow("IsKey") = False
+                aRow("IsUnique") = False
             Next
             Return aTable
         End Function
