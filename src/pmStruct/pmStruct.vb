@@ -36,23 +36,16 @@ Namespace Global.pmStruct
             Return Legacy
         End Function
 
+        ''' <summary>
+        ''' Each value has one instance, so equal values are the same object.
+        ''' </summary>
         Public Shared Operator =(ByVal a As pmOrderFillType, ByVal b As pmOrderFillType) As Boolean
-            If a Is Nothing OrElse b Is Nothing Then Return a Is b
-            Return a.mValue = b.mValue
+            Return a Is b
         End Operator
 
         Public Shared Operator <>(ByVal a As pmOrderFillType, ByVal b As pmOrderFillType) As Boolean
-            Return Not a = b
+            Return a IsNot b
         End Operator
-
-        Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Dim other As pmOrderFillType = TryCast(obj, pmOrderFillType)
-            Return other IsNot Nothing AndAlso other.mValue = mValue
-        End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return mValue
-        End Function
 
     End Class
 
@@ -113,23 +106,16 @@ Namespace Global.pmStruct.Data
             Return mName
         End Function
 
+        ''' <summary>
+        ''' Each value has one instance, so equal values are the same object.
+        ''' </summary>
         Public Shared Operator =(ByVal a As PeriodType, ByVal b As PeriodType) As Boolean
-            If a Is Nothing OrElse b Is Nothing Then Return a Is b
-            Return a.mValue = b.mValue
+            Return a Is b
         End Operator
 
         Public Shared Operator <>(ByVal a As PeriodType, ByVal b As PeriodType) As Boolean
-            Return Not a = b
+            Return a IsNot b
         End Operator
-
-        Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Dim other As PeriodType = TryCast(obj, PeriodType)
-            Return other IsNot Nothing AndAlso other.mValue = mValue
-        End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return mValue
-        End Function
 
     End Class
 
