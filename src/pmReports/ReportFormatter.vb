@@ -3,7 +3,7 @@ Imports System.Globalization
 Namespace Global.pmReports
 
     ''' <summary>
-    ''' Formats report values: money in the currency's culture, other values in the user's culture.
+    ''' Formats report values in the user's culture, money with the currency's symbol.
     ''' NaN and infinite values become the not-available text the caller passes.
     ''' </summary>
     Public Class ReportFormatter
@@ -20,11 +20,12 @@ Namespace Global.pmReports
         End Sub
 
         ''' <summary>
-        ''' The value as money, e.g. 1234.5 gives "$1,234.50" in en-US.
+        ''' The value as money, laid out in the user's culture with the currency's symbol (as
+        ''' teldeviaCustomization.FormatCurrency does), e.g. 1234.5 in dollars gives "$1,234.50" in en-US.
         ''' </summary>
         Public Function FormatCurrency(ByVal value As Double, ByVal notAvailable As String) As String
             If IsMissing(value) Then Return notAvailable
-            Return value.ToString("C", mCurrencyCulture)
+            Return value.ToString("C", mUserCulture).Replace(mUserCulture.NumberFormat.CurrencySymbol, mCurrencyCulture.NumberFormat.CurrencySymbol)
         End Function
 
         ''' <summary>

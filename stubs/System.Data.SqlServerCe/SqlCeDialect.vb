@@ -88,23 +88,24 @@ Namespace System.Data.SqlServerCe
             Return Regex.Replace(s, "'(\d+)'", Function(x) Literal(aLiterals(CInt(x.Groups(1).Value))))
         End Function
 
-        ''' <summary>The value SQLite stores for a parameter: converted to its SqlDbType, Boolean as 1/0, Date as DateFormat text.</summary>
+        ''' <summary>The value SQLite stores for a parameter: converted to its SqlDbType in the current culture (as the provider converts), Boolean as 1/0, Date as DateFormat text.</summary>
         Friend Function ToSqlite(ByVal theParameter As SqlCeParameter) As Object
             Dim aValue As Object = theParameter.Value
             If aValue Is Nothing OrElse TypeOf aValue Is DBNull Then Return DBNull.Value
             Dim anInvariant As CultureInfo = CultureInfo.InvariantCulture
+            Dim aCulture As CultureInfo = CultureInfo.CurrentCulture
             If theParameter.HasSqlDbType Then
                 Select Case theParameter.SqlDbType
                     Case SqlDbType.Bit
                         aValue = CBool(aValue)
                     Case SqlDbType.DateTime, SqlDbType.SmallDateTime, SqlDbType.Date, SqlDbType.DateTime2
-                        aValue = Convert.ToDateTime(aValue, anInvariant)
+                        aValue = Convert.ToDateTime(aValue, aCulture)
                     Case SqlDbType.Int, SqlDbType.BigInt, SqlDbType.SmallInt, SqlDbType.TinyInt
-                        aValue = Convert.ToInt64(aValue, anInvariant)
+                        aValue = Convert.ToInt64(aValue, aCulture)
                     Case SqlDbType.Float, SqlDbType.Real
-                        aValue = Convert.ToDouble(aValue, anInvariant)
+                        aValue = Convert.ToDouble(aValue, aCulture)
                     Case SqlDbType.NVarChar, SqlDbType.NChar, SqlDbType.NText, SqlDbType.VarChar, SqlDbType.Char, SqlDbType.Text
-                        aValue = Convert.ToString(aValue, anInvariant)
+                        aValue = Convert.ToString(aValue, aCulture)
                 End Select
             End If
             If TypeOf aValue Is Boolean Then Return If(CBool(aValue), 1, 0)

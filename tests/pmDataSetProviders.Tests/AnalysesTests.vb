@@ -217,23 +217,25 @@ Public Class AnalysesTests
     <Fact>
     Public Sub ReportTablesAreFormattedForDisplay()
         Dim a As New dspAnalysis()
+        Dim aUser As CultureInfo = teldeviaCustomization.Instance().UserCulture
+        Dim Money As Func(Of Double, String) = Function(x) x.ToString("C", aUser).Replace(aUser.NumberFormat.CurrencySymbol, "$")
         Dim aSummary As DataTable = a.LoadSummaryTable(SummaryValues(1, "2", 1000, "1234.5", 1005, "3", 1008, "0.5", 1017, "0.25"), US)
         Assert.Equal(10, aSummary.Rows.Count)
-        Assert.Equal({"$1,234.50", "3", (0.5).ToString("P2", US), "0.2500"}, aSummary.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Summary")) <> "").Select(Function(x) CStr(x("Value"))))
+        Assert.Equal({Money(1234.5), "3", (0.5).ToString("P2", aUser), (0.25).ToString("N4", aUser)}, aSummary.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Summary")) <> "").Select(Function(x) CStr(x("Value"))))
         Assert.Contains("Monthly", CStr(aSummary.Select("ValueDec = 0.25")(0)("TooltipText")))
 
         Dim aTrades As DataTable = a.LoadTradeResultsTable(Table("TradeResults", "FieldID:i,All:s,MSFT:s", {2001, "1000.5", "400"}, {2006, "3", "2"}), US)
         Assert.Equal({"Variables", "All", "MSFT", "TooltipText", "CurrencyField", "DirectionalColor"}, aTrades.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Dim aTotal As DataRow = aTrades.Select("Variables = '" & pmResources.Properties.Resources.STR_REPORT_TOTAL_RETURN & "'")(0)
-        Assert.Equal({"$1,000.50", "$400.00"}, {aTotal("All"), aTotal("MSFT")})
+        Assert.Equal({Money(1000.5), Money(400)}, {aTotal("All"), aTotal("MSFT")})
         Assert.Equal(pmResources.Properties.Resources.STR_REPORT_STRATEGY_ANALYSIS, aTrades.Rows(0)("Variables"))
 
         Dim anEquity As DataTable = a.LoadEquityResultsTable(Table("EquityResults", "FieldID:i,A:s,B:s,C:s", {3002, "1500", "0.015", "0.02"}), US)
         Assert.Equal(pmResources.Properties.Resources.STR_REPORT_ANNUAL_RETURNS, anEquity.Rows(3)("Variables"))
-        Assert.Equal({"$1,500.00", (0.015).ToString("P2", US), (0.02).ToString("P2", US)}, {anEquity.Rows(4)("Amount"), anEquity.Rows(4)("Amount (%)"), anEquity.Rows(4)("Percent of Fixed Capital")})
+        Assert.Equal({Money(1500), (0.015).ToString("P2", aUser), (0.02).ToString("P2", aUser)}, {anEquity.Rows(4)("Amount"), anEquity.Rows(4)("Amount (%)"), anEquity.Rows(4)("Percent of Fixed Capital")})
 
         Dim aSettings As DataTable = a.LoadSettingsTable(Table("Settings", "FieldID:i,Name:s,Value:s,Value2:s", {5, "", "", "100000"}, {9, "", "", "2.5"}, {10, "", "", "1"}), US)
-        Assert.Equal({"$100,000.00", (0.025).ToString("P2", US), "Weekly"}, aSettings.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("Value"))))
+        Assert.Equal({Money(100000), (0.025).ToString("P2", aUser), "Weekly"}, aSettings.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("Value"))))
     End Sub
 
     <Fact>

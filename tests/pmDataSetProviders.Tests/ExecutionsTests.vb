@@ -266,7 +266,7 @@ Public Class ExecutionsTests
 
         Dim anObjective As String = "Best "
         Assert.Equal(3, anExecution.GetWFBacktestOptimumParameters(1, "Net Profit", anObjective))
-        Assert.Equal("Best 75.5", anObjective)
+        Assert.Equal("Best " & (75.5).ToString("#0.0###"), anObjective)
 
         anExecution.AddExecTraceLog(12, 1, 2, 3, "traced")
         Assert.Equal("traced", CStr(DatabasePool.Instance().ResultDatabase(anID).ExecuteScalar("SELECT LogText FROM TraceLog WHERE AnalysisID=12")))

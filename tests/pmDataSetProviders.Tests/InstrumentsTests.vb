@@ -191,7 +191,7 @@ Public Class InstrumentsTests
         Dim symbols As String() = {Unique("IMA"), Unique("IMB"), Unique("IMC")}
         Dim instruments As New dspInstrument
         Dim symbolFile As String = Path.Combine(instruments.SymbolRequestDir, "pmSymbolList.txt")
-        Dim lines As String() = symbols.Select(Function(s) s & "-" & s & "-NYSE-2-0.25-50-930-1600-3-2001-6-2002-Crude-Oil").ToArray()
+        Dim lines As String() = symbols.Select(Function(s) s & "-" & s & "-NYSE-2-" & (0.25).ToString() & "-50-930-1600-3-2001-6-2002-Crude-Oil").ToArray()
 
         File.WriteAllLines(symbolFile, {"  " & symbols(0) & " ", "", symbols(1)})
         Assert.Equal(symbols.Take(2), instruments.ProcessSymbolListFile(symbolFile))

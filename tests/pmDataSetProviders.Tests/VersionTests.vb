@@ -95,17 +95,18 @@ Public Class VersionTests
         TestData.InstallDatabase(aFolder, "pmResultDBTemplate")
         File.Copy(Path.Combine(aFolder, "pmResultDBTemplate.sdf"), Path.Combine(dspDirectoryMapper.Instance().DatabaseResultsDir, "pexResultDB" & anID & ".sdf"))
         Dim aResults As IPmDatabase = DatabasePool.Instance.ResultDatabase(anID)
-        aResults.ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (1, 'CommissionPerContract', '3'), (1, 'CommissionPerTrade', '7'), (2, 'CommissionPerContract', '2.5'), (2, 'DisableTrades', 'True')")
+        Dim anAmount As String = Convert.ToString(2.5)
+        aResults.ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (1, 'CommissionPerContract', '3'), (1, 'CommissionPerTrade', '7'), (2, 'CommissionPerContract', '" & anAmount & "'), (2, 'DisableTrades', 'True')")
         Dim aGroup As Integer = 2000000000 + New Random().Next(1, 99999)
-        Db().ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (" & aGroup & ", 'CommissionPerContract', '2.5')")
+        Db().ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (" & aGroup & ", 'CommissionPerContract', '" & anAmount & "')")
         SetVersion(2, 0, 210)
 
         Assert.Equal({"Database|Version 2.0.211", "Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
 
         Assert.Equal(Current, StoredVersion())
         Assert.Equal("CommissionAmount=7;CommissionMethod=1;CommissionPercent=0;", ConfigOf(aResults, 1))
-        Assert.Equal("CommissionAmount=2.5;CommissionMethod=0;CommissionPercent=0;DisableTrades=True;", ConfigOf(aResults, 2))
-        Assert.Equal("CommissionAmount=2.5;CommissionMethod=0;CommissionPercent=0;", ConfigOf(Db(), aGroup))
+        Assert.Equal("CommissionAmount=" & anAmount & ";CommissionMethod=0;CommissionPercent=0;DisableTrades=True;", ConfigOf(aResults, 2))
+        Assert.Equal("CommissionAmount=" & anAmount & ";CommissionMethod=0;CommissionPercent=0;", ConfigOf(Db(), aGroup))
     End Sub
 
     <Fact>
