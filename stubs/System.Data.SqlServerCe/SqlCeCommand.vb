@@ -127,6 +127,11 @@ Namespace System.Data.SqlServerCe
         Public Shadows Function ExecuteReader(ByVal behavior As CommandBehavior) As SqlCeDataReader
             Dim aCommand As SqliteCommand = CreateSqliteCommand()
             Try
+                ' SQLite lays out a query's columns from the schema this connection read last; a read of the schema table
+                ' first makes it load another connection's change, as SQL CE shows every open connection the current schema.
+                Using aCheck As New SqliteCommand("SELECT 1 FROM sqlite_master LIMIT 1", mConnection.Sqlite)
+                    aCheck.ExecuteScalar()
+                End Using
                 Return New SqlCeDataReader(aCommand, aCommand.ExecuteReader(behavior And Not CommandBehavior.CloseConnection),
                                            If((behavior And CommandBehavior.CloseConnection) <> 0, mConnection, Nothing))
             Catch ex As SqliteException

@@ -34,7 +34,7 @@ Namespace TSEngineWrapper
         End Function
 
         ''' <summary>
-        ''' Reads the session names, one a line, from &lt;PM_PLATFORM_ROOT&gt;\Sessions.txt.
+        ''' Reads the session names, one a line, from &lt;PM_PLATFORM_ROOT&gt;\Sessions.txt; blank lines and lines starting with # are skipped.
         ''' </summary>
         Private Class SessionManager
             Implements ITSSessionMgmtSession
@@ -44,7 +44,7 @@ Namespace TSEngineWrapper
                 If Not File.Exists(fileName) Then
                     Return New List(Of String)
                 End If
-                Return File.ReadAllLines(fileName).Select(Function(l) l.Trim()).Where(Function(l) l <> "").ToList()
+                Return File.ReadAllLines(fileName).Select(Function(l) l.Trim()).Where(Function(l) l <> "" AndAlso Not l.StartsWith("#")).ToList()
             End Function
         End Class
 

@@ -60,4 +60,20 @@ Public Class DatabaseTests
         aFresh.Close()
     End Sub
 
+    <Fact>
+    Public Sub ThePoolSeesAColumnAddedOnAnotherConnectionAtOnce()
+        TestData.Root()
+        Dim db As Data.IPmDatabase = Data.DatabasePool.Instance("pmDB.sdf")
+        Dim aTable As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        db.ExecuteNonQuerySql("CREATE TABLE " & aTable & " (ID int)")
+        Assert.Equal(1, db.ExecuteDataSet("SELECT * FROM " & aTable, "T").Tables(0).Columns.Count)
+        Using aConnection As New SqlCeConnection("Data Source='" & Path.Combine(dspDirectoryMapper.Instance().DatabaseFileDir, "pmDB.sdf") & "'")
+            aConnection.Open()
+            Using aCommand As New SqlCeCommand("ALTER TABLE " & aTable & " ADD Added nvarchar(10)", aConnection)
+                aCommand.ExecuteNonQuery()
+            End Using
+        End Using
+        Assert.Equal(2, db.ExecuteDataSet("SELECT * FROM " & aTable, "T").Tables(0).Columns.Count)
+    End Sub
+
 End Class
