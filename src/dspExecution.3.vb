@@ -293,6 +293,7 @@ Partial Public Class dspExecution
         ' before AddExecSystemGroups receives it. For example, 3 constraint iterations and 4 stop
         ' iterations pass 12.
         AddExecPortfolio(ResultsConnection)
+        If PortfolioDSP.SystemGroupsAllocation IsNot Nothing Then AddExecPortfolioGroupAllocation(ResultsConnection)
 
         'parameter iterations for constraints
         tempCount *= AddExecPortfolioConstraints(ResultsConnection, execPortParams)

@@ -910,8 +910,12 @@ Public Class dspPortfolio
                                                                                          Return False
                                                                                      End Function)
 
-        'System Groups Table must be read and SysGroups list created
+        'System Groups Table must be read and SysGroups list created, with their allocation
         LoadStrategyGroups()
+        Using conn As New SqlServerCe.SqlCeConnection(ConnectString)
+            conn.Open()
+            LoadSystemGroupsAllocation(conn, id)
+        End Using
 
         ' Portfolio constraint table must be read and constraint list created
         LoadConstraints_()

@@ -238,6 +238,27 @@ Public Class ExecutionsTests
     End Sub
 
     <Fact>
+    Public Sub GroupAllocationSavedWithThePortfolioIsLoadedAndCopiedToTheRun()
+        Dim aPortfolio As dspPortfolio = NewRunPortfolio(0)
+        Dim aGroupID As Integer = aPortfolio.SystemGroupIDs.Single()
+        aPortfolio.SystemGroupsAllocation = {New SystemGroupAllocationRecord With {.SysGrpID = aGroupID, .AllocationType = 2, .AllocationParms = {Parm("Weight", "0.6")}}}
+        Using aConnection As SqlServerCe.SqlCeConnection = aPortfolio.Connection
+            aConnection.Open()
+            aPortfolio.SaveSystemGroupsAllocation(aConnection, aPortfolio.DetailId)
+        End Using
+        Dim Show As Func(Of SystemGroupAllocationRecord, String) = Function(r) r.SysGrpID & "/" & r.AllocationType & ":" & String.Join(",", If(r.AllocationParms, {}).Select(Function(p) p.Name & "=" & CStr(p.Value)))
+        Dim aLoaded As New dspPortfolio
+        aLoaded.LoadDetails(aPortfolio.DetailId)
+        Assert.Equal({aGroupID & "/2:Weight=0.6"}, If(aLoaded.SystemGroupsAllocation, {}).Select(Show))
+
+        Dim anExecution As dspExecution = NewExecution(aLoaded, Unique("Allocated"))
+        anExecution.PrepareExecution(aLoaded.GetAllStrategyParameters(), {}, {}, {}, aLoaded.Instruments, {}, {})
+        anExecution.ResultsConnection.Open()
+        Assert.Equal({aGroupID & "/2:Weight=0.6"}, anExecution.GetExecPortfolioGroupAllocation().Select(Show))
+        anExecution.CloseResultsConnection()
+    End Sub
+
+    <Fact>
     Public Sub ReadersReturnWhatTheEngineStoredInTheResultsDatabase()
         Dim anExecution As dspExecution = NewExecution(NewPortfolio(), Unique("Engine"))
         Dim anID As Integer = anExecution.DetailId
