@@ -215,6 +215,8 @@ Namespace Global.pmStruct.pmData
     Public Enum AnalysisType
         Price = 0
         WalkForward = 1
+        Optimization = 2
+        GeneticAlgorithm = 3
     End Enum
 
     ''' <summary>

@@ -31,13 +31,13 @@ Public Class ExecutionsTests
     ''' <summary>
     ''' A new execution of thePortfolio, saved under theName with theDescription.
     ''' </summary>
-    Private Shared Function NewExecution(ByVal thePortfolio As dspPortfolio, ByVal theDescription As String) As dspExecution
+    Private Shared Function NewExecution(ByVal thePortfolio As dspPortfolio, ByVal theDescription As String, Optional ByVal theType As String = "Price") As dspExecution
         Dim anExecution As New dspExecution(thePortfolio)
         anExecution.InitializeCurrentRecord()
         anExecution.DetailName = Unique("Run")
         anExecution.Description = theDescription
         anExecution.Portfolio = thePortfolio.DetailId
-        anExecution.ExecutionType = AnalysisType.Price.ToString
+        anExecution.ExecutionType = theType
         anExecution.InitialCapital = 25000
         anExecution.StartDate = New Date(2024, 1, 2)
         anExecution.EndDate = New Date(2024, 1, 31)
@@ -235,6 +235,17 @@ Public Class ExecutionsTests
         Assert.Equal("ESH24", anExecution.GetPortfolioRollRates().Single().Symbol)
         Assert.Equal({"Len:3", "Risk:3", "Loss:2", "Limit:3"},
                      anExecution.GetPortfolioOptimizationParameters().Select(Function(p) p.PName & ":" & p.Iterations))
+    End Sub
+
+    <Fact>
+    Public Sub OptimizationAndGeneticAlgorithmRunsAreSavedAndListed()
+        Dim aPortfolio As dspPortfolio = NewPortfolio()
+        NewExecution(aPortfolio, Unique("Optimize"), "Optimization")
+        Dim aGenetic As dspExecution = NewExecution(aPortfolio, Unique("Evolve"), "GeneticAlgorithm")
+        Dim aReader As New dspExecution(aPortfolio)
+        aReader.LoadDetails(aGenetic.DetailId)
+        Assert.Equal("GeneticAlgorithm", aReader.ExecutionType)
+        Assert.Equal(2, aReader.ExecutionList(-1, aPortfolio.DetailId, "'Optimization','GeneticAlgorithm'").Tables(0).Rows.Count)
     End Sub
 
     <Fact>
