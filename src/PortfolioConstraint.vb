@@ -328,7 +328,7 @@ Public Class PortfolioConstraint
         ' If the constraint row already exists, only its parameter rows are cleared and
         ' rewritten. Otherwise the constraint row is inserted first.
         If iExists <> 0 Then
-            sql = "DELETE FROM Portfolio_ConstraintParameter Where PortfolioID=" & Convert.ToString(thePortfolioID)
+            sql = "DELETE FROM Portfolio_ConstraintParameter Where PortfolioID=" & Convert.ToString(thePortfolioID) & " AND ConstraintType=" & Convert.ToString(CInt(ConstraintType))
             DatabasePool.Instance(theDatabase).ExecuteNonQuerySql(sql)
         Else
             sql = String.Format("Insert Into Portfolio_Constraint (PortfolioID,ConstraintType) Values ({0},{1})", thePortfolioID, CInt(ConstraintType))

@@ -184,13 +184,14 @@ Public Class PortfoliosTests
         Dim target As PortfolioStop = loaded.PortfolioStops.Single(Function(s) s.ComponentName = "Portfolio Profit Target")
         Assert.Equal({"ProfitTarget=10000"}, target.Parms.Select(Function(p) p.Name & "=" & CStr(p.Value)).ToArray())
 
-        ' Saving one stop or constraint again replaces its rows.
+        ' Saving one stop or constraint again replaces its rows and leaves the other constraint's.
         stopLoss.Parms(0) = Param("StopLoss", "800")
         stopLoss.Save(id)
         Assert.Equal("800", CStr(PortfolioStop.Load(id, stopLoss.ComponentID).Parms.Single().Value))
         limit.Ratio = 7
         limit.Save(id)
         Assert.Equal(7.0, PortfolioConstraint.Load(id, enumConstraintType.PositionLimit).Ratio)
+        Assert.Equal(0.5, PortfolioConstraint.Load(id, enumConstraintType.MarginToEquity).Ratio)
     End Sub
 
     <Fact>
