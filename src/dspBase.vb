@@ -417,13 +417,13 @@ Public Class dspBase
     ''' Deletes the chart files of one analysis of an execution.
     ''' </summary>
     Public Sub DeleteExternalChartFiles(ByVal executionID As Integer, ByVal analysisID As Integer)
-        DeleteFiles(dspDirectoryMapper.Instance().DatabaseResultsCDataDir, executionID.ToString() & "_*_" & analysisID.ToString() & "*.*")
+        DeleteFiles(dspDirectoryMapper.Instance().DatabaseResultsCDataDir, executionID.ToString() & "_*_" & analysisID.ToString() & "*.*", analysisID)
     End Sub
 
-    Private Shared Sub DeleteFiles(ByVal sDir As String, ByVal pattern As String)
+    Private Shared Sub DeleteFiles(ByVal sDir As String, ByVal pattern As String, Optional ByVal analysisID As Integer = -1)
         If Not Directory.Exists(sDir) Then Exit Sub
         For Each f As String In Directory.GetFiles(sDir, pattern)
-            File.Delete(f)
+            If analysisID < 0 OrElse Val(Path.GetFileName(f).Split("_"c)(2)) = analysisID Then File.Delete(f)
         Next
     End Sub
 

@@ -81,7 +81,13 @@ Public Class AnalysesTests
         Dim aRun As Integer = NewRun()
         Dim aCurve As DataTable = EquityCurve(#1/4/2021#, 101000, #1/5/2021#, 99000)
         Dim aFirst As dspAnalysis = NewAnalysis(aRun, aCurve, Sub(a) a.TableSummary = SummaryValues(1000, "5"))
-        Dim aSecond As dspAnalysis = NewAnalysis(aRun, aCurve)
+        ' The second analysis has a curve of entity aFirst.DetailId, and the host a chart of each analysis.
+        Dim aSecond As dspAnalysis = NewAnalysis(aRun, aCurve, Sub(a) a.SaveInstrumentEquityCurve(aFirst.DetailId, {1.0}))
+        Dim aCharts As String = Directory.CreateDirectory(dspDirectoryMapper.Instance.DatabaseResultsCDataDir).FullName
+        Dim aKept As String() = {Path.Combine(dspBase.ResultsExternalFilesPath(aRun), aRun & "_E_" & aSecond.DetailId & "_" & aFirst.DetailId & ".tlf"),
+                                 Path.Combine(aCharts, aRun & "_C_" & aSecond.DetailId & "_" & aFirst.DetailId & ".png")}
+        File.WriteAllText(aKept(1), "")
+        File.WriteAllText(Path.Combine(aCharts, aRun & "_C_" & aFirst.DetailId & ".png"), "")
         Dim aPortfolio As Integer = CInt(aFirst.AnalysisList(aFirst.DetailId).Tables(0).Rows(0)("PortfolioID"))
 
         Dim aList As DataTable = aFirst.AnalysisList(-1, aRun).Tables(0)
@@ -108,8 +114,10 @@ Public Class AnalysesTests
         Assert.False(aLoaded.DetailExists(aFirst.DetailId))
         Assert.Null(ResultsScalar(aRun, "SELECT ID FROM Analysis WHERE ID=" & aFirst.DetailId))
         Assert.Equal(0L, Convert.ToInt64(ResultsScalar(aRun, "SELECT COUNT(*) FROM ResultsTables WHERE AnalysisID=" & aFirst.DetailId)))
-        Assert.Empty(Files(aRun, aFirst.DetailId))
+        Assert.Empty(Files(aRun, aFirst.DetailId).Except(aKept))
+        Assert.Empty(Directory.GetFiles(aCharts, aRun & "_C_" & aFirst.DetailId & ".*"))
         Assert.NotEmpty(Files(aRun, aSecond.DetailId))
+        Assert.True(aKept.All(AddressOf File.Exists))
         Assert.Equal(aSecond.DetailId, aLoaded.DetailId)
 
         ' The last analysis of a run takes the run with it.
