@@ -539,8 +539,10 @@ Partial Public Class dspAnalysis
             If periodWrap Then
                 periods.Add(dPeriodEq)
                 If periodType = pmStruct.Data.PeriodType.Weekly Then
-                    ' The weekly boundary moves by exactly 7 days per wrap.
-                    nextPeriodDate = nextPeriodDate.AddDays(7)
+                    ' The weekly boundary moves on by whole weeks until thisDate falls inside its week.
+                    Do While thisDate.Date.Subtract(nextPeriodDate).Days >= 7
+                        nextPeriodDate = nextPeriodDate.AddDays(7)
+                    Loop
                 Else
                     nextPeriodDate = thisDate
                 End If

@@ -298,6 +298,21 @@ Public Class AnalysesTests
     End Sub
 
     <Fact>
+    Public Sub WeeksAfterAWeekWithoutRowsAreCalendarWeeks()
+        ' Two days, a week without rows, then two weeks of two days: the second instrument's weekly sums are twice the first's.
+        Dim aCurve As DataTable = EquityCurve(New Date(2021, 1, 4), 100001, New Date(2021, 1, 5), 100003, New Date(2021, 1, 18), 100006,
+                                              New Date(2021, 1, 20), 100007, New Date(2021, 1, 25), 100009, New Date(2021, 1, 26), 100014)
+        Dim aSaved As dspAnalysis = NewAnalysis(NewRun(), aCurve,
+            Sub(a)
+                a.SaveInstrumentEquityCurve(1, {1.0, 2, 3, 1, 2, 5})
+                a.SaveInstrumentEquityCurve(2, {3.0, 3, 0, 8, 4, 10})
+            End Sub)
+        Dim r As New dspAnalysis()
+        r.LoadDetails(aSaved.DetailId)
+        Assert.Equal(1.0, r.InstrumentsCorrelation(1, 2, PeriodType.Weekly), 9)
+    End Sub
+
+    <Fact>
     Public Sub EquityTableKeepsOneRowADayUnlessIntraday()
         Dim aCurve As DataTable = EquityCurve(#1/4/2021 9:30:00 AM#, 100500, #1/4/2021 4:00:00 PM#, 101000, #1/5/2021 10:00:00 AM#, 101500,
                                               #1/5/2021 4:00:00 PM#, 102000, #1/6/2021 4:00:00 PM#, 103000)
