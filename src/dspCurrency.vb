@@ -388,8 +388,8 @@ Public Class dspCurrency
     ' This sets mFileName, so it must come before the file is opened or created.
     SetExchRateID(cEx.ExchangeRateID, cEx.IsDailyRate)
 
-    ' An existing file opens for writing without truncation, so new records overwrite from byte
-    ' 0 and any longer old contents keep their tail. A missing file is created empty.
+    ' An existing file opens for writing and is emptied below before the rates are built. A
+    ' missing file is created empty.
     If OpenExchangeRateFile(False) = False Then
       If CreateExchangeRateFile() = False Then
         Dim sMessage = String.Format(Properties.Resources.ERROR_EXCHANGE_RATE_UNDEFINED, cEx.ExchangeSymbol, cEx.BaseSymbol)
@@ -399,6 +399,8 @@ Public Class dspCurrency
     End If
 
     If cEx.PriceID1 <> 0 Then
+      ' Emptied, so the rebuilt file holds only the new records.
+      fs.SetLength(0)
 
       'Find the range that applies to both price files and then use it for both.
       Dim startRateDate As DateTime = DateTime.MinValue, endRateDate As DateTime = DateTime.MinValue
@@ -1100,9 +1102,9 @@ Public Class dspCurrency
         End If
         GetRates(mStart, mEnd)
         ' Indexes are rebased to mERBars. Example: mStart 3 and mEnd 7 load file records 3 to 7
-        ' into mERBars(0..4). mEnd then becomes 3 and mStart 0, so the forward scan visits
-        ' indexes 0 to 2.
-        mEnd = mEnd - mStart - 1
+        ' into mERBars(0..4). mEnd then becomes the count 5 and mStart 0, so the forward scan
+        ' visits indexes 0 to 4.
+        mEnd = mEnd - mStart + 1
         mStart = 0
 
       Catch ex As Exception

@@ -460,6 +460,29 @@ Public Class InstrumentsTests
     End Sub
 
     <Fact>
+    Public Sub EveryLoadedRateIsReachedAndARebuiltRateFileHoldsOnlyTheNewRates()
+        Dim bid As Integer = FileID()
+        Dim ask As Integer = FileID()
+        Dim rate As New CurrencyExchangeRecord With {.ExchangeRateID = FileID(), .IsDailyRate = True, .PriceID1 = bid, .PriceAskID1 = ask}
+        WriteBars(bid, 5, 2)
+        WriteBars(ask, 5, 4)
+        Dim currency As New dspCurrency
+        currency.CalculateExchangeRateDates(rate, mDay, mDay.AddDays(4))
+        currency.InitializeExchangeRate(rate.ExchangeRateID, True, mDay, mDay.AddDays(4))
+        For Each day As Integer In {3, 4, 9}
+            currency.GetEffectiveRatesForDate(mDay.AddDays(day))
+            Assert.Equal({2.0 + Math.Min(day, 4), 4.0 + Math.Min(day, 4)}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
+        Next
+
+        ' Rebuilt from two days of prices, the file ends on the second day.
+        WriteBars(bid, 2, 2)
+        WriteBars(ask, 2, 4)
+        currency.CalculateExchangeRateDates(rate, mDay, mDay.AddDays(4))
+        Assert.True(currency.ExchangeDataExistsForDateRange(rate.ExchangeRateID, True, mDay.AddHours(1), mDay.AddDays(1)))
+        Assert.False(currency.ExchangeDataExistsForDateRange(rate.ExchangeRateID, True, mDay.AddHours(1), mDay.AddDays(2)))
+    End Sub
+
+    <Fact>
     Public Sub CrossRatesMultiplyBothPairsOverTheirCommonDates()
         Dim files As Integer() = {FileID(), FileID(), FileID(), FileID()}
         Dim rateID As Integer = FileID()
