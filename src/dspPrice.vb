@@ -534,10 +534,10 @@ Public Class dspPrice
         Dim pReader As SqlCeDataReader = Nothing
 
         Try
-            ' VolumeType is not selected here, so the returned record keeps the PriceRecord
-            ' default for it.
+            ' VolumeType is read as GetPriceRecord reads it, so a loaded record saves back to its
+            ' own key.
             Dim MySQL As String = "SELECT Price.Id, Price.Modified,Price.InstrumentID,Instrument.Name as Symbol, PriceSources.PriceSource, "
-            MySQL = MySQL & "Price.StartDate,Price.EndDate,Price.Compression, Price.Minutes "
+            MySQL = MySQL & "Price.StartDate,Price.EndDate,Price.Compression, Price.Minutes, Price.VolumeType "
             MySQL = MySQL & "FROM Price Inner Join Instrument on Price.InstrumentID=Instrument.ID "
             MySQL = MySQL & "INNER JOIN PriceSources ON PriceSources.PriceSourceID=Instrument.PriceSourceID AND PriceSources.SourceEnabled=1 "
             MySQL = MySQL & "Where Price.Id=" + id.ToString() + " "
@@ -556,6 +556,7 @@ Public Class dspPrice
                 MyRec.CompressionID = GetDBInteger(pReader, "Compression")
                 MyRec.CompressionName = GetCompressionFromID(MyRec.CompressionID)
                 MyRec.Minutes = GetDBInteger(pReader, "Minutes")
+                MyRec.VolumeType = GetDBInteger(pReader, "VolumeType")
             End If
             Return MyRec
         Catch exp As Exception

@@ -355,6 +355,16 @@ Public Class InstrumentsTests
     End Sub
 
     <Fact>
+    Public Sub PriceRowKeepsItsVolumeTypeThroughLoadAndSave()
+        Dim instrumentID As Integer = New dspInstrument().Add(NewStock(Unique("VOL")))
+        Dim priceID As Integer = New dspPrice().AddPrice(instrumentID, mDay, mDay.AddDays(5), 3, 0, 2, False)
+        Dim prices As New dspPrice
+        prices.LoadDetails(priceID)
+        Assert.True(prices.SaveDetails())
+        Assert.Equal(priceID, prices.PriceIdByCompressionID(instrumentID, 3, 0, 2).ID)
+    End Sub
+
+    <Fact>
     Public Sub BarFilesAreWrittenAndReadByIndexAndDateRange()
         Dim priceID As Integer = FileID()
         WriteBars(priceID, 5)
