@@ -132,7 +132,7 @@ Public Class PriceBar
 
   ''' <summary>
   ''' Read-only mode creates only the reader that FindIndex and GetBarDateFromFile need; write mode
-  ''' creates only the writer used by AppendBar.
+  ''' creates only the writer used by AppendBar, placed after the last record.
   ''' </summary>
   Public Function OpenPriceFile(ByVal bReadOnly As Boolean) As Boolean
     If System.IO.File.Exists(fileName) = False Then
@@ -150,6 +150,7 @@ Public Class PriceBar
       Else
         mBinearyReader = Nothing
         mFileStream = New IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+        mFileStream.Seek(0, IO.SeekOrigin.End)
         mBinaryWriter = New IO.BinaryWriter(mFileStream, System.Text.Encoding.UTF8)
       End If
       Return True
@@ -739,6 +740,7 @@ Public Class PriceBar
       mEnd = FindIndex(mEndDate, True, False, loadFromDB)
     End If
     If mStart > mEnd Then
+      If bCloseFile = True Then ClosePriceFile()
       Return Nothing
     End If
     ReDim dates(mEnd - mStart)
@@ -816,11 +818,13 @@ Public Class PriceBar
       i = FindIndex(startDate, PriceBar.BarDateComparison.GreaterThanOrEqualTo, dummy)
       j = FindIndex(endDate, PriceBar.BarDateComparison.LessThan, dummy)
     Catch ex As Exception
+      If bCloseFile = True Then ClosePriceFile()
       Return Nothing
     End Try
 
     'Make sure the file isn't empty
     If i > j Then
+      If bCloseFile = True Then ClosePriceFile()
       Return Nothing
     End If
 

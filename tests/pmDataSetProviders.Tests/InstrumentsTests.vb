@@ -420,6 +420,24 @@ Public Class InstrumentsTests
     End Sub
 
     <Fact>
+    Public Sub BarsAreAppendedAfterTheLastOneAndQueriesThatFindNoneLetTheFileGo()
+        Dim priceID As Integer = FileID()
+        WriteBars(priceID, 2)
+        Dim queries As Func(Of Object)() = {Function() New PriceBar(priceID, mDay.AddHours(1), mDay.AddHours(2)).GetDates(),
+            Function() New PriceBar(priceID).GetBarsForDateRange(mDay.AddDays(9), mDay.AddDays(10)),
+            Function() New PriceBar(priceID).GetBarsForDateRange(mDay.AddHours(1), mDay.AddDays(1))}
+        For i As Integer = 0 To queries.Length - 1
+            Assert.Null(queries(i)())
+            ' The file opens for appending only once the query has let it go.
+            Using bars As New PriceBar(priceID)
+                Assert.True(bars.OpenPriceFile(False), "after query " & i)
+                bars.AppendBar(mDay.AddDays(2 + i), 1, 1, 1, 12 + i, 1, 1)
+            End Using
+        Next
+        Assert.Equal({10.0, 11.0, 12.0, 13.0, 14.0}, New PriceBar(priceID).GetAllBars().Select(Function(b) b.closePrice))
+    End Sub
+
+    <Fact>
     Public Sub RollRateFilesAreWrittenReadAndDeleted()
         Dim rateID As Integer = FileID()
         Using rates As New RollRateFactors(rateID)
