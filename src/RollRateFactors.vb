@@ -114,7 +114,8 @@ Public Class RollRateFactors
     '--------------------------------------------------------------------------------------
     Public Function OpenRollRateFile(ByVal bReadOnly As Boolean) As Boolean
 
-        ' Only one of br and bw is set. Lookups and reads need br, appends need bw.
+        ' Only one of br and bw is set. Lookups and reads need br, appends need bw, which writes
+        ' after the last record.
         OpenRollRateFile = True
 
         If Not File.Exists(fileName) Then
@@ -129,6 +130,7 @@ Public Class RollRateFactors
                 br = New BinaryReader(fs, Encoding.UTF8)
                 bw = Nothing
             Else
+                fs.Seek(0, SeekOrigin.End)
                 bw = New BinaryWriter(fs, Encoding.UTF8)
                 br = Nothing
             End If
@@ -364,11 +366,14 @@ Public Class RollRateFactors
                     End If
                 Case Else
                     ' An EqualTo search with no exact date match throws MissingItemException.
+                    If bClosedFileAtEnd Then CloseRollRateFile()
                     Throw New dspExceptions.MissingItemException(MissingItemException.MissingItemType.RollRate, "")
             End Select
         End If
-        If iCurRec < 0 Then Throw New dspExceptions.MissingItemException(MissingItemException.MissingItemType.RollRate, "")
-        If (iCurRec * rollrateBarFileRecSize) >= fs.Length Then Throw New dspExceptions.MissingItemException(MissingItemException.MissingItemType.RollRate, "")
+        If iCurRec < 0 OrElse (iCurRec * rollrateBarFileRecSize) >= fs.Length Then
+            If bClosedFileAtEnd Then CloseRollRateFile()
+            Throw New dspExceptions.MissingItemException(MissingItemException.MissingItemType.RollRate, "")
+        End If
 
         rateDateFound = GetBarDateFromFile(iCurRec)
 
@@ -532,11 +537,13 @@ Public Class RollRateFactors
             rateStart = FindIndex(startDate, BarDateComparison.GreaterThanOrEqualTo, foundDate)
             rateEnd = FindIndex(endDate, BarDateComparison.LessThan, foundDate)
         Catch ex As Exception
+            If openedFile Then CloseRollRateFile()
             Return Nothing
         End Try
 
         ' Returns Nothing if either lookup throws or the range is empty.
         If rateStart > rateEnd Then
+            If openedFile Then CloseRollRateFile()
             Return Nothing
         Else
             ' The record before startDate is included when there is one. For example, with daily

@@ -465,6 +465,28 @@ Public Class InstrumentsTests
     End Sub
 
     <Fact>
+    Public Sub RollRatesAreAppendedAfterTheLastOneAndLookupsThatFindNoneLetTheFileGo()
+        Dim rateID As Integer = FileID()
+        Using rates As New RollRateFactors(rateID)
+            Assert.True(rates.CreateRollRateFile())
+            rates.AppendRollRate(New RollRateRecord With {.RateDate = mDay})
+        End Using
+        Dim found As Date
+        Dim lookups As Func(Of Boolean)() = {Function() New RollRateFactors(rateID).GetRollRateFileStartIdx(mDay.AddDays(-1), 0, True, found) >= 0,
+            Function() New RollRateFactors(rateID).GetRollRatesForDateRange(mDay.AddDays(9), mDay.AddDays(10)) IsNot Nothing,
+            Function() New RollRateFactors(rateID).GetRollRatesForDateRange(mDay.AddHours(1), mDay.AddDays(1)) IsNot Nothing}
+        For i As Integer = 0 To lookups.Length - 1
+            Assert.False(lookups(i)())
+            Assert.True(New RollRateFactors().RollDataExistsForDateRange(rateID, mDay.AddHours(1), mDay.AddDays(i)), "after lookup " & i)
+            Using rates As New RollRateFactors(rateID)
+                Assert.True(rates.OpenRollRateFile(False))
+                rates.AppendRollRate(New RollRateRecord With {.RateDate = mDay.AddDays(1 + i), .LongRate = 1 + i})
+            End Using
+        Next
+        Assert.Equal({0.0, 1.0, 2.0, 3.0}, New RollRateFactors(rateID).GetAllBars().Select(Function(r) r.LongRate))
+    End Sub
+
+    <Fact>
     Public Sub ExchangeRatesAreBuiltFromBidAndAskFilesAndReadByDate()
         Dim bid As Integer = FileID()
         Dim ask As Integer = FileID()
