@@ -2487,10 +2487,12 @@ Public Class dspInstrument
                         sRec = Split(s, "-")
                         ' Lines with fewer than 12 dash-separated fields are skipped, blank lines
                         ' included. The record is reused between lines and initialised again for
-                        ' each one.
+                        ' each one, its asset class back to NotSet so that SetInvestmentType
+                        ' derives it from this line's category.
                         If sRec.Length >= 12 Then
                             ' Instrument
                             InitializeInstrumentRecord(inst)
+                            inst.AssetClass = FutureAssetTypes.NotSet
                             inst.Symbol = sRec(0)
                             inst.SymbolRoot = sRec(1)
                             inst.Exchange = sRec(2)

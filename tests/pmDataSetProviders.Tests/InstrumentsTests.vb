@@ -186,6 +186,21 @@ Public Class InstrumentsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Logs on to the platform, which knows the symbols; the import asks it for each one's trading
+    ''' sessions.
+    ''' </summary>
+    Private Shared Sub LogOnKnowing(ByVal symbols As IEnumerable(Of String))
+        Dim marketData As String = Path.Combine(TestData.Root(), "MarketData")
+        Directory.CreateDirectory(marketData)
+        File.AppendAllLines(Path.Combine(marketData, "Symbols.csv"),
+                            symbols.Select(Function(s) s & "," & s & ",Stock," & "NYSE," & CInt(BBGLCategory.Stock) & ",USD,0,0.25,50,,1/1430/390"))
+        dspMarketDataProvider.DisposeInstance()
+        CALUserEntitlements.Granted.Add(New Entitlements With {.AppId = 23, .Id = 200, .Value = 1})
+        dspMarketDataProvider.Instance.Logon("tester")
+        CALUserEntitlements.Granted.Clear()
+    End Sub
+
     <Fact>
     Public Sub SymbolsAreImportedFromTheSymbolFilesAndThroughThePlugIn()
         Dim symbols As String() = {Unique("IMA"), Unique("IMB"), Unique("IMC")}
@@ -197,15 +212,7 @@ Public Class InstrumentsTests
         Assert.Equal(symbols.Take(2), instruments.ProcessSymbolListFile(symbolFile))
         Assert.False(File.Exists(symbolFile))
 
-        ' The platform knows the symbols; the import asks it for each one's trading sessions.
-        Dim marketData As String = Path.Combine(TestData.Root(), "MarketData")
-        Directory.CreateDirectory(marketData)
-        File.AppendAllLines(Path.Combine(marketData, "Symbols.csv"),
-                            symbols.Select(Function(s) s & "," & s & ",Stock," & "NYSE," & CInt(BBGLCategory.Stock) & ",USD,0,0.25,50,,1/1430/390"))
-        dspMarketDataProvider.DisposeInstance()
-        CALUserEntitlements.Granted.Add(New Entitlements With {.AppId = 23, .Id = 200, .Value = 1})
-        dspMarketDataProvider.Instance.Logon("tester")
-        CALUserEntitlements.Granted.Clear()
+        LogOnKnowing(symbols)
         Dim plugIn As String = Path.Combine(dspDirectoryMapper.Instance().Base, "PriceManager.dll")
         Try
             File.WriteAllLines(symbolFile, {lines(0), "too-short"})
@@ -229,6 +236,23 @@ Public Class InstrumentsTests
             dspMarketDataProvider.DisposeInstance()
             File.Delete(symbolFile)
             If Path.GetDirectoryName(plugIn) <> AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) Then File.Delete(plugIn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EachSymbolLineImportsFromItsOwnCategoryAndTheSymbolFileIsWhereThePlugInReadsIt()
+        Dim symbols As String() = {Unique("FUA"), Unique("STK"), Unique("FUB")}
+        Dim instruments As New dspInstrument
+        LogOnKnowing(symbols)
+        Try
+            File.WriteAllLines(instruments.SymbolDataFileName,
+                               symbols.Select(Function(s, i) s & "-" & s & "-NYMEX-" & If(i = 1, Stock, 0) & "-1-1-930-1600-3-2001-6-2002-" & s))
+            instruments.ProcessSymbolInfoFile(instruments.SymbolDataFileName)
+            Assert.Equal({1, 50}, {instruments.GetInstrumentBySymbol(symbols(1), PriceSourceID.TradeStation).InvestmentType,
+                                   Scalar("SELECT Margin FROM Instrument WHERE Name='" & symbols(1) & "'")})
+            Assert.True(instruments.GetInstrumentID(symbols(2), PriceSourceID.TradeStation, 0) > 0)
+        Finally
+            dspMarketDataProvider.DisposeInstance()
         End Try
     End Sub
 
