@@ -63,7 +63,8 @@ Namespace TsShareNet
 
         ''' <summary>
         ''' Path of a platform folder. The program folder always exists; others are created with
-        ''' SpecialFolderOption.Create.
+        ''' SpecialFolderOption.Create. The Templates folder's path ends with the directory separator,
+        ''' as the platform's does: a file name is joined to it without one.
         ''' </summary>
         Public Shared Function GetFolderPath(folder As SpecialFolder, Optional [option] As SpecialFolderOption = SpecialFolderOption.None) As String
             Dim name As String
@@ -75,7 +76,7 @@ Namespace TsShareNet
                 Case SpecialFolder.CommonApplicationDataDir
                     name = "Common"
                 Case SpecialFolder.Templates
-                    name = "Templates"
+                    name = "Templates" & Path.DirectorySeparatorChar
                 Case SpecialFolder.ProjectDir
                     name = "Projects"
                 Case SpecialFolder.LogsDir

@@ -241,18 +241,28 @@ Public Class InstrumentsTests
 
     <Fact>
     Public Sub EachSymbolLineImportsFromItsOwnCategoryAndTheSymbolFileIsWhereThePlugInReadsIt()
-        Dim symbols As String() = {Unique("FUA"), Unique("STK"), Unique("FUB")}
+        Dim symbols As String() = {Unique("FUA"), Unique("STK"), Unique("FUB"), Unique("PLG")}
         Dim instruments As New dspInstrument
+        Dim lines As String() = symbols.Select(Function(s, i) s & "-" & s & "-NYMEX-" & If(i Mod 2 = 1, Stock, 0) & "-1-1-930-1600-3-2001-6-2002-" & s).ToArray()
         LogOnKnowing(symbols)
+        Dim plugIn As String = Path.Combine(dspDirectoryMapper.Instance().Base, "PriceManager.dll")
         Try
-            File.WriteAllLines(instruments.SymbolDataFileName,
-                               symbols.Select(Function(s, i) s & "-" & s & "-NYMEX-" & If(i = 1, Stock, 0) & "-1-1-930-1600-3-2001-6-2002-" & s))
+            File.WriteAllLines(instruments.SymbolDataFileName, lines.Take(3))
             instruments.ProcessSymbolInfoFile(instruments.SymbolDataFileName)
             Assert.Equal({1, 50}, {instruments.GetInstrumentBySymbol(symbols(1), PriceSourceID.TradeStation).InvestmentType,
                                    Scalar("SELECT Margin FROM Instrument WHERE Name='" & symbols(1) & "'")})
             Assert.True(instruments.GetInstrumentID(symbols(2), PriceSourceID.TradeStation, 0) > 0)
+
+            ' The plug-in reads the symbol file in the platform's Templates folder, where
+            ' SymbolDataFileName puts it.
+            File.WriteAllLines(instruments.SymbolDataFileName, lines.Skip(3))
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PriceManager.dll"), plugIn, True)
+            Assert.ThrowsAny(Of Exception)(Function() instruments.GetInstrumentsFromSymbolManager({symbols(3)}, PriceSourceID.TradeStation, Stock))
+            Assert.True(instruments.GetInstrumentID(symbols(3), PriceSourceID.TradeStation, Stock) > 0)
         Finally
             dspMarketDataProvider.DisposeInstance()
+            File.Delete(instruments.SymbolDataFileName)
+            If Path.GetDirectoryName(plugIn) <> AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) Then File.Delete(plugIn)
         End Try
     End Sub
 
