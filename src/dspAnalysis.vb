@@ -325,10 +325,9 @@ Partial Public Class dspAnalysis
                 ' deleted even if the folder cannot be listed.
                 Try
                     ' Files are listed in the execution's external files folder by
-                    ' "<execution>_*_<analysis>*.*" and kept when the number that starts their
-                    ' third "_" field is the analysis's. For execution 12 and analysis 5 that keeps
-                    ' "12_E_5.tlf", "12_E_5_4.tlf" and "12_T_5WF_.tlf", not "12_E_4_5.tlf".
-                    Dim files As String() = Directory.GetFiles(dspBase.ResultsExternalFilesPath(iExecutionCount), iExecutionCount.ToString() + "_*_" + iAnalysis.ToString() + "*.*").Where(Function(f) Val(Path.GetFileName(f).Split("_"c)(2)) = iAnalysis).ToArray()
+                    ' "<execution>_*_<analysis>*.*" and kept when IsAnalysisFile finds the
+                    ' analysis's ID in their analysis field.
+                    Dim files As String() = Directory.GetFiles(dspBase.ResultsExternalFilesPath(iExecutionCount), iExecutionCount.ToString() + "_*_" + iAnalysis.ToString() + "*.*").Where(Function(f) IsAnalysisFile(f, iAnalysis)).ToArray()
                     For Each fileName As String In files
                         ' Each file is deleted in its own Try, so one file that cannot be deleted
                         ' does not stop the rest.

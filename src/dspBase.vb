@@ -423,9 +423,17 @@ Public Class dspBase
     Private Shared Sub DeleteFiles(ByVal sDir As String, ByVal pattern As String, Optional ByVal analysisID As Integer = -1)
         If Not Directory.Exists(sDir) Then Exit Sub
         For Each f As String In Directory.GetFiles(sDir, pattern)
-            If analysisID < 0 OrElse Val(Path.GetFileName(f).Split("_"c)(2)) = analysisID Then File.Delete(f)
+            If analysisID < 0 OrElse IsAnalysisFile(f, analysisID) Then File.Delete(f)
         Next
     End Sub
+
+    ''' <summary>
+    ''' True when the number that starts the file name's third "_" field is analysisID: for analysis 5,
+    ''' "12_E_5.tlf", "12_E_5_4.tlf" and "12_T_5WF_.tlf", not "12_E_4_5.tlf".
+    ''' </summary>
+    Protected Shared Function IsAnalysisFile(ByVal fileName As String, ByVal analysisID As Integer) As Boolean
+        Return Val(Path.GetFileName(fileName).Split("_"c)(2)) = analysisID
+    End Function
 
     Private Shared Function ResultsDBFile(ByVal execID As Integer) As String
         Return Path.Combine(dspDirectoryMapper.Instance().DatabaseResultsDir, "pexResultDB" & execID.ToString() & ".sdf")
