@@ -112,12 +112,21 @@ Namespace Data
 
             Dim aResult As New Database()
             ' Connect opens the file before it is cached. If opening fails, nothing is added.
-            ' Dictionary.Add throws if dbFile is already a key.
+            ' If another thread cached dbFile first, that instance is returned and this one is closed.
             aResult.Connect(GenerateConnectionString(dbFile))
 
+            Dim aCached As IPmDatabase = Nothing
             SyncLock m_InternalLock
-                m_MainDBCache.Add(dbFile, aResult)
+                If Not m_MainDBCache.TryGetValue(dbFile, aCached) Then
+                    m_MainDBCache.Add(dbFile, aResult)
+                End If
             End SyncLock
+
+            If Not IsNothing(aCached) Then
+                aResult.Disconnect()
+                aResult.Dispose()
+                Return aCached
+            End If
 
             Return aResult
         End Function
