@@ -341,24 +341,24 @@ Public Class PortfolioConstraint
         sql = "Insert Into Portfolio_ConstraintParameter (PortfolioID,ConstraintType,Name,ParamType,ParamValue) Values (@PortfolioID,@ConstraintType,@Name,@ParamType,@ParamValue)"
 
         ' One command is built, and its parameters are refilled for each record.
-        Dim cmd1 As New SqlCeCommand
-        cmd1 = New SqlCeCommand(sql)
-        cmd1.Parameters.Add("@PortfolioID", SqlDbType.Int)
-        cmd1.Parameters.Add("@ConstraintType", SqlDbType.Int)
-        cmd1.Parameters.Add("@Name", SqlDbType.NVarChar, 100)
-        cmd1.Parameters.Add("@ParamType", SqlDbType.Int)
-        cmd1.Parameters.Add("@ParamValue", SqlDbType.NVarChar, 100)
+        Using cmd1 As New SqlCeCommand(sql)
+            cmd1.Parameters.Add("@PortfolioID", SqlDbType.Int)
+            cmd1.Parameters.Add("@ConstraintType", SqlDbType.Int)
+            cmd1.Parameters.Add("@Name", SqlDbType.NVarChar, 100)
+            cmd1.Parameters.Add("@ParamType", SqlDbType.Int)
+            cmd1.Parameters.Add("@ParamValue", SqlDbType.NVarChar, 100)
 
-        For Each constraintParameterRecord As ConstraintParameterRecord In GetConstraintParameters()
-            cmd1.Parameters("@PortfolioID").Value = thePortfolioID
-            cmd1.Parameters("@ConstraintType").Value = CInt(ConstraintType)
-            cmd1.Parameters("@Name").Value = constraintParameterRecord.Name
-            cmd1.Parameters("@ParamType").Value = constraintParameterRecord.Type
-            ' The Double is stored as text. Load parses it with the regional settings, so the
-            ' read-back depends on the current culture.
-            cmd1.Parameters("@ParamValue").Value = constraintParameterRecord.Value
-            DatabasePool.Instance(theDatabase).ExecuteNonQueryCmd(cmd1)
-        Next
+            For Each constraintParameterRecord As ConstraintParameterRecord In GetConstraintParameters()
+                cmd1.Parameters("@PortfolioID").Value = thePortfolioID
+                cmd1.Parameters("@ConstraintType").Value = CInt(ConstraintType)
+                cmd1.Parameters("@Name").Value = constraintParameterRecord.Name
+                cmd1.Parameters("@ParamType").Value = constraintParameterRecord.Type
+                ' The Double is stored as text. Load parses it with the regional settings, so the
+                ' read-back depends on the current culture.
+                cmd1.Parameters("@ParamValue").Value = constraintParameterRecord.Value
+                DatabasePool.Instance(theDatabase).ExecuteNonQueryCmd(cmd1)
+            Next
+        End Using
     End Sub
 
     Public Shared Function Load(ByVal thePortfolioID As Integer, ByVal theConstraintType As enumConstraintType, Optional ByVal theDatabase As String = Nothing) As PortfolioConstraint
