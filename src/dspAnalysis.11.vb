@@ -327,69 +327,73 @@ Partial Public Class dspAnalysis
                         iVersion = aReader.ReadInt32
                         If iVersion = -1 Then Exit While
                     Catch ex As Exception
-                        ' Only the read of this leading Int32 is guarded. The records already
-                        ' added stay in mTradeResults.
+                        ' A record cut short here or in the fields below ends the read. The
+                        ' records already added stay in mTradeResults.
                         Exit While  'terminated because incomplete record (usually, got killed)
                     End Try
 
-                    Dim tmpTradeResult As New TradeResultRecord
-                    tmpTradeResult.InstrumentID = aReader.ReadInt32
-                    tmpTradeResult.Symbol = aReader.ReadString
-                    tmpTradeResult.AverageTrade = aReader.ReadDouble
-                    tmpTradeResult.AverageTradeBars = aReader.ReadDouble
-                    tmpTradeResult.AverageTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
-                    tmpTradeResult.AverageWinTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
-                    tmpTradeResult.AverageLoseTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
-                    tmpTradeResult.AverageTradePercent = aReader.ReadDouble
-                    tmpTradeResult.MaxConsecutiveLosers = aReader.ReadInt32
-                    tmpTradeResult.MaxConsecutiveWinners = aReader.ReadInt32
-                    tmpTradeResult.NumLosingTrades = aReader.ReadInt32
-                    tmpTradeResult.NumWinningTrades = aReader.ReadInt32
-                    tmpTradeResult.MaxLoss = aReader.ReadDouble
-                    tmpTradeResult.MaxWin = aReader.ReadDouble
-                    tmpTradeResult.MaxWinPct = aReader.ReadDouble
-                    tmpTradeResult.MaxLossPct = aReader.ReadDouble
-                    tmpTradeResult.NetProfit = aReader.ReadDouble
-                    tmpTradeResult.PercentProfitable = aReader.ReadDouble
-                    tmpTradeResult.ProfitFactor = aReader.ReadDouble
-                    tmpTradeResult.StdDevTrade = aReader.ReadDouble
-                    tmpTradeResult.StdDevTradePct = aReader.ReadDouble
-                    tmpTradeResult.SumTradePercent = aReader.ReadDouble
-                    tmpTradeResult.GrossLoss = aReader.ReadDouble
-                    tmpTradeResult.GrossProfit = aReader.ReadDouble
-                    tmpTradeResult.NumTrades = aReader.ReadInt32
-                    tmpTradeResult.WinLossRatio = aReader.ReadDouble
-                    tmpTradeResult.CommissionPaid = aReader.ReadDouble
-                    tmpTradeResult.CommissionPaidOnFutures = aReader.ReadDouble
-                    tmpTradeResult.CommissionPaidOnEquities = aReader.ReadDouble
-                    tmpTradeResult.CommissionPaidOnCurrencies = aReader.ReadDouble
-                    tmpTradeResult.OpenPositionGrossProfit = aReader.ReadDouble
-                    tmpTradeResult.OpenPositionGrossLoss = aReader.ReadDouble
-                    tmpTradeResult.OpenPositionProfit = aReader.ReadDouble
-                    tmpTradeResult.MaxTradeRunup = aReader.ReadDouble
-                    tmpTradeResult.MaxTradeRunupDate = DateTime.FromBinary(aReader.ReadInt64)
-                    tmpTradeResult.MaxTradeRunupPct = aReader.ReadDouble
-                    tmpTradeResult.MaxTradeRunupPctDate = DateTime.FromBinary(aReader.ReadInt64)
-                    tmpTradeResult.MaxTradeDrawdown = aReader.ReadDouble
-                    tmpTradeResult.MaxTradeDrawdownDate = DateTime.FromBinary(aReader.ReadInt64)
-                    tmpTradeResult.MaxTradeDrawdownPct = aReader.ReadDouble
-                    tmpTradeResult.MaxTradeDrawdownPctDate = DateTime.FromBinary(aReader.ReadInt64)
-                    tmpTradeResult.AverageTradeRunup = aReader.ReadDouble
-                    tmpTradeResult.AverageTradeRunupPct = aReader.ReadDouble
-                    tmpTradeResult.AverageTradeDrawdown = aReader.ReadDouble
-                    tmpTradeResult.AverageTradeDrawdownPct = aReader.ReadDouble
-                    tmpTradeResult.StdDevTradeRunup = aReader.ReadDouble
-                    tmpTradeResult.StdDevTradeRunupPct = aReader.ReadDouble
-                    tmpTradeResult.StdDevTradeDrawdown = aReader.ReadDouble
-                    tmpTradeResult.StdDevTradeDrawdownPct = aReader.ReadDouble
-                    tmpTradeResult.AverageTotalEfficiency = aReader.ReadDouble
-                    tmpTradeResult.StdDevTotalEfficiency = aReader.ReadDouble
-                    tmpTradeResult.AverageEntryEfficiency = aReader.ReadDouble
-                    tmpTradeResult.StdDevEntryEfficiency = aReader.ReadDouble
-                    tmpTradeResult.AverageExitEfficiency = aReader.ReadDouble
-                    tmpTradeResult.StdDevExitEfficiency = aReader.ReadDouble
+                    Try
+                        Dim tmpTradeResult As New TradeResultRecord
+                        tmpTradeResult.InstrumentID = aReader.ReadInt32
+                        tmpTradeResult.Symbol = aReader.ReadString
+                        tmpTradeResult.AverageTrade = aReader.ReadDouble
+                        tmpTradeResult.AverageTradeBars = aReader.ReadDouble
+                        tmpTradeResult.AverageTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
+                        tmpTradeResult.AverageWinTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
+                        tmpTradeResult.AverageLoseTradeTime = TimeSpan.FromTicks(aReader.ReadInt64)
+                        tmpTradeResult.AverageTradePercent = aReader.ReadDouble
+                        tmpTradeResult.MaxConsecutiveLosers = aReader.ReadInt32
+                        tmpTradeResult.MaxConsecutiveWinners = aReader.ReadInt32
+                        tmpTradeResult.NumLosingTrades = aReader.ReadInt32
+                        tmpTradeResult.NumWinningTrades = aReader.ReadInt32
+                        tmpTradeResult.MaxLoss = aReader.ReadDouble
+                        tmpTradeResult.MaxWin = aReader.ReadDouble
+                        tmpTradeResult.MaxWinPct = aReader.ReadDouble
+                        tmpTradeResult.MaxLossPct = aReader.ReadDouble
+                        tmpTradeResult.NetProfit = aReader.ReadDouble
+                        tmpTradeResult.PercentProfitable = aReader.ReadDouble
+                        tmpTradeResult.ProfitFactor = aReader.ReadDouble
+                        tmpTradeResult.StdDevTrade = aReader.ReadDouble
+                        tmpTradeResult.StdDevTradePct = aReader.ReadDouble
+                        tmpTradeResult.SumTradePercent = aReader.ReadDouble
+                        tmpTradeResult.GrossLoss = aReader.ReadDouble
+                        tmpTradeResult.GrossProfit = aReader.ReadDouble
+                        tmpTradeResult.NumTrades = aReader.ReadInt32
+                        tmpTradeResult.WinLossRatio = aReader.ReadDouble
+                        tmpTradeResult.CommissionPaid = aReader.ReadDouble
+                        tmpTradeResult.CommissionPaidOnFutures = aReader.ReadDouble
+                        tmpTradeResult.CommissionPaidOnEquities = aReader.ReadDouble
+                        tmpTradeResult.CommissionPaidOnCurrencies = aReader.ReadDouble
+                        tmpTradeResult.OpenPositionGrossProfit = aReader.ReadDouble
+                        tmpTradeResult.OpenPositionGrossLoss = aReader.ReadDouble
+                        tmpTradeResult.OpenPositionProfit = aReader.ReadDouble
+                        tmpTradeResult.MaxTradeRunup = aReader.ReadDouble
+                        tmpTradeResult.MaxTradeRunupDate = DateTime.FromBinary(aReader.ReadInt64)
+                        tmpTradeResult.MaxTradeRunupPct = aReader.ReadDouble
+                        tmpTradeResult.MaxTradeRunupPctDate = DateTime.FromBinary(aReader.ReadInt64)
+                        tmpTradeResult.MaxTradeDrawdown = aReader.ReadDouble
+                        tmpTradeResult.MaxTradeDrawdownDate = DateTime.FromBinary(aReader.ReadInt64)
+                        tmpTradeResult.MaxTradeDrawdownPct = aReader.ReadDouble
+                        tmpTradeResult.MaxTradeDrawdownPctDate = DateTime.FromBinary(aReader.ReadInt64)
+                        tmpTradeResult.AverageTradeRunup = aReader.ReadDouble
+                        tmpTradeResult.AverageTradeRunupPct = aReader.ReadDouble
+                        tmpTradeResult.AverageTradeDrawdown = aReader.ReadDouble
+                        tmpTradeResult.AverageTradeDrawdownPct = aReader.ReadDouble
+                        tmpTradeResult.StdDevTradeRunup = aReader.ReadDouble
+                        tmpTradeResult.StdDevTradeRunupPct = aReader.ReadDouble
+                        tmpTradeResult.StdDevTradeDrawdown = aReader.ReadDouble
+                        tmpTradeResult.StdDevTradeDrawdownPct = aReader.ReadDouble
+                        tmpTradeResult.AverageTotalEfficiency = aReader.ReadDouble
+                        tmpTradeResult.StdDevTotalEfficiency = aReader.ReadDouble
+                        tmpTradeResult.AverageEntryEfficiency = aReader.ReadDouble
+                        tmpTradeResult.StdDevEntryEfficiency = aReader.ReadDouble
+                        tmpTradeResult.AverageExitEfficiency = aReader.ReadDouble
+                        tmpTradeResult.StdDevExitEfficiency = aReader.ReadDouble
 
-                    Me.mTradeResults.Add(tmpTradeResult)
+                        Me.mTradeResults.Add(tmpTradeResult)
+                    Catch ex As Exception
+                        Exit While  'terminated because incomplete record (usually, got killed)
+                    End Try
                 End While
             End Using
         End If
@@ -525,32 +529,35 @@ NoGood:
 
         Dim loadTable As DataTable = defineTraceLogTable(dataformatID)
         lstream.Position = 0
-        While lstream.Position < lstream.Length
-            Dim loadRow As DataRow
-            loadRow = loadTable.NewRow
-            Try
-                Dim iVersion As Integer = lReader.ReadInt32
-                If iVersion = -1 Then Exit While
+        Try
+            While lstream.Position < lstream.Length
+                Dim loadRow As DataRow
+                loadRow = loadTable.NewRow
+                Try
+                    Dim iVersion As Integer = lReader.ReadInt32
+                    If iVersion = -1 Then Exit While
 
-            Catch ex As Exception
-                Exit While  'terminated because incomplete record (usually, got killed)
-            End Try
+                Catch ex As Exception
+                    Exit While  'terminated because incomplete record (usually, got killed)
+                End Try
 
-            ' The leading Int32 of each record, the execID from saveTempLog, is discarded.
-            ' AnalysisID comes from the parameter instead.
-            loadRow.Item("AnalysisID") = analysisID
-            loadRow.Item("LogContextID") = lReader.ReadInt32
-            loadRow.Item("LogContext2ID") = lReader.ReadInt32
-            loadRow.Item("BarDate") = DateTime.FromBinary(lReader.ReadInt64)
-            ' LogTypeID is the same for every row and comes from the mapped TLType, not from the
-            ' file.
-            loadRow.Item("LogTypeID") = CInt(aenumTLType)
-            loadRow.Item("LogText") = lReader.ReadString
+                ' The leading Int32 of each record, the execID from saveTempLog, is discarded.
+                ' AnalysisID comes from the parameter instead.
+                loadRow.Item("AnalysisID") = analysisID
+                loadRow.Item("LogContextID") = lReader.ReadInt32
+                loadRow.Item("LogContext2ID") = lReader.ReadInt32
+                loadRow.Item("BarDate") = DateTime.FromBinary(lReader.ReadInt64)
+                ' LogTypeID is the same for every row and comes from the mapped TLType, not from the
+                ' file.
+                loadRow.Item("LogTypeID") = CInt(aenumTLType)
+                loadRow.Item("LogText") = lReader.ReadString
 
-            loadTable.Rows.Add(loadRow)
-        End While
-        ' Closing the reader also closes lstream.
-        lReader.Close()
+                loadTable.Rows.Add(loadRow)
+            End While
+        Finally
+            ' Closing the reader also closes lstream.
+            lReader.Close()
+        End Try
 
 
         Return loadTable
@@ -586,6 +593,7 @@ NoGood:
                 ' it is logged.
                 PexErrorLog.Write("Error Saving Temp Trace Log - " & fn & ". Record " & (i + 1).ToString &
                                   " of " & log.Count.ToString)
+                lWriter.Close()
                 Throw
             End Try
         Next

@@ -165,6 +165,9 @@ Public Class AnalysesTests
                 a.SaveInstrumentEquityCurve(1, {1000.0, -2000.0})
             End Sub)
         aSaved.AddExecWFSettings(aRun, 3, #1/1/2021#, #6/30/2021#, "Len=12")
+        ' A last trade-results record cut short after its leading Int32 ends the read.
+        Dim aTrf As String = Path.Combine(dspBase.ResultsExternalFilesPath(aRun), aRun & "_TR_" & aSaved.DetailId & ".trf")
+        File.WriteAllBytes(aTrf, File.ReadAllBytes(aTrf).Concat(BitConverter.GetBytes(aSaved.DetailId)).Concat({CByte(1), CByte(0)}).ToArray())
 
         Dim r As New dspAnalysis()
         r.LoadDetails(aSaved.DetailId)
@@ -181,7 +184,7 @@ Public Class AnalysesTests
         Assert.Equal(0, r.SystemGroups.Rows.Count + r.Strategies.Rows.Count)
         Assert.Equal(250.0, CDbl(r.TradeTable.Rows(0)("Profit")))
         Assert.Equal(800.0, r.TotalReturn)
-        Assert.Equal(3, r.TradeResults(0).NumTrades)
+        Assert.Equal(3, r.TradeResults.Single().NumTrades)
         Assert.Equal({99000.0}, r.EquityTable(True, 1).Rows.Cast(Of DataRow).Select(Function(x) CDbl(x("Equity"))))
         Assert.Equal({1000.0, -2000.0}, r.LoadInstrumentEquityCurve(1))
         Dim aTrace As DataTable = r.TraceLogTable(enumTraceLogType.MoneyManagement)
