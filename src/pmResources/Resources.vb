@@ -99,6 +99,7 @@ Namespace Global.pmResources.Properties
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN As String = "Average Annual Return"
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_DESC As String = "The average of the yearly returns."
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT As String = "Average Annual Return %"
+        Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT_DESC As String = "The average of the yearly returns, as a percentage of equity."
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSING_TRADE_LENGTH As String = "Average Losing Trade Length"
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSING_TRADE_LENGTH_DESC As String = "The average time a losing trade was open."
         Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSS_DESC As String = "The gross loss divided by the number of losing trades."
