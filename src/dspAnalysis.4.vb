@@ -313,7 +313,7 @@ Partial Public Class dspAnalysis
                             index = 1
                             For j As Integer = 1 To instCount
                                 If Not Double.TryParse(dr(index), Globalization.NumberStyles.Number, CultureInfo.InvariantCulture, fl) Then fl = Double.NaN
-                                If fl <> Double.NaN Then
+                                If Not Double.IsNaN(fl) Then
                                     data(index) = mFormatter.FormatPercentage(fl, pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE)
                                 Else
                                     data(index) = ""
@@ -422,7 +422,7 @@ Partial Public Class dspAnalysis
                             index = 1
                             For j As Integer = 1 To instCount
                                 If Not Double.TryParse(dr(index), Globalization.NumberStyles.Number, CultureInfo.InvariantCulture, fl) Then fl = Double.NaN
-                                If fl <> Double.NaN Then
+                                If Not Double.IsNaN(fl) Then
                                     data(index) = mFormatter.FormatPercentage(fl, pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE)
                                 Else
                                     data(index) = ""
