@@ -360,9 +360,9 @@ Partial Public Class dspAnalysis
                             ' FromOADate throws on NaN and on values outside the OLE date range.
                             ' An unparsable or out-of-range cell therefore ends in the Catch, and
                             ' this drawdown date row is dropped as a whole.
-                            Dim max_date As String = If(DateTime.Compare(DateTime.FromOADate(max_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(max_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
-                            Dim sd_date As String = If(DateTime.Compare(DateTime.FromOADate(sd_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(sd_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
-                            Dim avg_date As String = If(DateTime.Compare(DateTime.FromOADate(avg_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(avg_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim max_date As String = If(DateTime.Compare(DateTime.FromOADate(max_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(max_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim sd_date As String = If(DateTime.Compare(DateTime.FromOADate(sd_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(sd_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim avg_date As String = If(DateTime.Compare(DateTime.FromOADate(avg_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(avg_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
 
                             AddEquityResultsDataRow(dtEquityResults, pmResources.Properties.Resources.STR_REPORT_MAXIMUM_DRAWDOWN_DATE, _
                                             max_date, sd_date, avg_date, String.Empty, False, False)
@@ -409,9 +409,9 @@ Partial Public Class dspAnalysis
 
                             ' Same date handling as the maximum drawdown date: NaN or an
                             ' out-of-range value throws and the run-up date row is dropped.
-                            Dim max_date As String = If(DateTime.Compare(DateTime.FromOADate(max_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(max_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
-                            Dim sd_date As String = If(DateTime.Compare(DateTime.FromOADate(sd_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(sd_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
-                            Dim avg_date As String = If(DateTime.Compare(DateTime.FromOADate(avg_val), DateTime.MinValue) > 0, Me.mFormatter.Format(DateTime.FromOADate(avg_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim max_date As String = If(DateTime.Compare(DateTime.FromOADate(max_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(max_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim sd_date As String = If(DateTime.Compare(DateTime.FromOADate(sd_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(sd_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
+                            Dim avg_date As String = If(DateTime.Compare(DateTime.FromOADate(avg_val), DateTime.FromOADate(0.0)) > 0, Me.mFormatter.Format(DateTime.FromOADate(avg_val), pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE), String.Empty)
 
                             AddEquityResultsDataRow(dtEquityResults, pmResources.Properties.Resources.STR_REPORT_MAXIMUM_RUNUP_DATE, _
                                             max_date, sd_date, avg_date, String.Empty, False, False)

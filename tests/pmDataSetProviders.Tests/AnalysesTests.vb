@@ -241,8 +241,11 @@ Public Class AnalysesTests
         Assert.Equal({Money(1000.5), Money(400)}, {aTotal("All"), aTotal("MSFT")})
         Assert.Equal(pmResources.Properties.Resources.STR_REPORT_STRATEGY_ANALYSIS, aTrades.Rows(0)("Variables"))
 
-        Dim anEquity As DataTable = a.LoadEquityResultsTable(Table("EquityResults", "FieldID:i,A:s,B:s,C:s", {3002, "1500", "0.015", "0.02"}), US)
+        Dim anEquity As DataTable = a.LoadEquityResultsTable(Table("EquityResults", "FieldID:i,A:s,B:s,C:s", {3002, "1500", "0.015", "0.02"}, {3032, "0", "0", "0"}, {3037, "0", "0", "0"}), US)
         Assert.Equal(pmResources.Properties.Resources.STR_REPORT_ANNUAL_RETURNS, anEquity.Rows(3)("Variables"))
+        ' A drawdown and a run-up date stored as 0 are blank.
+        Dim aDates As DataRow() = anEquity.Select("Variables LIKE '*Date'")
+        Assert.Equal(Enumerable.Repeat("", 6), aDates.SelectMany(Function(x) {CStr(x("Amount")), CStr(x("Amount (%)")), CStr(x("Percent of Fixed Capital"))}))
         Assert.Equal({Money(1500), (0.015).ToString("P2", aUser), (0.02).ToString("P2", aUser)}, {anEquity.Rows(4)("Amount"), anEquity.Rows(4)("Amount (%)"), anEquity.Rows(4)("Percent of Fixed Capital")})
 
         Dim aSettings As DataTable = a.LoadSettingsTable(Table("Settings", "FieldID:i,Name:s,Value:s,Value2:s", {5, "", "", "100000"}, {9, "", "", "2.5"}, {10, "", "", "1"}), US)
