@@ -489,10 +489,10 @@ Partial Public Class dspAnalysis
         ' Title rows leave the value cells blank and both flags False.
         Dim buffer = New List(Of Object)(5)
         buffer.Add(title)
-        For i = 1 To 3
+        For i = 1 To 4
             buffer.Add(String.Empty)
         Next
-        For i = 4 To 5
+        For i = 5 To 6
             buffer.Add(False)
         Next
         table.Rows.Add(buffer.ToArray())

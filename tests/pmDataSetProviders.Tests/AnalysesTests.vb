@@ -243,6 +243,7 @@ Public Class AnalysesTests
 
         Dim anEquity As DataTable = a.LoadEquityResultsTable(Table("EquityResults", "FieldID:i,A:s,B:s,C:s", {3002, "1500", "0.015", "0.02"}, {3032, "0", "0", "0"}, {3037, "0", "0", "0"}), US)
         Assert.Equal(pmResources.Properties.Resources.STR_REPORT_ANNUAL_RETURNS, anEquity.Rows(3)("Variables"))
+        Assert.Equal({"", False, False}, {anEquity.Rows(3)("TooltipText"), anEquity.Rows(3)("CurrencyField"), anEquity.Rows(3)("DirectionalColor")})
         ' A drawdown and a run-up date stored as 0 are blank.
         Dim aDates As DataRow() = anEquity.Select("Variables LIKE '*Date'")
         Assert.Equal(Enumerable.Repeat("", 6), aDates.SelectMany(Function(x) {CStr(x("Amount")), CStr(x("Amount (%)")), CStr(x("Percent of Fixed Capital"))}))
