@@ -111,11 +111,12 @@ Partial Public Class dspAnalysis
             MyPortfolioCommand.Dispose()
 
             'the second table in the hierarchy is the Execution result set
-            MySelectQuery = "Select Distinct Execution.PortfolioID, Execution.ID, Execution.Name as ExecutionName,"
+            MySelectQuery = "Select Execution.PortfolioID, Execution.ID, Execution.Name as ExecutionName,"
             MySelectQuery &= "Execution.Type as ExecutionType, Execution.InitialCapital, Execution.RiskFreeRate, "
             MySelectQuery &= "Execution.StartDate,Execution.EndDate, Execution.IntradayTrading "
-            MySelectQuery &= "From Analysis inner Join Execution on Analysis.ExecutionID = Execution.ID "
+            MySelectQuery &= "From Execution "
             MySelectQuery &= "Inner Join Portfolio on Execution.PortfolioID = Portfolio.ID "
+            MySelectQuery &= "Where Execution.ID IN (Select ExecutionID From Analysis) "
             MySelectQuery &= "Order By Portfolio.Name, Portfolio.ID, Execution.Name, Execution.id"
 
 
@@ -267,7 +268,7 @@ Partial Public Class dspAnalysis
                 If valueStr.StartsWith(CurrentRecord.CurrencySymbol) Then
                     valueStr = valueStr.Substring(CurrentRecord.CurrencySymbol.Length)
                 End If
-                If valueStr.EndsWith(CurrentRecord.CurrencySymbol) Then
+                If Not String.IsNullOrEmpty(CurrentRecord.CurrencySymbol) AndAlso valueStr.EndsWith(CurrentRecord.CurrencySymbol) Then
                     valueStr = valueStr.Replace(CurrentRecord.CurrencySymbol, "")
                 End If
                 ' Currency style is tried first and plain number style second, both in the current

@@ -13,7 +13,7 @@ Public Class AnalysesTests
     Private Shared ReadOnly US As CultureInfo = CultureInfo.GetCultureInfo("en-US")
 
     ''' <summary>A portfolio and a run of it, prepared through dspExecution; returns the run's ID.</summary>
-    Private Shared Function NewRun(Optional ByVal intraday As Boolean = False) As Integer
+    Private Shared Function NewRun(Optional ByVal intraday As Boolean = False, Optional ByVal symbol As String = "$", Optional ByVal format As String = "en-US") As Integer
         TestData.Root()
         Dim aPortfolio As New dspPortfolio()
         Dim aName As String = "h16 " & Guid.NewGuid().ToString("N")
@@ -22,7 +22,7 @@ Public Class AnalysesTests
         Dim aRun As New dspExecution(aPortfolio)
         aRun.Add(New ExecutionRecord With {.Name = aName, .Description = aName, .PortfolioID = aPortfolio.DetailId, .Type = "Price",
                  .InitialCapital = 100000, .StartDate = #1/1/2021#, .EndDate = #12/31/2021#, .IntradayTrading = intraday,
-                 .CurrencyName = "USD", .CurrencySymbol = "$", .CurrencyFormat = "en-US", .ResultsSaved = True,
+                 .CurrencyName = "USD", .CurrencySymbol = symbol, .CurrencyFormat = format, .ResultsSaved = True,
                  .Objective = "", .PortfolioXML = "", .CommissionDesc = "", .SlippageDesc = ""})
         aRun.ResultsID = aRun.DetailId
         Return aRun.DetailId
@@ -181,6 +181,10 @@ Public Class AnalysesTests
         Assert.Equal("0.1", r.EquityResultTable.Rows(0)("Pct"))
         Assert.Equal(100000.0, r.SettingValue(pmResources.Properties.Resources.STR_INITIAL_CAPITAL))
         Assert.Equal(2.5, r.SettingValue(pmResources.Properties.Resources.STR_RISK_FREE_RATE))
+        ' A run without a currency symbol or format parses its values too.
+        Dim aBare As New dspAnalysis()
+        aBare.LoadDetails(NewAnalysis(NewRun(symbol:="", format:=""), EquityCurve(#1/4/2021#, 101000), Sub(a) a.TableSettings = Table("Settings", "FieldID:i,Name:s,Value:s,Value2:s", {5, "", "", "100000"})).DetailId)
+        Assert.Equal(100000.0, aBare.SettingValue(pmResources.Properties.Resources.STR_INITIAL_CAPITAL))
         Assert.Equal(0, r.SystemGroups.Rows.Count + r.Strategies.Rows.Count)
         Assert.Equal(250.0, CDbl(r.TradeTable.Rows(0)("Profit")))
         Assert.Equal(800.0, r.TotalReturn)
