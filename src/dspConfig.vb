@@ -836,9 +836,10 @@ Public Class dspConfig
     Public Shared Function IsRootMarginExist(ByVal theSymbolRoot As String) As Boolean
         Const qrIsRootMarginExists As String = "SELECT count(*) From SymbolRootMargin WHERE SymbolRoot=@SymbolRoot"
         Try
-            Dim cmd As New SqlCeCommand(qrIsRootMarginExists)
-            cmd.Parameters.Add("@SymbolRoot", SqlDbType.NVarChar, 50).Value = theSymbolRoot
-            Return 0 < Convert.ToInt32(Data.DatabasePool.Instance("pmDB.sdf").ExecuteScalar(cmd))
+            Using cmd As New SqlCeCommand(qrIsRootMarginExists)
+                cmd.Parameters.Add("@SymbolRoot", SqlDbType.NVarChar, 50).Value = theSymbolRoot
+                Return 0 < Convert.ToInt32(Data.DatabasePool.Instance("pmDB.sdf").ExecuteScalar(cmd))
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -894,14 +895,15 @@ Public Class dspConfig
     Public Shared Function ReadMarginInfo(ByVal theRootSymbol As String) As MarginRecord
         Dim info As MarginRecord = Nothing
         Try
-            Dim cmd As New SqlCeCommand("SELECT Description, CurrencySymbol, MarginPerContract, StandardRoot, DateModified From SymbolRootMargin WHERE SymbolRoot=@SymbolRoot")
-            cmd.Parameters.Add("@SymbolRoot", SqlDbType.NVarChar, 50).Value = theRootSymbol
-            Dim readAction = Function(ByVal reader As IDataReader) As Boolean
-                                 info = New MarginRecord(theRootSymbol, GetDBString(reader, "Description"), GetDBString(reader, "CurrencySymbol"), GetDBDouble(reader, "MarginPerContract"), Not GetDBBit(reader, "StandardRoot"), GetDBDate(reader, "DateModified", Date.MinValue))
-                                 Return False
-                             End Function
+            Using cmd As New SqlCeCommand("SELECT Description, CurrencySymbol, MarginPerContract, StandardRoot, DateModified From SymbolRootMargin WHERE SymbolRoot=@SymbolRoot")
+                cmd.Parameters.Add("@SymbolRoot", SqlDbType.NVarChar, 50).Value = theRootSymbol
+                Dim readAction = Function(ByVal reader As IDataReader) As Boolean
+                                     info = New MarginRecord(theRootSymbol, GetDBString(reader, "Description"), GetDBString(reader, "CurrencySymbol"), GetDBDouble(reader, "MarginPerContract"), Not GetDBBit(reader, "StandardRoot"), GetDBDate(reader, "DateModified", Date.MinValue))
+                                     Return False
+                                 End Function
 
-            Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(CType(cmd, IDbCommand), readAction)
+                Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(CType(cmd, IDbCommand), readAction)
+            End Using
         Catch ex As Exception
             pmError.PexErrorLog.Write("ReadMarginInfo - Sql Execution Error: " & ex.Message)
             Throw
