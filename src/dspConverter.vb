@@ -87,9 +87,9 @@ Public Module dspConverter
 
     <Extension()>
     Public Function ConvertDateToDays(value As DateTime) As Integer
-        ' 1 January 0001 is day 1 and 2 January 0001 is day 2. CType rounds the fractional day
-        ' rather than dropping it, so a time after midday counts as the next day.
-        Return CType((value - New DateTime(1, 1, 1)).TotalDays, Integer) + 1
+        ' 1 January 0001 is day 1 and 2 January 0001 is day 2. The fractional day is dropped,
+        ' so the time of day does not change the day number.
+        Return CType(Math.Floor((value - New DateTime(1, 1, 1)).TotalDays), Integer) + 1
     End Function
 
 #End Region

@@ -50,7 +50,7 @@ Public Class RulesTests
         Next
         Assert.Equal(enumParamType.exTrueFalse, dspConverter.ToParamTypeEnum("3"))
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() dspConverter.ToParamTypeEnum("Date"))
-        Assert.Equal(1, dspConverter.ConvertDateToDays(New DateTime(1, 1, 1)))
+        Assert.Equal(1, dspConverter.ConvertDateToDays(New DateTime(1, 1, 1, 18, 0, 0)))
     End Sub
 
     <Fact>
