@@ -244,6 +244,7 @@ Partial Public Class dspExecution
             'Adding custom objective data to retain through a restore
             If e.CustomObjectiveID > 0 Then
                 sSQL = "Update Execution Set CustomObjectiveID=@CustomObjectiveID,CustomObjective=@CustomObjective where ID=@ExecID"
+                cCmd.Dispose()
                 cCmd = New SqlCeCommand(sSQL, Connection)
                 cCmd.Parameters.Add("@CustomObjectiveID", SqlDbType.Int).Value = e.CustomObjectiveID
                 cCmd.Parameters.Add("@CustomObjective", SqlDbType.NVarChar, 100).Value = e.CustomObjective
@@ -493,6 +494,7 @@ Partial Public Class dspExecution
                 If oPortSystemGroupAlloc(i).AllocationType > 0 Then
                     sSQL = "Insert Into Portfolio_SystemGroup_AllocationType (PortfolioID,SystemGroupId,AllocationType) "
                     sSQL &= "VALUES (@PortfolioID,@SystemGroupId,@AllocationType)"
+                    tempCmd.Dispose()
                     tempCmd = New SqlCeCommand(sSQL, rconn, oTransaction)
                     tempCmd.Parameters.Add("@PortfolioID", SqlDbType.Int)
                     tempCmd.Parameters.Add("@SystemGroupId", SqlDbType.Int)
@@ -506,6 +508,7 @@ Partial Public Class dspExecution
                     For Each cTempParam As pmStruct.pmData.ParameterRecord In oPortSystemGroupAlloc(i).AllocationParms
                         sSQL = "Insert Into Portfolio_SystemGroup_AllocationType_Parameter (PortfolioID,SystemGroupId,AllocationType,Name,Descr,ParamType,InstanceValue) "
                         sSQL &= "Values (@PortfolioID,@SystemGroupId,@AllocationType,@Name,@Descr,@ParamType,@InstanceValue) "
+                        allocCmd.Dispose()
                         allocCmd = New SqlCeCommand(sSQL, rconn, oTransaction)
                         allocCmd.Parameters.AddWithValue("@PortfolioID", iPortfolioId)
                         allocCmd.Parameters.AddWithValue("@SystemGroupId", oPortSystemGroupAlloc(i).SysGrpID)
@@ -588,6 +591,7 @@ Partial Public Class dspExecution
                     ' One Portfolio_Constraint row is written per constraint before its parameter
                     ' rows. Only integer values are concatenated into the text.
                     sSQL &= "Values (" & PortfolioDSP.DetailId.ToString & "," & CType(pConstraint.ConstraintType, Int32).ToString & ") "
+                    tempCmd.Dispose()
 
                     tempCmd = New SqlCeCommand(sSQL, rConn)
                     tempCmd.ExecuteNonQuery()
