@@ -47,6 +47,7 @@ Partial Public Class dspExecution
                         sql = "Insert Into Portfolio_Stop "
                         sql += "(PortfolioID,ComponentID,ComponentName,DLLName,DLLClass,ComponentDescr) "
                         sql += "Values (@PortfolioID,@ComponentID,@ComponentName,@DLLName,@DLLClass,@ComponentDescr)"
+                        Cmd.Dispose()
                         Cmd = New SqlCeCommand(sql, rConn)
                         Cmd.Parameters.Add("@PortfolioId", SqlDbType.Int).Value = PortfolioDSP.DetailId
                         Cmd.Parameters.Add("@ComponentID", SqlDbType.Int).Value = ps.ComponentID
@@ -361,6 +362,7 @@ Partial Public Class dspExecution
 
                     Cmd.ExecuteNonQuery()
                 Catch ex As Exception
+                    Cmd.Dispose()
                     Throw ex
                 End Try
             Next
@@ -447,6 +449,7 @@ Partial Public Class dspExecution
                 '' get the number of bars required by the system group, using the key
                 requireBars = CInt(currSysGrp.GetInfoValue("BARSREQUIRED"))
                 iVolumeType = currSysGrp.VolumeType
+                If Not currSysGrp.IsDaily Then CurrentRecord.IntradayTrading = True
 
                 '' add the actual record to the Exec_SystemGroup table
                 iTotalIterations = iTotalIterations * AddExecSystemGroup(rConn, inst.SystemGroupId, inst.SystemGroupName, iCompressionID, _
@@ -600,7 +603,7 @@ Partial Public Class dspExecution
                         price = priceDSP.PriceIdByCompression(rif.ReferenceInstrumentID, sRefSGCompression, iRefSGMinutes, currSysGrp.VolumeType)
                         If price.ID = 0 Then
                             price.ID = priceDSP.AddPrice(rif.ReferenceInstrumentID, CurrentRecord.StartDate, _
-                                                      CurrentRecord.EndDate, rs.Compression, iRefSGMinutes, currSysGrp.VolumeType, True)
+                                                      CurrentRecord.EndDate, GetCompressionIDFromName(sRefSGCompression), iRefSGMinutes, currSysGrp.VolumeType, True)
                         End If
 
                         ' If no price could be found or made, no price row or reference link is

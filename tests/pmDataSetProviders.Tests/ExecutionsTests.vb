@@ -270,6 +270,26 @@ Public Class ExecutionsTests
     End Sub
 
     <Fact>
+    Public Sub AnIntradayGroupBeforeADailyOneMakesTheRunIntraday()
+        Dim aPortfolio As dspPortfolio = NewRunPortfolio(0)
+        Dim aDaily As dspSystemGroup = aPortfolio.SystemGroups(0)
+        Dim aMinute As New dspSystemGroup
+        aMinute.InitializeCurrentRecord()
+        aMinute.DetailName = Unique("Minute")
+        aMinute.Compression = "Min"
+        aMinute.InstrumentListIDs = aDaily.InstrumentListIDs
+        aMinute.StrategyInstanceIDs = aDaily.StrategyInstanceIDs
+        aMinute.DetailId = 0
+        aMinute.SaveDetails(prompt:=False)
+        aPortfolio.SystemGroupIDs = {aMinute.DetailId, aDaily.DetailId}
+        aPortfolio.SaveDetails(prompt:=False)
+        aPortfolio.LoadDetails(aPortfolio.DetailId)
+        Dim anExecution As dspExecution = NewExecution(aPortfolio, Unique("Intraday"))
+        anExecution.PrepareExecution(aPortfolio.GetAllStrategyParameters(), {}, {}, {}, aPortfolio.Instruments, {}, {})
+        Assert.True(anExecution.GetPortfolioExecutionRecord().IntradayTrading)
+    End Sub
+
+    <Fact>
     Public Sub ReadersReturnWhatTheEngineStoredInTheResultsDatabase()
         Dim anExecution As dspExecution = NewExecution(NewPortfolio(), Unique("Engine"))
         Dim anID As Integer = anExecution.DetailId
