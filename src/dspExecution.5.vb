@@ -26,6 +26,8 @@ Partial Public Class dspExecution
 
        'holds the default settings load from the configuration file
        'holds the settings for the Strategy Group being optimized
+       'holds the process order of the last strategy instance written for the current group
+       Private mProcessOrder As Integer = 0
 #End Region
 
        ''' <summary>
@@ -360,6 +362,7 @@ Partial Public Class dspExecution
        Private Function AddExecSystemGroupInfo(rConn As SqlCeConnection, dSG As dspSystemGroup, execParams() As pmData.PortfolioParameterRecord) As Integer
            Dim IterationCount As Integer = 1
            AddExecStrategyGroupConfig(rConn, dSG.DetailId, dSG.AssetClass)
+           mProcessOrder = 0
            For Each dSI As dspStrategyInstance In dSG.StrategyInstances
 
                AddExecSystemGroupStrategy(rConn, dSG.DetailId, dSI)
@@ -459,7 +462,6 @@ Partial Public Class dspExecution
            cmd.Parameters.Add("@ProcessOrder", SqlDbType.Int)
 
            cmd.CommandType = CommandType.Text
-           Dim i As Integer = 0
 
            Try
                With dspSi
@@ -476,8 +478,8 @@ Partial Public Class dspExecution
                    cmd.Parameters("@StrategyDLLName").Value = .DLLPath
                    cmd.Parameters("@StrategyDLLClass").Value = .DLLClass
                    cmd.Parameters("@MMType").Value = .MoneyMgmtType
-                   i += 1
-                   cmd.Parameters("@ProcessOrder").Value = i
+                   mProcessOrder += 1
+                   cmd.Parameters("@ProcessOrder").Value = mProcessOrder
                End With
 
                cmd.ExecuteNonQuery()

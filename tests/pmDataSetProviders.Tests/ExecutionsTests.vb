@@ -131,9 +131,9 @@ Public Class ExecutionsTests
 
     ''' <summary>
     ''' A portfolio as the host program builds one: a EUR stock with a daily price row, in a symbol list,
-    ''' traded by one strategy group with one strategy of two inputs.
+    ''' traded by one strategy group with one strategy of two inputs (run by a second instance too when asked).
     ''' </summary>
-    Private Shared Function NewRunPortfolio(ByRef thePriceID As Integer) As dspPortfolio
+    Private Shared Function NewRunPortfolio(ByRef thePriceID As Integer, Optional ByVal theSecondInstance As Boolean = False) As dspPortfolio
         TestData.Root()
         Dim aSymbol As String = Unique("S").Replace(" ", "")
         Dim anInstrumentID As Integer = New dspInstrument().Add(New InstrumentRecord With {.Symbol = aSymbol, .SymbolRoot = aSymbol,
@@ -156,12 +156,14 @@ Public Class ExecutionsTests
         aStrategy.SaveDetails(prompt:=False)
         Dim anInstance As New dspStrategyInstance
         anInstance.NewStrategyInstance(Unique("Fast"), aStrategy.DetailId)
+        Dim aSlow As New dspStrategyInstance
+        If theSecondInstance Then aSlow.NewStrategyInstance(Unique("Slow"), aStrategy.DetailId)
 
         Dim aGroup As New dspSystemGroup
         aGroup.InitializeCurrentRecord()
         aGroup.DetailName = Unique("Group")
         aGroup.InstrumentListIDs = {aListID}
-        aGroup.StrategyInstanceIDs = {anInstance.DetailId}
+        aGroup.StrategyInstanceIDs = If(theSecondInstance, {anInstance.DetailId, aSlow.DetailId}, {anInstance.DetailId})
         aGroup.DetailId = 0
         aGroup.SaveDetails(prompt:=False)
 
@@ -250,7 +252,7 @@ Public Class ExecutionsTests
 
     <Fact>
     Public Sub GroupAllocationSavedWithThePortfolioIsLoadedAndCopiedToTheRun()
-        Dim aPortfolio As dspPortfolio = NewRunPortfolio(0)
+        Dim aPortfolio As dspPortfolio = NewRunPortfolio(0, theSecondInstance:=True)
         Dim aGroupID As Integer = aPortfolio.SystemGroupIDs.Single()
         aPortfolio.SystemGroupsAllocation = {New SystemGroupAllocationRecord With {.SysGrpID = aGroupID, .AllocationType = 2, .AllocationParms = {Parm("Weight", "0.6")}}}
         Using aConnection As SqlServerCe.SqlCeConnection = aPortfolio.Connection
@@ -267,6 +269,8 @@ Public Class ExecutionsTests
         anExecution.ResultsConnection.Open()
         Assert.Equal({aGroupID & "/2:Weight=0.6"}, anExecution.GetExecPortfolioGroupAllocation().Select(Show))
         anExecution.CloseResultsConnection()
+        Dim anOrder As DataTable = DatabasePool.Instance().ResultDatabase(anExecution.DetailId).ExecuteDataSet("SELECT ProcessOrder FROM SystemGroupStrategy ORDER BY ProcessOrder", "Order").Tables(0)
+        Assert.Equal({1, 2}, anOrder.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     End Sub
 
     <Fact>
