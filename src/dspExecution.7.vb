@@ -323,12 +323,11 @@ Partial Public Class dspExecution
                 Prices(CurIdx) = GetDBInteger(sdr, "PriceID")
                 sessionName = GetDBString(sdr, "SessionName")
                 If sessionName <> "" Then
-                    ' The dictionary is keyed by PriceID, not by row. A PriceID may therefore
-                    ' carry a session name on one row only; a second non-empty name for the
-                    ' same PriceID makes Add throw and the whole call fails. Rows with an
-                    ' empty name (VB compares Nothing as equal to "") add no entry but still
-                    ' put their PriceID in the result.
-                    sgSessions.Add(Prices(CurIdx), sessionName)
+                    ' The dictionary is keyed by the row's index in the result, not by
+                    ' PriceID, so a PriceID may carry a different session name on each of
+                    ' its rows. Rows with an empty name (VB compares Nothing as equal to "")
+                    ' add no entry but still put their PriceID in the result.
+                    sgSessions.Add(CurIdx, sessionName)
                 End If
                 CurIdx += 1
             Loop

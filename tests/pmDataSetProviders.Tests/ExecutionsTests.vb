@@ -306,7 +306,9 @@ Public Class ExecutionsTests
                                     "ALTER TABLE WalkForwardBacktestResults ADD [Net Profit] float",
                                     "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (1, 2, 50)",
                                     "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (1, 3, 75.5)",
-                                    "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (2, 4, 99)"}
+                                    "INSERT INTO WalkForwardBacktestResults (WFBacktestPeriodID, WFIteration, [Net Profit]) VALUES (2, 4, 99)",
+                                    "INSERT INTO SystemGroupTradingInstruments (SystemGroupID, SystemGroupTradingInstIDX, PriceID, SessionName) VALUES (5, 1, 8, 'Pos')",
+                                    "INSERT INTO SystemGroupTradingInstruments (SystemGroupID, SystemGroupTradingInstIDX, PriceID, SessionName) VALUES (5, 2, 8, 'End')"}
             aResults.ExecuteNonQuerySql(aSql)
         Next
         aResults.Disconnect()
@@ -319,6 +321,9 @@ Public Class ExecutionsTests
         Assert.True(aBars(1).IsMissing)
         Assert.Equal({False, True}, {aBars(2).IsMissing, aBars(2).Close = 2 AndAlso aBars(2).OpenInterest = 7})
         Assert.Null(anExecution.GetSysGrpBars(6, aDates))
+        Dim aSessions As Dictionary(Of Integer, String) = Nothing
+        Assert.Equal({8, 8}, anExecution.GetStratGrpTradingInsts(5, aSessions))
+        Assert.Equal({"0:Pos", "1:End"}, aSessions.Select(Function(s) s.Key & ":" & s.Value))
 
         Dim anObjective As String = "Best "
         Assert.Equal(3, anExecution.GetWFBacktestOptimumParameters(1, "Net Profit", anObjective))
