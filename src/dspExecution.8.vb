@@ -406,6 +406,9 @@ Partial Public Class dspExecution
                 myMasterParameterList.Add(myCustomSystemGroupParameter)
             End While
 
+        Catch
+            CloseResultsConnection()
+            Throw
         Finally
             If dr IsNot Nothing Then dr.Close()
             myCmd.Dispose()
@@ -439,6 +442,10 @@ Partial Public Class dspExecution
                 myMasterParameterList.Add(myCustomPortParameter)
             End While
 
+        Catch
+            If dr IsNot Nothing Then dr.Close()
+            CloseResultsConnection()
+            Throw
         Finally
             If dr IsNot Nothing Then dr.Close()
             myCmd.Dispose()
@@ -474,6 +481,10 @@ Partial Public Class dspExecution
                 myMasterParameterList.Add(myCustomRankParameter)
             End While
 
+        Catch
+            If dr IsNot Nothing Then dr.Close()
+            CloseResultsConnection()
+            Throw
         Finally
             If dr IsNot Nothing Then dr.Close()
             myCmd.Dispose()
@@ -510,6 +521,10 @@ Partial Public Class dspExecution
                 myMasterParameterList.Add(myCustomStopParameter)
             End While
 
+        Catch
+            If dr IsNot Nothing Then dr.Close()
+            CloseResultsConnection()
+            Throw
         Finally
             If dr IsNot Nothing Then dr.Close()
             myCmd.Dispose()
@@ -545,6 +560,10 @@ Partial Public Class dspExecution
                 myMasterParameterList.Add(myCustomConstraintParameter)
             End While
 
+        Catch
+            If dr IsNot Nothing Then dr.Close()
+            CloseResultsConnection()
+            Throw
         Finally
 
             If dr IsNot Nothing Then dr.Close()
@@ -694,12 +713,13 @@ Partial Public Class dspExecution
             sBuf.AppendLine()
         Next
 
-        ' Write errors are swallowed. If the file was never created, the File.Exists check in
+        ' Write errors are logged and any partial file is deleted, so the File.Exists check in
         ' LoadExecBarBatch skips the load.
+        Dim FileID As Integer = 0
         Try
 
             'Open the file in write mode and write out the buffer
-            Dim FileID As Integer = FreeFile()
+            FileID = FreeFile()
             'Open the text file
             FileOpen(FileID, sBarBatchFile, OpenMode.Output)
             'Write all bars to the file
@@ -707,9 +727,12 @@ Partial Public Class dspExecution
             'All Done - Close the file
             FileClose(FileID)
 
-        Catch
+        Catch ex As Exception
 
-            'Nothing to report - just returns
+            'Close the file, log the error and remove any partial file
+            If FileID > 0 Then FileClose(FileID)
+            Write("Unable to write execution bar file: " & ex.Message)
+            If File.Exists(sBarBatchFile) Then File.Delete(sBarBatchFile)
 
         End Try
 
