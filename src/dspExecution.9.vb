@@ -21,19 +21,17 @@ Partial Public Class dspExecution
     Public Delegate Sub SymbolProcessedEventHandler(ByVal symbol As String, ByVal current As Integer, ByVal total As Integer)
 
     ''' <summary>
-    ''' Appends strbars as one line to the batch file and swallows any error, so the caller
-    ''' never learns whether the write happened.
+    ''' Appends strbars as one line to the batch file and passes any error on to the caller,
+    ''' so the caller learns whether the write happened.
     ''' </summary>
     Private Sub WriteExecutionSysGrpBarFileFromString(ByVal sSysGrpBarBatchFile As String, ByVal strbars As String)
-        Dim intFile As Integer
+        Dim intFile As Integer = FreeFile()
+        ' Append mode creates the file if it is missing and otherwise adds to its end.
+        FileOpen(intFile, sSysGrpBarBatchFile, OpenMode.Append)
         Try
-            intFile = FreeFile()
-            ' Append mode creates the file if it is missing and otherwise adds to its end.
-            FileOpen(intFile, sSysGrpBarBatchFile, OpenMode.Append)
             PrintLine(intFile, strbars)
+        Finally
             FileClose(intFile)
-        Catch ex As Exception
-            'ignore the exception
         End Try
     End Sub
 
