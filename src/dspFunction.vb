@@ -574,6 +574,7 @@ Public Class dspFunction
         Catch ex As Exception
             Throw New Exception("Unable to save Function Record: " & ex.Message)
         Finally
+            If Not Comm Is Nothing Then Comm.Dispose()
             Conn.Close()
             Conn.Dispose()
         End Try
