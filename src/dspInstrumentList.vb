@@ -555,6 +555,8 @@ Public Class dspInstrumentList
                                     theListID = CInt(returnText)
                                 End If
                             Catch ex As Exception
+                                pmError.PexErrorLog.Write("dspInstrumentList.LoadCustomSymbolLists - exception for " & sflName & " : " & ex.Message)
+                                Continue For
                             End Try
                             'populate the _dtSymbolList table
                             theSymbolListRow = theSymbolListTable.NewRow
@@ -618,7 +620,7 @@ Public Class dspInstrumentList
             End Try
         Catch ex As Exception
         Finally
-            theCommand.Dispose()
+            If theCommand IsNot Nothing Then theCommand.Dispose()
             Me.Connection.Close()
             Me.Connection.Dispose()
         End Try
@@ -647,9 +649,9 @@ Public Class dspInstrumentList
         Try
 
             Dim theFileName = Path.Combine(dspDirectoryMapper.Instance.TSCustomListDir, sSymbolList & ".csl")
-            ' Any componentId of 0 or more selects the .ocsl file. CustomListSymbols and
-            ' SaveCustomList switch only when the value is above 0.
-            If componentId > -1 Then
+            ' Only a componentId above 0 selects the .ocsl file, as in CustomListSymbols and
+            ' SaveCustomList.
+            If componentId > 0 Then
                 theFileName = Path.Combine(dspDirectoryMapper.Instance.TSCustomListDir, sSymbolList & ".ocsl" & componentId)
             End If
             Using oStreamReader As StreamReader = File.OpenText(theFileName)
@@ -1670,11 +1672,11 @@ Public Class dspInstrumentList
 
     ' return a string array of the Symbol used in Aggregation
     Public Function SymbolListSymbols(ByVal InstrumentListID As Integer) As String()
+        Me.InstrumentListByID(InstrumentListID)
         If (Not mInstrRecordColl Is Nothing) Then
             Dim lst As New List(Of String)(mInstrRecordColl.Length)
             Dim ar() As String
             Try
-                Me.InstrumentListByID(InstrumentListID)
                 If Not mInstrRecordColl Is Nothing Then
                     For Each s As InstrumentRecord In mInstrRecordColl
                         lst.Add(s.Symbol)

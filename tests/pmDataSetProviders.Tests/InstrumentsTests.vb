@@ -304,6 +304,7 @@ Public Class InstrumentsTests
         Assert.Equal(name, lists.DetailName)
         Assert.Equal(dspInstrumentList.enumInstrumentListStatus.Loaded, lists.Status)
         Assert.Equal({instrumentID}, lists.InstrumentIDs)
+        Assert.Equal({symbol}, New dspInstrumentList().SymbolListSymbols(listID))
         Assert.Contains(lists.DetailList().Tables(0).Rows.Cast(Of DataRow), Function(r) CInt(r("ID")) = listID)
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() lists.CheckNameForDupe(name))
 
@@ -343,6 +344,7 @@ Public Class InstrumentsTests
         Assert.Equal({"AAA", "BBB"}, lists.CustomListSymbols(name))
         Assert.Equal({"AAA", "BBB"}, lists.CustomListSymbols(name, 5))
         Assert.Equal("NASDAQ", CStr(lists.CustomListSymbolsDataTable(name).Rows(1)("Exchange")))
+        Assert.Equal(2, lists.CustomListSymbolsDataTable(name, 0).Rows.Count)
         Assert.Throws(Of FileNotFoundException)(Function() lists.CustomListSymbols(Unique("NONE")))
 
         Dim listID As Integer = CInt(lists.LoadCustomSymbolLists().Select("Name='" & name & "'").Single()("ID"))
