@@ -73,7 +73,8 @@ Partial Public NotInheritable Class dspMarketDataProvider
 #End Region
 
     ''' <summary>
-    ''' ProductID is forced to -2 first, so IsEntitled stays false until a connection event sets it.
+    ''' Unless the connection is already up, ProductID is forced to -2 first, so IsEntitled stays
+    ''' false until a connection event sets it.
     ''' A timeout or a missing entitlement clears the providers and returns False. A COMException is
     ''' rethrown, while any other exception is logged and returns False. The connection is kept and
     ''' reused on the next logon.
@@ -81,7 +82,10 @@ Partial Public NotInheritable Class dspMarketDataProvider
     Public Function Logon(Optional ByVal theUserName As String = "") As Boolean
 
         Try
-            m_ProductID = -2
+            Dim alreadyConnected As Boolean = Not IsNothing(mConnectionStatus) AndAlso mConnectionStatus.IsConnected
+            If Not alreadyConnected Then
+                m_ProductID = -2
+            End If
             m_UserName = theUserName
 
             'save the UserName on registry so it is used as the default one next time
@@ -98,7 +102,7 @@ Partial Public NotInheritable Class dspMarketDataProvider
 
             ' By around 5 seconds, should know whether we are entitled.
             ' Entitlement is tested only after the connection status arrives.
-            If Not mAuthenticationChangedEvt.WaitOne(MAX_WAIT_TIME) OrElse Not IsEntitled Then
+            If (Not alreadyConnected AndAlso Not mAuthenticationChangedEvt.WaitOne(MAX_WAIT_TIME)) OrElse Not IsEntitled Then
                 Cleanup()
             Else
 
@@ -180,7 +184,7 @@ Partial Public NotInheritable Class dspMarketDataProvider
         ' Start hour is local midnight expressed in UTC hours, matching the UTC reading of session
         ' times; at UTC-5 this is 5. Only the whole-hour part of the offset is kept, and the
         ' offset is read once, when the session is built.
-        newSession.Hour = -TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now).Hours
+        newSession.Hour = (24 - TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now).Hours) Mod 24
         newSession.Minutes = 00
         ' 1439 minutes is 23 hours 59 minutes, so the session spans each day from local midnight
         ' to 23:59.
@@ -855,7 +859,7 @@ Partial Public NotInheritable Class dspMarketDataProvider
         'The caller should have entitled to access dsp Market data methods
         EnsureValidEntitlementOrThrow()
 
-        If IsNothing(mSymbolListCache) OrElse mSymbolListCache.Count > 0 Then
+        If IsNothing(mSymbolListCache) OrElse mSymbolListCache.Count = 0 Then
             RefreshSymbolListCache()
         End If
 

@@ -81,6 +81,8 @@ Public Class MarketDataTests
             Assert.Equal(If(entitled, CInt(ProductId.EasyLanguage), -2), aProvider.ProductID)
             If entitled Then
                 aProvider.EnsureValidEntitlementOrThrow()
+                ' The connection is still up, so a second logon keeps the entitlement it read.
+                Assert.True(aProvider.Logon("tester"))
             Else
                 Assert.Throws(Of dspNotAuthorized)(Sub() aProvider.EnsureValidEntitlementOrThrow())
             End If
