@@ -1160,9 +1160,11 @@ Public Class dspPortfolio
         Try
             trans = conn.BeginTransaction()
             sSQL = "DELETE FROM Portfolio_SystemGroup_AllocationType Where PortfolioID=" & portfolioid.ToString
+            cmd.Dispose()
             cmd = New SqlServerCe.SqlCeCommand(sSQL, conn, trans)
             cmd.ExecuteNonQuery()
             sSQL = "DELETE FROM Portfolio_SystemGroup_AllocationType_Parameter Where PortfolioID=" & portfolioid.ToString
+            cmd.Dispose()
             cmd = New SqlServerCe.SqlCeCommand(sSQL, conn, trans)
             cmd.ExecuteNonQuery()
             trans.Commit()
@@ -1186,6 +1188,7 @@ Public Class dspPortfolio
                     If SysGroupsAlloc(i).AllocationType > 0 Then
                         sSQL = "Insert Into Portfolio_SystemGroup_AllocationType (PortfolioID,SystemGroupId,AllocationType) "
                         sSQL = sSQL & "VALUES (@PortfolioID,@SystemGroupId,@AllocationType)"
+                        cmdType.Dispose()
                         cmdType = New SqlServerCe.SqlCeCommand(sSQL, conn, trans)
                         cmdType.Parameters.Add("@PortfolioID", SqlDbType.Int)
                         cmdType.Parameters.Add("@SystemGroupId", SqlDbType.Int)
@@ -1202,6 +1205,7 @@ Public Class dspPortfolio
                             ' Descr and InstanceValue go in as parameters, and a null Name or
                             ' Descr becomes an empty string.
                             sSQL = sSQL & ",@Name,@Descr," & CInt(pr.Type).ToString & ",@InstanceValue) "
+                            cmdParm.Dispose()
                             cmdParm = New SqlServerCe.SqlCeCommand(sSQL, conn, trans)
                             cmdParm.Parameters.AddWithValue("@Name", If(pr.Name, String.Empty))
                             cmdParm.Parameters.AddWithValue("@Descr", If(pr.Description, String.Empty))
@@ -1508,6 +1512,7 @@ Public Class dspPortfolio
                             ' The persistent price connection is opened and closed once per
                             ' instrument list, not once per instrument.
                             p.OpenPersistentConnection()
+                            Try
                             For Each inst As pmStruct.pmData.InstrumentRecord In instRecs
                                 dr = dt.NewRow
                                 ' An instrument is always excluded when its asset class differs
@@ -1544,7 +1549,9 @@ Public Class dspPortfolio
                                 dr.Item("ReferenceSymbolIDs") = ri
                                 dt.Rows.Add(dr)
                             Next
-                            p.ClosePersistentConnection()
+                            Finally
+                                p.ClosePersistentConnection()
+                            End Try
                         End If
                     Next
                 End If
@@ -1578,9 +1585,9 @@ Public Class dspPortfolio
                                         ' sAll holds comma-separated reference instrument IDs.
                                         ' Each entry must parse as an integer.
                                         Dim ary() As String = Split(sAll, ",")
-                                        ReDim iRefIDs(ary.Length)
-                                        ReDim as_RefSymbols(ary.Length)
-                                        ReDim i_refID(ary.Length)
+                                        ReDim iRefIDs(ary.Length - 1)
+                                        ReDim as_RefSymbols(ary.Length - 1)
+                                        ReDim i_refID(ary.Length - 1)
                                         For z As Integer = 0 To ary.Length - 1
                                             iRefIDs(z) = CInt(ary(z))
                                         Next
