@@ -161,7 +161,7 @@ Public Class dspPriceManager
                 Dim ibPricesPath As String = CStr(dspConf.GetInfoValue("PriceSourceIBPath"))
                 row.Item("TS_Template") = ibPricesPath
                 row.Item("PriceDirectory") = dspDirectoryMapper.Instance.TempDir
-            Case exPriceSource.Prc_ManualEnter
+            Case exPriceSource.Prc_ManualFile
                 Dim file As pmStruct.pmData.InstrumentFileRecord = dspInst.InstrumentFileByCompression(instrID, compressionID, minutes)
                 If file.InstrumentID <= 0 Then
                     Throw New Exception("Price source was not defined for symbol " & symbol)

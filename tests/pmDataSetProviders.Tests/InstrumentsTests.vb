@@ -277,6 +277,13 @@ Public Class InstrumentsTests
         Assert.Equal(fileID, instruments.saveInstrumentFile(record))
         Dim found As InstrumentFileRecord = instruments.InstrumentFileByCompression(id, 2, 5)
         Assert.Equal({fileID.ToString(), "b.txt"}, {found.InstrumentFileID.ToString(), found.FullFileName})
+        ' A manually entered price is requested from the file registered for its compression.
+        Dim prices As New dspPrice
+        Dim priceID As Integer = prices.AddPrice(id, mDay, mDay, 2, 5, 1, False)
+        Dim requests As New dspPriceManager("")
+        requests.addRequest(prices, priceID, id, symbol, Stock, exPriceSource.Prc_ManualEnter, 2, 5, 1)
+        Dim noFile As Exception = Assert.Throws(Of Exception)(Sub() requests.addRequest(prices, priceID, id, symbol, Stock, exPriceSource.Prc_ManualEnter, 2, 15, 1))
+        Assert.Contains("Price source was not defined for symbol " & symbol, noFile.Message)
         Assert.Equal(-1, instruments.InstrumentFileByCompression(id, 2, 15).InstrumentID)
         instruments.ClearInstrumentFile(fileID)
         Assert.Equal(-1, instruments.InstrumentFileByCompression(id, 2, 5).InstrumentID)
