@@ -19,15 +19,18 @@ Public Class dspSession
         Dim dt As New DataTable
 
         Connection.Open()
-        Using objCommand As New SqlCeCommand(sql, Connection)
-            If parameters IsNot Nothing Then
-                objCommand.Parameters.AddRange(parameters)
-            End If
-            ' Load reads the whole reader into the table before the connection closes, so the
-            ' returned table works without a connection.
-            dt.Load(objCommand.ExecuteReader)
-        End Using
-        Connection.Close()
+        Try
+            Using objCommand As New SqlCeCommand(sql, Connection)
+                If parameters IsNot Nothing Then
+                    objCommand.Parameters.AddRange(parameters)
+                End If
+                ' Load reads the whole reader into the table before the connection closes, so the
+                ' returned table works without a connection.
+                dt.Load(objCommand.ExecuteReader)
+            End Using
+        Finally
+            Connection.Close()
+        End Try
 
         Return dt
     End Function
@@ -36,26 +39,32 @@ Public Class dspSession
         Dim objReturn As Object = Nothing
 
         Connection.Open()
-        Using objCommand As New SqlCeCommand(sql, Connection)
-            If parameters IsNot Nothing Then
-                objCommand.Parameters.AddRange(parameters)
-            End If
-            objReturn = objCommand.ExecuteScalar
-        End Using
-        Connection.Close()
+        Try
+            Using objCommand As New SqlCeCommand(sql, Connection)
+                If parameters IsNot Nothing Then
+                    objCommand.Parameters.AddRange(parameters)
+                End If
+                objReturn = objCommand.ExecuteScalar
+            End Using
+        Finally
+            Connection.Close()
+        End Try
 
         Return objReturn
     End Function
 
     Private Sub ExecuteNonQuery(ByVal sql As String, Optional ByVal parameters() As SqlCeParameter = Nothing)
         Connection.Open()
-        Using objCommand As New SqlCeCommand(sql, Connection)
-            If parameters IsNot Nothing Then
-                objCommand.Parameters.AddRange(parameters)
-            End If
-            objCommand.ExecuteNonQuery()
-        End Using
-        Connection.Close()
+        Try
+            Using objCommand As New SqlCeCommand(sql, Connection)
+                If parameters IsNot Nothing Then
+                    objCommand.Parameters.AddRange(parameters)
+                End If
+                objCommand.ExecuteNonQuery()
+            End Using
+        Finally
+            Connection.Close()
+        End Try
 
     End Sub
     ''' <summary>
@@ -138,6 +147,8 @@ Public Class dspSession
         parameters(1) = New SqlCeParameter("@NewName", newName)
         sql = "UPDATE SessionsTemplate SET [Name]=@NewName  WHERE [Name]=@OldName"
         ExecuteNonQuery(sql, parameters)
+        parameters(0) = New SqlCeParameter("@OldName", oldName)
+        parameters(1) = New SqlCeParameter("@NewName", newName)
         sql = "UPDATE SystemGroup_Instrument_Sessions SET SessionTemplateName=@NewName  WHERE SessionTemplateName=@OldName"
         ExecuteNonQuery(sql, parameters)
     End Sub
@@ -163,6 +174,7 @@ Public Class dspSession
         parameters(0) = New SqlCeParameter("@Name", name)
         sql = "DELETE SessionsTemplate WHERE [Name]=@Name"
         ExecuteNonQuery(sql, parameters)
+        parameters(0) = New SqlCeParameter("@Name", name)
         sql = "DELETE SystemGroup_Instrument_Sessions WHERE SessionTemplateName=@Name"
         ExecuteNonQuery(sql, parameters)
 
