@@ -405,6 +405,8 @@ Public Class dspStrategy
         CurrentRecord.ELMoneyManagementDefined = False
         CurrentRecord.TradingDLLName = ""
         CurrentRecord.TradingClass = ""
+        CurrentRecord.TradingClassDescription = ""
+        Parms = Nothing
 
     End Sub
     '====================================================================================================================
@@ -736,7 +738,7 @@ Public Class dspStrategy
 
         'per WR-2242 Do not display Legacy .Net Strategies: Tradesim or Trading
         If Not (ProductID = enumProductId.ePMTradeSim) _
-        Or Not (ProductID = enumProductId.ePMTrading) Then
+        And Not (ProductID = enumProductId.ePMTrading) Then
             r = t.NewRow
             r("StrategyTypeID") = enumStrategyType.eNET
             r("StrategyType") = enumStrategyType.eNET.ToString
@@ -1829,6 +1831,20 @@ Public Class dspStrategy
                     ' A component of any other type is deleted by ID alone.
                     dbCmd.ExecuteNonQuery()
                 End If
+
+                'remove the strategy instances and parameters of strategies using this component
+                Dim strategyIds As New List(Of Integer)
+                dbCmd.CommandText = "SELECT ID FROM Strategy Where ComponentID=" & id.ToString
+                Using dr As SqlCeDataReader = dbCmd.ExecuteReader()
+                    While dr.Read
+                        strategyIds.Add(GetDBInteger(dr, "ID"))
+                    End While
+                End Using
+                For Each strategyId As Integer In strategyIds
+                    DeleteAssociatedStrategyInstances(strategyId)
+                Next
+                dbCmd.CommandText = "DELETE FROM Strategy_Parameter WHERE StrategyID IN (SELECT ID FROM Strategy WHERE ComponentID=" & id.ToString & ")"
+                dbCmd.ExecuteNonQuery()
 
                 'udpate the strategy table
                 dbCmd.CommandText = "DELETE FROM Strategy Where ComponentID=" & id.ToString

@@ -90,6 +90,16 @@ Public Class StrategiesTests
         strategy.LoadDetails(id, forceReload:=True)
         Assert.Equal("Len=20", strategy.ParameterString())
 
+        ' A new strategy started after that load keeps none of its parameters.
+        Dim fresh As New dspStrategy
+        fresh.LoadDetails(id)
+        fresh.InitializeCurrentRecord()
+        fresh.DetailName = Unique("S")
+        fresh.SaveDetails(prompt:=False)
+        Dim copy As New dspStrategy
+        copy.LoadDetails(fresh.DetailId)
+        Assert.Equal("", copy.ParameterString())
+
         Dim row As DataRow = strategy.StrategyList(id).Tables(0).Rows(0)
         Assert.Equal("EasyLanguage", row("Type"))
         Assert.Contains(name & "b", Names(strategy.ELStrategyList(), "Name"))
@@ -131,10 +141,15 @@ Public Class StrategiesTests
         Dim count As Integer, ref As String = Nothing
         Assert.False(registry.ComponentHasDependency(id, count, ref))
         Dim net As New dspStrategy
+        net.SetStrategy(New StrategyRecord, {Param("Len", "5")})
         Dim strategyID As Integer = net.Add(New StrategyRecord With {.Name = Unique("N"), .Type = "eNET", .Version = "PM Trading", .ComponentID = id, .EasyLanguage = ""})
         Assert.Equal(strategyID, net.Add(New StrategyRecord With {.Name = Unique("N"), .Type = "eNET", .Version = "PM Trading", .ComponentID = id, .EasyLanguage = ""}))
         Assert.Contains(strategyID, From r In net.DetailListOfNetStrategies().Tables(0).Rows.Cast(Of DataRow)() Select CInt(r("ID")))
-        NewInstance(strategyID)
+        net.LoadDetails(strategyID, forceReload:=True)
+        Assert.Equal("d", net.GetInfoValue("TradingClassDescription"))
+        net.InitializeCurrentRecord()
+        Assert.Equal("", net.GetInfoValue("TradingClassDescription"))
+        Dim instanceID As Integer = NewInstance(strategyID)
         Assert.True(registry.ComponentHasDependency(id, count, ref))
         Assert.Equal(1, count)
         Assert.Equal("Strategy", ref)
@@ -142,6 +157,8 @@ Public Class StrategiesTests
         registry.DeleteComponent(id)
         Assert.DoesNotContain(info.Name, Names(registry.ComponentsByType(enumComponentType.eMoneyManagement), "ComponentName"))
         Assert.False(net.DetailExists(strategyID))
+        Assert.False(New dspStrategyInstance().DetailExists(instanceID))
+        Assert.Null(Data.DatabasePool.Instance("pmDB.sdf").ExecuteScalar("SELECT Name FROM Strategy_Parameter WHERE StrategyID=" & strategyID))
 
         ' A strategy component is a trading component.
         info = New ComponentInfo With {.Name = Unique("T"), .Description = "d", .ComponentType = CInt(enumComponentType.eStrategy), .DLLName = ".\Trading.dll", .DLLClass = Unique("Trading.S")}
