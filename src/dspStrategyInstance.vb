@@ -632,6 +632,7 @@ Public Class dspStrategyInstance
         ' Reset first so that a missing row leaves a blank record. The early Exit Sub then skips
         ' status and parameters, and the Using block still closes the connection.
         CurrentRecord = New StrategyInstanceRecord
+        CurrentStrategy = New pmStruct.pmData.StrategyRecord
         sSQL = "SELECT * FROM StrategyInstance Where id = " & CStr(id)
         Conn.Open()
 
@@ -742,12 +743,13 @@ Public Class dspStrategyInstance
             Else
                 cCmd.Parameters.Add("@Ranged", SqlDbType.Bit).Value = 0
             End If
+            cCmd.Parameters.Add("@MMType", SqlDbType.Int).Value = st.MMType
             ' If no row has st.ID, such as the -1 of a new record, a new row is inserted;
-            ' otherwise that row is updated. Neither path writes MMType, Description or Status.
+            ' otherwise that row is updated. Neither path writes Description or Status.
             If IsNothing(objRetID) Then
                 'Add Record
-                sSQL = "INSERT INTO StrategyInstance (Modified,[Name],StrategyID,Ranged) "
-                sSQL &= "VALUES (@Modified,@InstanceName,@StrategyID,@Ranged)"
+                sSQL = "INSERT INTO StrategyInstance (Modified,[Name],StrategyID,Ranged,MMType) "
+                sSQL &= "VALUES (@Modified,@InstanceName,@StrategyID,@Ranged,@MMType)"
                 cCmd.CommandText = sSQL
                 cCmd.ExecuteNonQuery()
 
@@ -763,7 +765,7 @@ Public Class dspStrategyInstance
             Else
                 retVal = Convert.ToInt32(objRetID)
                 'Update Record
-                sSQL = "UPDATE StrategyInstance SET Modified = @Modified,Name = @InstanceName,StrategyID = @StrategyID,Ranged=@Ranged WHERE ID = @stratinstID"
+                sSQL = "UPDATE StrategyInstance SET Modified = @Modified,Name = @InstanceName,StrategyID = @StrategyID,Ranged=@Ranged,MMType=@MMType WHERE ID = @stratinstID"
                 cCmd.CommandText = sSQL
                 cCmd.Parameters.Add("@stratinstID", SqlDbType.Int).Value = retVal
                 cCmd.ExecuteNonQuery()
@@ -896,6 +898,7 @@ Public Class dspStrategyInstance
         Catch ex As Exception
             pmError.PexErrorLog.Write("SQL Exception while adding strategy parameters: " & ex.Message)
             pmError.PexErrorLog.Write("  StrategyInstance.ID = " & Me.DetailID)
+            Throw
         Finally
             If Not saveOpen Then
                 Me.Connection.Close()

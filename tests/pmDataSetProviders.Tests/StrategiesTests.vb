@@ -179,6 +179,7 @@ Public Class StrategiesTests
         Assert.Equal(strategyID, instance.StrategyID)
         Assert.Equal("EasyLanguage", instance.StrategyType)
         Assert.Equal(enumStrategyInstanceStatus.Missing, instance.Status)
+        Assert.Equal(1, instance.MoneyMgmtType)
         instance.SetParameter("Len", 0, "21")
         instance.SaveParameters()
         instance.LoadDetails(id, forceReload:=True)
@@ -189,6 +190,7 @@ Public Class StrategiesTests
 
         ' Moved to another strategy and saved.
         instance.StrategyID = otherID
+        instance.MoneyMgmtType = 5
         instance.SaveDetails(prompt:=False)
         Assert.Empty(instance.StrategyInstanceList(-1, strategyID).Tables(0).Rows)
         Assert.Equal(instance.DetailName, instance.StrategyInstanceList(-1, otherID).Tables(0).Rows(0)("Name"))
@@ -199,9 +201,16 @@ Public Class StrategiesTests
         instance.LoadDetails(id, forceReload:=True)
         Assert.Equal(modified, instance.Modified)
         Assert.Equal(otherID, instance.StrategyID)
+        Assert.Equal(5, instance.MoneyMgmtType)
 
         Assert.Equal(0, instance.GetDependencyCount(instance.DeleteDetailItem(True, id)))
         Assert.False(instance.DetailExists(id))
+
+        ' An EasyLanguage instance loaded next shows no strategy of the one before.
+        Dim el As New dspStrategyInstance
+        el.NewELStrategyInstance(Unique("EL"), Nothing, Now)
+        instance.LoadDetails(el.DetailId)
+        Assert.Null(instance.StrategyVersion)
     End Sub
 
     <Fact>
