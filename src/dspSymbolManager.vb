@@ -238,7 +238,7 @@ Public Class dspSymbolManager
             Try
                 jLib = Assembly.LoadFrom(libPath)
                 jCatcher = jLib.CreateInstance(mSymbolRetriever & ".SymbolCatcher", False)
-                jCatcher.Initialize(requests)
+                jCatcher.Initialize(newds)
                 responses = jCatcher.RetrieveData()
                 requests = responses
             Catch ex As Exception
