@@ -514,17 +514,17 @@ Public Class dspTradesReader
     Private Sub Init()
 
         mNumTradeRecords = 0
-        ' FileStream with only a FileMode asks for read-write access and shares read-only. A
-        ' dspTradesWriter or a second reader holding the same file makes this throw, and so
-        ' does a missing data file.
-        mReaderData = New BinaryReader(New FileStream(mDataStreamFilePath, FileMode.Open))
+        ' The files are opened for reading only and share read and write access, so a
+        ' dspTradesWriter or a second reader may hold the same file. A missing data file
+        ' makes this throw.
+        mReaderData = New BinaryReader(New FileStream(mDataStreamFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
 
         If File.Exists(mIndexStreamFilePath) Then
             Dim indexDataInfo As New FileInfo(mIndexStreamFilePath)
             ' An index file of 48 bytes gives 3 records. With no index file the count stays 0
             ' and mReaderIndex stays Nothing.
             mNumTradeRecords = CInt(indexDataInfo.Length / 16)
-            mReaderIndex = New BinaryReader(New FileStream(mIndexStreamFilePath, FileMode.Open))
+            mReaderIndex = New BinaryReader(New FileStream(mIndexStreamFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
         End If
 
     End Sub

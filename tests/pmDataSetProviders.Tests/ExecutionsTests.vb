@@ -390,6 +390,9 @@ Public Class ExecutionsTests
 
         Using aReader As New dspTradesReader(7, anExecID, False)
             Assert.Equal(2, aReader.NumberOfTradeRecords())
+            Using aSecondReader As New dspTradesReader(7, anExecID, False)
+                Assert.Equal(2, aSecondReader.NumberOfTradeRecords())
+            End Using
             Dim anIndex As TradeFileIndex = aReader.LoadTradeIdx(1)
             Assert.Equal({anOffsets(1), 72L, 42L}, {anIndex.RecPos, CLng(anIndex.PositionID), CLng(anIndex.InstrumentID)})
             Dim aTrade As TradeRecord = aReader.LoadTrade(anIndex.RecPos)
