@@ -521,7 +521,7 @@ Partial Public Class dspVersion
             AddConversionRate("USD", "PLN", "EURPLN", True, "EURUSD", False, 1)
             AddConversionRate("USD", "CAD", "USDCAD", True, "", False, 1)
             AddConversionRate("USD", "CHF", "USDCHF", True, "", False, 1)
-            AddConversionRate("USD", "EUR", "EURUSD", True, "", False, 1)
+            AddConversionRate("USD", "EUR", "EURUSD", False, "", False, 1)
             AddConversionRate("USD", "GBP", "GBPUSD", False, "", False, 1)
             AddConversionRate("USD", "HKD", "USDHKD", True, "", False, 1)
             AddConversionRate("USD", "JPY", "USDJPY", True, "", False, 1)
