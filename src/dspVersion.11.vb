@@ -310,17 +310,20 @@ Partial Public Class dspVersion
 
         Catch ex As Exception
             pmError.PexErrorLog.Write(ex.Message)
+        Finally
+            cmd.Dispose()
+            cnDB.Dispose()
         End Try
     End Sub
 
     'Create the strategy group tables for money management and reference series: reference instruments, reference instruments per trading instrument and money management parameters
     Private Sub PerformMainUpdate2p0p174()
-        ' All three tables declare the same primary key constraint name.
+        ' Each table declares its own primary key constraint name.
         Dim sSQL As String = "CREATE TABLE [StrategyGroup_ReferenceInstrument]([StrategyGroupId] [int] NOT NULL,[DataIndex] [int] NOT NULL,[InstrumentID] [int] NOT NULL,[UseTradingInstrument] [bit] NULL,[OverrideDefaultInterval] [bit] NULL,[Compression] [int] NOT NULL,[Minutes] [int] NOT NULL, CONSTRAINT PK_StrategyGroup_ReferenceInstrument PRIMARY KEY ( StrategyGroupId, DataIndex))"
         Try
             pmDataSetProviders.Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql(sSQL)
 
-            sSQL = "CREATE TABLE [StrategyGroup_RefInstPerTradingInst]([StrategyGroupId] [int] NOT NULL,[DataIndex] [int] NOT NULL,[TradingInstrumentID] [int] NOT NULL,[ReferenceInstrumentID] [int] NOT NULL,[UseDefault] [bit] NULL, CONSTRAINT PK_StrategyGroup_ReferenceInstrument PRIMARY KEY ( StrategyGroupId, DataIndex, TradingInstrumentID))"
+            sSQL = "CREATE TABLE [StrategyGroup_RefInstPerTradingInst]([StrategyGroupId] [int] NOT NULL,[DataIndex] [int] NOT NULL,[TradingInstrumentID] [int] NOT NULL,[ReferenceInstrumentID] [int] NOT NULL,[UseDefault] [bit] NULL, CONSTRAINT PK_StrategyGroup_RefInstPerTradingInst PRIMARY KEY ( StrategyGroupId, DataIndex, TradingInstrumentID))"
             pmDataSetProviders.Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql(sSQL)
 
             sSQL = "Alter Table SystemGroup "
@@ -333,7 +336,7 @@ Partial Public Class dspVersion
             sSQL &= "Set MMType=0"
             pmDataSetProviders.Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql(sSQL)
 
-            sSQL = "CREATE TABLE [StrategyGroup_MMParameter]([StrategyGroupId] [int] NOT NULL,[Name] [nvarchar](100) NOT NULL,[Descr] [nvarchar](100) NOT NULL,[ParamType] [int] NOT NULL,[AllowValuePerSymbol] [bit] NULL,[DefaultValue] [nvarchar](100) NOT NULL,[InstanceValue] [nvarchar](100) NOT NULL, CONSTRAINT PK_StrategyGroup_ReferenceInstrument PRIMARY KEY ( StrategyGroupId, Name))"
+            sSQL = "CREATE TABLE [StrategyGroup_MMParameter]([StrategyGroupId] [int] NOT NULL,[Name] [nvarchar](100) NOT NULL,[Descr] [nvarchar](100) NOT NULL,[ParamType] [int] NOT NULL,[AllowValuePerSymbol] [bit] NULL,[DefaultValue] [nvarchar](100) NOT NULL,[InstanceValue] [nvarchar](100) NOT NULL, CONSTRAINT PK_StrategyGroup_MMParameter PRIMARY KEY ( StrategyGroupId, Name))"
             pmDataSetProviders.Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql(sSQL)
 
             ' Must follow the table and column creation above, because both conversions write
