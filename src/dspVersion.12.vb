@@ -417,7 +417,7 @@ Partial Public Class dspVersion
 
 #Region " Database Update 2.0.188 ======================================================================================="
     Private Sub PerformMainUpdate2p0p188()
-        Dim pSqlCeCmd As New SqlCeCommand
+        Dim pSqlCeCmd As SqlCeCommand = Nothing
         Try
             ' These inserts share the Try with the margin updates, so if either insert throws,
             ' none of the margin amounts below is updated.
@@ -514,6 +514,10 @@ Partial Public Class dspVersion
 
         Catch ex As Exception
             PexErrorLog.Write("Error performing Database Update Version 2.0.188: " & ex.Message)
+        Finally
+            If pSqlCeCmd IsNot Nothing Then
+                pSqlCeCmd.Dispose()
+            End If
         End Try
     End Sub
     Private Sub UpdMarginRate(ByRef cmd As SqlCeCommand, ByRef sSymbolRoot As String, ByRef dMarginRate As Double)
