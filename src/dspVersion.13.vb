@@ -80,7 +80,7 @@ Partial Public Class dspVersion
     ''' This step overwrites the margin per contract for each listed symbol root.
     ''' </summary>
     Private Sub PerformMainUpdate2p0p193()
-        Dim sqlCom As New System.Data.SqlServerCe.SqlCeCommand
+        Dim sqlCom As System.Data.SqlServerCe.SqlCeCommand = Nothing
         Try
             ' One parameterized command is built once and reused for every root; only the
             ' parameter values change between calls.
@@ -171,6 +171,8 @@ Partial Public Class dspVersion
             End Try
         Catch ex As Exception
             PexErrorLog.Write("Error performing Database Update Version 2.0.193: " + ex.Message())
+        Finally
+            If sqlCom IsNot Nothing Then sqlCom.Dispose()
         End Try
     End Sub
 #End Region
@@ -349,11 +351,11 @@ Partial Public Class dspVersion
             sSQL = "SELECT Name, CurrencyCulture FROM config_Currency"
             DatabasePool.Instance.Item(DATABASENAME).ExecuteReader(sSQL, Function(dr)
                                                                             Dim sCurName As String = CStr(dr("Name"))
-                                                                            Dim sCurCulture As String = CStr(dr("CurrencyCulture"))
+                                                                            Dim sCurCulture As String = If(Convert.IsDBNull(dr("CurrencyCulture")), Nothing, CStr(dr("CurrencyCulture")))
                                                                             ' Only the first culture seen for a currency name is
                                                                             ' kept, so duplicate names cannot issue conflicting
                                                                             ' updates.
-                                                                            If Not dic.ContainsKey(sCurName) Then dic.Add(sCurName, sCurCulture)
+                                                                            If sCurCulture IsNot Nothing AndAlso Not dic.ContainsKey(sCurName) Then dic.Add(sCurName, sCurCulture)
                                                                             Return True
                                                                         End Function)
 
