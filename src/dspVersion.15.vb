@@ -43,17 +43,17 @@ Partial Public Class dspVersion
                 ' deleted.
                 Dim deleteSymbolList As IEnumerable(Of String) = symbolsInCache.Except(symbolsInCache3)
                 If deleteSymbolList.Count > 0 Then
-                    Dim deleteSymbolCommaDelimitedCollection = New System.Configuration.CommaDelimitedStringCollection()
+                    Dim deleteSymbolCommaDelimitedCollection = New List(Of String)()
                     For Each s As String In deleteSymbolList
                         ' Embedded single quotes are doubled so each name stays one SQL string
                         ' literal, e.g. O'Neil becomes 'O''Neil'.
                         deleteSymbolCommaDelimitedCollection.Add("'" & s.Replace("'", "''") & "'")
                     Next
                     Dim sqlDeleteSymbols As New System.Text.StringBuilder("DELETE FROM Instrument WHERE Name IN (")
-                    sqlDeleteSymbols.Append(deleteSymbolCommaDelimitedCollection.ToString()).Append(")")
+                    sqlDeleteSymbols.Append(String.Join(",", deleteSymbolCommaDelimitedCollection)).Append(")")
                     Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQuerySql(sqlDeleteSymbols.ToString())
                     PexErrorLog.Write("Invalid Symbols Deleted from Cache:")
-                    PexErrorLog.Write(deleteSymbolCommaDelimitedCollection.ToString())
+                    PexErrorLog.Write(String.Join(",", deleteSymbolCommaDelimitedCollection))
                 End If
                 Dim dspConfig As New dspConfig()
                 ' AddMonths moves to the last valid day when needed, e.g. Jan 31 gives Feb 28
