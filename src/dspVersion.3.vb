@@ -261,7 +261,7 @@ IGNORE_DUP_KEY = OFF, DROP_EXISTING = OFF, ONLINE = OFF, ALLOW_ROW_LOCKS = ON, A
 
         ' Adding KRatio throws if the column already exists. The inner Try logs that and keeps it
         ' apart from a failure to open the database.
-        sSQL = "Alter Table Analysis ADD KRatio double(28,10) NULL"
+        sSQL = "Alter Table Analysis ADD KRatio float NULL"
         Try
             dbConnection.Open()
 
