@@ -329,7 +329,7 @@ Partial Public Class dspVersion
         Try
             cn.Open()
             ' Nullable with no default, so existing template rows keep null in this column.
-            cmdline = "ALTER TABLE Instrument ADD CommissionPerTrade double(28,10)"
+            cmdline = "ALTER TABLE Instrument ADD CommissionPerTrade float"
             Try
                 Me.ExecuteSqlCeCommand(cn, cmdline)
             Catch ex As Exception
@@ -523,13 +523,13 @@ Partial Public Class dspVersion
 
             ' NOT NULL with DEFAULT ... WITH VALUES gives existing rows the default value (0), so
             ' the constraint holds for rows written before this column existed.
-            cmdline = "ALTER TABLE CommissionSlippage ADD CommissionPerTrade double(28,10) not Null DEFAULT(0) WITH Values"
+            cmdline = "ALTER TABLE CommissionSlippage ADD CommissionPerTrade float not Null DEFAULT(0) WITH Values"
             Try
                 Me.ExecuteSqlCeCommand(cn, cmdline)
             Catch ex As Exception
                 PexErrorLog.Write(ex.Message)
             End Try
-            cmdline = "ALTER TABLE CommissionSlippage ADD CommissionPerTrade double(28,10) not Null DEFAULT(-1) WITH Values"
+            cmdline = "ALTER TABLE Instrument ADD CommissionPerTrade float not Null DEFAULT(-1) WITH Values"
             Try
                 Me.ExecuteSqlCeCommand(cn, cmdline)
             Catch ex As Exception
