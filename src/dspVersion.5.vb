@@ -346,14 +346,11 @@ Partial Public Class dspVersion
             ' The whole CREATE TABLE is one statement with no inner Try. Any failure, including
             ' the table already existing, lands in the outer Catch with the version in the
             ' message.
-            strsql = "CREATE TABLE [dbo].[LiveExecution]("
-            strsql &= "	[LiveID] [int] IDENTITY(1,1) NOT NULL, "
-            strsql &= "	[PortfolioID] [int] NOT NULL, "
-            strsql &= "	[LiveExecutionName] [varchar](128) NULL, "
-            strsql &= "CONSTRAINT [PK_LiveExecution] PRIMARY KEY CLUSTERED ([LiveID] ASC) "
-            strsql &= "WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, "
-            strsql &= "IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) "
-            strsql &= "ON [PRIMARY]) ON [PRIMARY]"
+            strsql = "CREATE TABLE [LiveExecution]("
+            strsql &= "	[LiveID] int IDENTITY(1,1) NOT NULL, "
+            strsql &= "	[PortfolioID] int NOT NULL, "
+            strsql &= "	[LiveExecutionName] nvarchar(128) NULL, "
+            strsql &= "CONSTRAINT [PK_LiveExecution] PRIMARY KEY ([LiveID]))"
 
             ExecuteSqlCeCommand(myCon, strsql)
             ' The flag is set only when the CREATE TABLE succeeded. Most other steps set it
@@ -486,7 +483,7 @@ Partial Public Class dspVersion
     Private Sub alterAnalysisTable16127()
         Dim pmCon As New SqlCeConnection(ConnectString(IO.Path.Combine(dspDirectoryMapper.Instance.DatabaseFileDir, DATABASENAME)))
         ' Both new columns are nullable, so existing Analysis rows need no values.
-        Dim strSQL As String = "Alter Table Analysis ADD CustomResult double(28, 10) NULL, " & _
+        Dim strSQL As String = "Alter Table Analysis ADD CustomResult float NULL, " & _
             "CustomResultName nvarchar(100) NULL"
         Try
             pmCon.Open()
