@@ -350,7 +350,7 @@ Partial Public Class dspVersion
 
 
             For Each rowSD As DataRow In tblComponents.Rows
-                ' A component that fails to save is skipped silently, and the rest are still
+                ' A component that fails to save is logged and skipped, and the rest are still
                 ' saved.
                 Try
                     cmp.Name = CStr(rowSD.Item("ComponentName"))
@@ -362,7 +362,7 @@ Partial Public Class dspVersion
                     cmp.DLLClass = CStr(rowSD.Item("DLLClass"))
                     aSMD.SaveComponent(cmp)
                 Catch ex As Exception
-
+                    PexErrorLog.Write(ex.Message)
                 End Try
             Next
 
