@@ -252,7 +252,7 @@ Partial Public Class dspVersion
 
             ' Only the first row is used. With no row, the version fields keep their previous
             ' values, which are 1.0.0 on a new instance.
-            DatabasePool.Instance(DATABASENAME).ExecuteReader("Select top (1) * from Version",
+            DatabasePool.Instance(fname).ExecuteReader("Select top (1) * from Version",
                                                                       Function(reader As System.Data.IDataReader) As Boolean
                                                                           mMainVersion = GetDBInteger(reader, "MajorVersionNumber")
                                                                           mMinorVersion = GetDBInteger(reader, "MinorVersionNumber")
