@@ -152,8 +152,8 @@ Public Class pcStrategyGroupProperties
         ' Only these two pairings fall back to Legacy. The function returns True only when the
         ' fill type actually changed.
         Dim c As Boolean = _
-            (theVolumeType = enumVolumeType.Shares AndAlso Me.LimitOrderFillType = pmStruct.pmOrderFillType.VolumeBased) OrElse _
-            (theVolumeType = enumVolumeType.Trades AndAlso Me.LimitOrderFillType = pmStruct.pmOrderFillType.TradeBased)
+            (theVolumeType = enumVolumeType.Shares AndAlso Me.LimitOrderFillType = pmStruct.pmOrderFillType.TradeBased) OrElse _
+            (theVolumeType = enumVolumeType.Trades AndAlso Me.LimitOrderFillType = pmStruct.pmOrderFillType.VolumeBased)
 
         If c Then
             Me.LimitOrderFillType = pmStruct.pmOrderFillType.Legacy

@@ -107,9 +107,9 @@ Public Class SettingsTests
 
         aRead.AdjustLIBRange(enumCompressionTypes.Minute, 1)
         Assert.Equal(30, aRead.LookInsideBarCfg.Resolution)
-        Assert.True(aRead.AdjustLimitOrderFillType(enumVolumeType.Shares))
+        Assert.False(aRead.AdjustLimitOrderFillType(enumVolumeType.Shares))
+        Assert.True(aRead.AdjustLimitOrderFillType(enumVolumeType.Trades))
         Assert.True(aRead.LimitOrderFillType = pmOrderFillType.Legacy)
-        Assert.False(aRead.AdjustLimitOrderFillType(enumVolumeType.Trades))
 
         aRead.ChangeAssetType(pmIF.iASSET_CLASS_FOREX)
         Assert.Equal(pmIF.iASSET_CLASS_FOREX, aRead.AssetClass)
