@@ -591,40 +591,47 @@ Public Class dspTradeStation
     Dim pmKEY As RegistryKey
     ' CreateSubKey opens the key, or creates it under HKCU when it does not exist yet.
     pmKEY = Registry.CurrentUser.CreateSubKey(dspDirectoryMapper.PMRegistryRoot, RegistryKeyPermissionCheck.Default)
-    pmKEY.SetValue(theKey, theValue, RegistryValueKind.String)
+    Using pmKEY
+      pmKEY.SetValue(theKey, theValue, RegistryValueKind.String)
+    End Using
   End Sub
 
   Public Shared Sub SetRegistryValue(ByVal theKey As String, ByVal theValue As Integer)
     Dim pmKEY As RegistryKey
     pmKEY = Registry.CurrentUser.CreateSubKey(dspDirectoryMapper.PMRegistryRoot, RegistryKeyPermissionCheck.Default)
     ' The integer overload stores a DWord, so GetRegistryInt reads it back directly.
-    pmKEY.SetValue(theKey, theValue, RegistryValueKind.DWord)
+    Using pmKEY
+      pmKEY.SetValue(theKey, theValue, RegistryValueKind.DWord)
+    End Using
   End Sub
 
   Public Shared Function GetRegistryString(ByVal theKey As String, Optional ByVal theDefaultValue As String = "") As String
-    Dim pmKey As RegistryKey = Registry.CurrentUser.OpenSubKey(dspDirectoryMapper.PMRegistryRoot, False)
-    If Not IsNothing(pmKey) Then
-      ' A missing key or a missing value both return theDefaultValue.
-      Return Convert.ToString(pmKey.GetValue(theKey, theDefaultValue))
-    End If
+    Using pmKey As RegistryKey = Registry.CurrentUser.OpenSubKey(dspDirectoryMapper.PMRegistryRoot, False)
+      If Not IsNothing(pmKey) Then
+        ' A missing key or a missing value both return theDefaultValue.
+        Return Convert.ToString(pmKey.GetValue(theKey, theDefaultValue))
+      End If
+    End Using
     Return theDefaultValue
   End Function
 
   Public Shared Function GetRegistryInt(ByVal theKey As String, Optional ByVal theDefaultValue As Integer = 0) As Integer
-    Dim pmKey As RegistryKey = Registry.CurrentUser.OpenSubKey(dspDirectoryMapper.PMRegistryRoot, False)
-    If Not IsNothing(pmKey) Then
-      ' A value stored as non-numeric text makes Convert.ToInt32 throw FormatException.
-      Return Convert.ToInt32(pmKey.GetValue(theKey, theDefaultValue))
-    End If
+    Using pmKey As RegistryKey = Registry.CurrentUser.OpenSubKey(dspDirectoryMapper.PMRegistryRoot, False)
+      If Not IsNothing(pmKey) Then
+        ' A value stored as non-numeric text makes Convert.ToInt32 throw FormatException.
+        Return Convert.ToInt32(pmKey.GetValue(theKey, theDefaultValue))
+      End If
+    End Using
     Return theDefaultValue
   End Function
 
   Public Shared Function GetTSRegistryString(ByVal theTSFolder As String, ByVal theKey As String, Optional ByVal theDefaultValue As String = "") As String
     Dim tsRoot As String = dspDirectoryMapper.TSRegistryRoot() & "\\" + theTSFolder
-    Dim tsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(tsRoot, False)
-    If Not IsNothing(tsKey) Then
-      Return Convert.ToString(tsKey.GetValue(theKey, theDefaultValue))
-    End If
+    Using tsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(tsRoot, False)
+      If Not IsNothing(tsKey) Then
+        Return Convert.ToString(tsKey.GetValue(theKey, theDefaultValue))
+      End If
+    End Using
     Return theDefaultValue
   End Function
 
