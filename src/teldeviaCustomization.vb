@@ -345,7 +345,7 @@ Public Class teldeviaCustomization
             'This should not happen, if it happens it is a GUI bug
             Return theDefaultValue
         Else
-            Return value.ToString("P", UserCulture)
+            Return (value / 100).ToString("P", UserCulture)
         End If
     End Function
     ''' <summary>
@@ -429,7 +429,11 @@ Public Class teldeviaCustomization
 
                 ' Any exception from the native call falls to the empty Catch and then to the
                 ' fallback below.
-                Return GetUILCID()
+                Try
+                    Return GetUILCID()
+                Finally
+                    mutex.ReleaseMutex()
+                End Try
             Catch
             End Try
         End Using
@@ -452,7 +456,7 @@ Public Class teldeviaCustomization
 
         RetrieveAssetClassEntitlements(m_CustomizationIn)
 
-        m_ColorDisplayedValue = System.Drawing.Color.FromArgb(DefaultBackgroundColor)
+        m_ColorDisplayedValue = System.Drawing.Color.FromArgb(255, System.Drawing.ColorTranslator.FromWin32(DefaultBackgroundColor))
         ' RGB packs a Win32 COLORREF with red in the low byte. FromWin32 decodes that order,
         ' and FromArgb(255, ...) forces full opacity.
         Dim rgbPos = RGB(255, 0, 0)

@@ -250,7 +250,7 @@ Public Class SettingsTests
         Assert.Equal("n/a", aCustomization.Format(Double.NaN, "n/a"))
         Assert.Equal(New Date(2020, 3, 1).ToString("d", aCulture), aCustomization.Format(New Date(2020, 3, 1)))
         Assert.Equal("-", aCustomization.Format(CType(Nothing, Date), "-"))
-        Assert.Equal(0.25.ToString("P", aCulture), aCustomization.FormatPercentage(0.25))
+        Assert.Equal(0.25.ToString("P", aCulture), aCustomization.FormatPercentage(25))
         Assert.Equal("bad", aCustomization.FormatPercentage(101, "bad"))
         Assert.Contains("€", aCustomization.FormatCurrency(12.5, CultureInfo.GetCultureInfo("de-DE")))
     End Sub
