@@ -12,7 +12,6 @@ Public Class dspPortfolioShare
     Private iNewPortfolioID As Integer = 0
     Private instConversion As Dictionary(Of Integer, Integer) = Nothing
     Private StratDSP As dspStrategy = New dspStrategy()
-    ' issue 2674 
     Dim mStratInstMMConversion As Dictionary(Of Integer, Integer) = Nothing
     Dim mStratGroupMMConversion As Dictionary(Of Integer, Integer) = Nothing
     '4.3: Asset Classes
@@ -468,7 +467,6 @@ Public Class dspPortfolioShare
                     Dim oi As DataRow = ds.Tables(tableName).Rows(i)
                     Dim ni As DataRow = If(bCreateNew, CreateNewRecordAlways(oi, excludeCols, addedCols, compareCols, autoIncCol, bRename), CreateNewOrUseExistingRecord(oi, excludeCols, addedCols, compareCols, autoIncCol))
 
-                    ' issue 2674
                     ' Before we do the asset class, store all StrategyInstances with an MM
                     If tableName = "StrategyInstance" Then
                         If Not IsDBNull(oi("MMType")) Then
@@ -509,7 +507,7 @@ Public Class dspPortfolioShare
                     If Not String.IsNullOrEmpty(autoIncCol) Then
                         If tableName = "Portfolio" Then iNewPortfolioID = ni(autoIncCol)
 
-                        ' Fix for issue 2670: Import does not consider existing instruments 
+                        ' Existing instruments are considered: an instrument that got another ID is recorded
                         ' We assume that all instruments will have a scalar (autoIncCol)
                         If tableName = "Instrument" Then
                             Dim iOldInstrumentID As Integer = oi(autoIncCol)
@@ -880,7 +878,7 @@ Public Class dspPortfolioShare
                 If iInstrId > 0 Then instrumentList.Add(iInstrId)
             Next
 
-            ' Fix for issue 2674: Asset Class
+            ' Asset Class
             ' We want to save the StrategyGroupConfig for all of the strategy groups exported
             Dim dt As DataTable = CreateStrategyGroupConfig()
             Dim iSGrpId As Integer

@@ -736,7 +736,7 @@ Public Class dspStrategy
         r("StrategyVersion") = "TS 8 or above"
         t.Rows.Add(r)
 
-        'per WR-2242 Do not display Legacy .Net Strategies: Tradesim or Trading
+        'Do not display Legacy .Net Strategies: Tradesim or Trading
         If Not (ProductID = enumProductId.ePMTradeSim) _
         And Not (ProductID = enumProductId.ePMTrading) Then
             r = t.NewRow

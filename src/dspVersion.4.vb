@@ -8,7 +8,7 @@ Partial Public Class dspVersion
 
 #Region "Database Update Versions"
 
-    '2016-10 Version 1.1.114, see FIS-48 / FIS-50
+    '2016-10 Version 1.1.114
     Private Sub insertBarIntervals114()
         ' Adds intervals 90, 120, 150, 180, 210 and 240 minutes, named like '90-minute Bars'. One
         ' try covers the whole loop, so the first failing insert skips all later intervals.
@@ -29,7 +29,7 @@ Partial Public Class dspVersion
         End Try
     End Sub
 
-    '2017-02 Version 1.1.115, see FIS-400
+    '2017-02 Version 1.1.115
     Private Sub PerformMainUpdate1p0p115()
         ' The component type row (ID 22) is inserted before the components that refer to
         ' ComponentType 22. Every step catches and logs its own errors, so the version is still
@@ -184,7 +184,7 @@ Partial Public Class dspVersion
         End Try
     End Sub
 
-    '2017-03 Version 1.1.116, see FIS-447
+    '2017-03 Version 1.1.116
     Private Sub PerformMainUpdate1p0p116()
         alterPortfolioStopDescription116()
         mVersionUpdated = True
@@ -210,7 +210,7 @@ Partial Public Class dspVersion
         End Try
     End Sub
 
-    '2017-04 Version 1.1.117, see FIS-473
+    '2017-04 Version 1.1.117
     Private Sub PerformMainUpdate1p0p117()
         Dim cn As New SqlCeConnection(ConnectString(Path.Combine(dspDirectoryMapper.Instance().DatabaseFileDir, DATABASENAME)))
         Dim cmd As New SqlCeCommand
@@ -232,7 +232,7 @@ Partial Public Class dspVersion
         End Try
     End Sub
 
-    '2017-08 Version 1.1.119, see FIS-557
+    '2017-08 Version 1.1.119
     Private Sub PerformMainUpdate1p0p119()
         insertBarIntervals119()
         mVersionUpdated = True
@@ -262,7 +262,7 @@ Partial Public Class dspVersion
     End Sub
 
 
-    '2017-08 ****** Version 1.5.120 *********, see FIS-259
+    '2017-08 ****** Version 1.5.120 *********
     Private Sub CheckMainUpdate15point0()
 
         ' Only databases at or below 1.5 are handled here. The revision checks below add up:
@@ -319,7 +319,7 @@ Partial Public Class dspVersion
 
     End Sub
     '2017-07 
-    'FIS-63: Realistic Backtest, see related FIS-68: Store in executed trade price actual prices rather than prices net of slippage and commissions
+    'Realistic Backtest: Store in executed trade price actual prices rather than prices net of slippage and commissions
     Private Sub alterTempCommissionSlippage120()
         ' Opens TEMPLATENAME, so the column is added to the template's Instrument table, not the
         ' main database.
@@ -347,7 +347,7 @@ Partial Public Class dspVersion
     '2017-09 ****** Version 1.1.121 *********
     '-----------------------------------------
     '2017-07 ****** Version 1.1.120 *********
-    'FIS-84 Add commission per trade
+    'Add commission per trade
     Private Sub alterCommissionSlippage211()
 
         ' Adds amount and percent commission columns to both CommissionSlippage and Instrument in
@@ -392,8 +392,8 @@ Partial Public Class dspVersion
         End Try
     End Sub
 
-    'FIS-243: Restructure pmResultDBTemplate
-    'FIS-225: Upgrade errors when dropping and recreating versions history table
+    'Restructure pmResultDBTemplate
+    'Upgrade errors when dropping and recreating versions history table
     Private Sub createTempVersionTables()
         Dim cmdline As String
         ' Both tables go into the results template.
@@ -452,14 +452,14 @@ Partial Public Class dspVersion
     End Sub
 
     '2017-05 ****** Version 1.4.501 *********
-    'FIS-245: Integration of eSignal Client
+    'Integration of eSignal Client
 
     '2017-07 ****** Version 1.4.506 *********
-    'FIS-261: Upgrade Error on Update Commission/Slippage
-    'FIS-63: Realistic Backtest, see related FIS-68: Store in executed trade price actual prices rather than prices net of slippage and commissions
+    'Upgrade Error on Update Commission/Slippage
+    'Realistic Backtest: Store in executed trade price actual prices rather than prices net of slippage and commissions
     '2017-05 ****** Version 1.4 *********
-    'FIS-243: Restructure pmResultDBTemplate
-    'FIS-225: Upgrade errors when dropping and recreating versions history table
+    'Restructure pmResultDBTemplate
+    'Upgrade errors when dropping and recreating versions history table
     Private Sub PerformMainUpdate1p5p0()
         ' The price sources are added before the commission column and the stored procedure
         ' change. Each of these steps logs its own errors and lets the next one run.
