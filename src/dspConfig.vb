@@ -82,7 +82,7 @@ Public Class dspConfig
             If index = 0 Then sqlText.Append("''")
             sqlText.Append(")")
             cmd.CommandText = sqlText.ToString()
-            Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(CType(cmd, IDbCommand), readAction)
+            Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(cmd, readAction)
         End Using
 
         ' ContainsKey guards against duplicate names in the input, which would otherwise make Add
@@ -114,7 +114,7 @@ Public Class dspConfig
 
             Using cmd As New SqlCeCommand(qrConfigQuery)
                 cmd.Parameters.AddWithValue("@ConfKey", If(sColumn, String.Empty))
-                Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(CType(cmd, IDbCommand), readAction)
+                Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(cmd, readAction)
             End Using
         Catch ex As Exception
             pmError.PexErrorLog.Write("Error While Reading config " & sColumn)
@@ -902,7 +902,7 @@ Public Class dspConfig
                                      Return False
                                  End Function
 
-                Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(CType(cmd, IDbCommand), readAction)
+                Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(cmd, readAction)
             End Using
         Catch ex As Exception
             pmError.PexErrorLog.Write("ReadMarginInfo - Sql Execution Error: " & ex.Message)

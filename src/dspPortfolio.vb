@@ -1605,7 +1605,7 @@ Public Class dspPortfolio
 
     Public Function Portfolios() As Dictionary(Of Integer, String)
         Dim d As New Dictionary(Of Integer, String)
-        Dim strSql As String = "SELECT [ID],[Name],Modified FROM Portfolio Order by [Name]".ToString
+        Dim strSql As String = "SELECT [ID],[Name],Modified FROM Portfolio Order by [Name]"
 
         pmDataSetProviders.Data.DatabasePool.Instance("pmDB.sdf").ExecuteReader(strSql,
             Function(reader)

@@ -287,7 +287,7 @@ Public Class dspPrice
 
         Try
             Dim sSql As String = "SELECT ID from Price Where id = " + _
-                Convert.ToString(id.ToString)
+                id.ToString
             pConn.Open()
             pComm = New SqlCeCommand(sSql, pConn)
             pReader = pComm.ExecuteReader()

@@ -888,8 +888,8 @@ Public Class dspStrategyInstance
                         lcmd.Parameters("@StrategyInstanceID").Value = Me.DetailID
                         lcmd.Parameters("@Name").Value = mCote.Name
                         lcmd.Parameters("@ParamType").Value = ParameterTypeFromString(mCote.Type.ToString)
-                        lcmd.Parameters("@DefaultValue").Value = CStr(mCote.DefaultValue.ToString)
-                        lcmd.Parameters("@InstanceValue").Value = CStr(mCote.Value.ToString)
+                        lcmd.Parameters("@DefaultValue").Value = mCote.DefaultValue.ToString
+                        lcmd.Parameters("@InstanceValue").Value = mCote.Value.ToString
                         lcmd.Parameters("@Descr").Value = CStr(mCote.Description)
                         lcmd.ExecuteNonQuery()
                     Next
