@@ -1,3 +1,4 @@
+Imports pmInterface.Config
 Imports pmStruct.pmData
 Imports System.Data.SqlServerCe
 
@@ -498,19 +499,19 @@ Public Class dspConfig
             Case "LookInsideBarInterval", "LookInsideBarTickCount", "LookInsideBarSecondCount", "LookInsideBarMinuteCount", "MaxBarsReferenced"
                 Return True
             Case "OrderQtyTypeStocks", "DefaultQtyStocks", "RoundedQtyStocks", "MinimumQtyStocks"
-                If iSGAssetClass = -1 Or iSGAssetClass = 3 Then
+                If iSGAssetClass = -1 Or iSGAssetClass = pmIF.iASSET_CLASS_STOCKS Then
                     Return True
                 Else
                     Return False
                 End If
             Case "OrderQtyTypeCurrency", "DefaultQtyCurrency", "RoundedQtyCurrency", "MinimumQtyUnits"
-                If iSGAssetClass = -1 Or iSGAssetClass = 2 Then
+                If iSGAssetClass = -1 Or iSGAssetClass = pmIF.iASSET_CLASS_FOREX Then
                     Return True
                 Else
                     Return False
                 End If
             Case "OrderQtyTypeFutures", "DefaultQtyFutures", "RoundedQtyFutures", "MinimumQtyFutures"
-                If iSGAssetClass = -1 Or iSGAssetClass = 1 Then
+                If iSGAssetClass = -1 Or iSGAssetClass = pmIF.iASSET_CLASS_FUTURES Then
                     Return True
                 Else
                     Return False
