@@ -884,13 +884,13 @@ Public Class dspStrategyInstance
                     lcmd.CommandType = CommandType.Text
                     ' One command is reused and only its values change per parameter. ParamType is
                     ' stored as the enum number found by name.
-                    For Each mCote As pmStruct.pmData.ParameterRecord In mParms
+                    For Each parameterRecord As pmStruct.pmData.ParameterRecord In mParms
                         lcmd.Parameters("@StrategyInstanceID").Value = Me.DetailID
-                        lcmd.Parameters("@Name").Value = mCote.Name
-                        lcmd.Parameters("@ParamType").Value = ParameterTypeFromString(mCote.Type.ToString)
-                        lcmd.Parameters("@DefaultValue").Value = mCote.DefaultValue.ToString
-                        lcmd.Parameters("@InstanceValue").Value = mCote.Value.ToString
-                        lcmd.Parameters("@Descr").Value = CStr(mCote.Description)
+                        lcmd.Parameters("@Name").Value = parameterRecord.Name
+                        lcmd.Parameters("@ParamType").Value = ParameterTypeFromString(parameterRecord.Type.ToString)
+                        lcmd.Parameters("@DefaultValue").Value = parameterRecord.DefaultValue.ToString
+                        lcmd.Parameters("@InstanceValue").Value = parameterRecord.Value.ToString
+                        lcmd.Parameters("@Descr").Value = CStr(parameterRecord.Description)
                         lcmd.ExecuteNonQuery()
                     Next
                 End Using
@@ -922,13 +922,13 @@ Public Class dspStrategyInstance
         Using lcmd As New SqlServerCe.SqlCeCommand(sSQL, Conn)
             Using lrdr As SqlServerCe.SqlCeDataReader = lcmd.ExecuteReader
                 While lrdr.Read
-                    Dim mCote As New pmStruct.pmData.ParameterRecord
-                    mCote.Name = GetDBString(lrdr, "Name").Trim
-                    mCote.Description = GetDBString(lrdr, "Descr").Trim
-                    mCote.Type = CType(GetDBInteger(lrdr, "ParamType"), pmStruct.pmData.enumParamType)
-                    mCote.DefaultValue = GetDBString(lrdr, "DefaultValue").Trim
-                    mCote.Value = GetDBString(lrdr, "InstanceValue").Trim
-                    cpList.Add(mCote)
+                    Dim parameterRecord As New pmStruct.pmData.ParameterRecord
+                    parameterRecord.Name = GetDBString(lrdr, "Name").Trim
+                    parameterRecord.Description = GetDBString(lrdr, "Descr").Trim
+                    parameterRecord.Type = CType(GetDBInteger(lrdr, "ParamType"), pmStruct.pmData.enumParamType)
+                    parameterRecord.DefaultValue = GetDBString(lrdr, "DefaultValue").Trim
+                    parameterRecord.Value = GetDBString(lrdr, "InstanceValue").Trim
+                    cpList.Add(parameterRecord)
                 End While
             End Using
         End Using
