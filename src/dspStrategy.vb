@@ -1832,7 +1832,7 @@ Public Class dspStrategy
                     dbCmd.ExecuteNonQuery()
                 End If
 
-                'remove the strategy instances and parameters of strategies using this component
+                'remove the strategies using this component with their instances and parameters
                 Dim strategyIds As New List(Of Integer)
                 dbCmd.CommandText = "SELECT ID FROM Strategy Where ComponentID=" & id.ToString
                 Using dr As SqlCeDataReader = dbCmd.ExecuteReader()
@@ -1840,16 +1840,15 @@ Public Class dspStrategy
                         strategyIds.Add(GetDBInteger(dr, "ID"))
                     End While
                 End Using
+                Dim aStrategy As New dspStrategy
                 For Each strategyId As Integer In strategyIds
-                    DeleteAssociatedStrategyInstances(strategyId)
+                    aStrategy.DeleteDetailItem(False, strategyId)
                 Next
-                dbCmd.CommandText = "DELETE FROM Strategy_Parameter WHERE StrategyID IN (SELECT ID FROM Strategy WHERE ComponentID=" & id.ToString & ")"
-                dbCmd.ExecuteNonQuery()
 
                 'udpate the strategy table
                 dbCmd.CommandText = "DELETE FROM Strategy Where ComponentID=" & id.ToString
-                ' Runs in both branches. Strategy rows that use the component are deleted
-                ' directly, not through DeleteDetailItem.
+                ' Runs in both branches, after DeleteDetailItem above has removed each strategy
+                ' with its instances and parameters; any row left using the component goes here.
                 dbCmd.ExecuteNonQuery()
             End Using
         End Using
