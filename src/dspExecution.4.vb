@@ -449,6 +449,7 @@ Partial Public Class dspExecution
                 '' get the number of bars required by the system group, using the key
                 requireBars = CInt(currSysGrp.GetInfoValue("BARSREQUIRED"))
                 iVolumeType = currSysGrp.VolumeType
+                ''If any SystemGroup is Intraday then set IntradayTrading = True on Execution object
                 If Not currSysGrp.IsDaily Then CurrentRecord.IntradayTrading = True
 
                 '' add the actual record to the Exec_SystemGroup table
@@ -503,9 +504,6 @@ Partial Public Class dspExecution
             ' Flushes the last group, which no later group change would trigger. Skipped when
             ' every instrument was excluded.
             AddExecSystemGroupReferenceInstruments(rConn, currSysGrp, priceDSP, iSGInstrumentCount, aSGTradingInstruments.ToArray(), aSGPriceIndex.ToArray(), iSysGrpPos)
-
-            ''If any SystemGroup is Intraday then set IntradayTrading = True on Execution object
-            If Not CurrentRecord.IntradayTrading Then If Not currSysGrp.IsDaily Then CurrentRecord.IntradayTrading = True
         End If
 
         '' now update the Execution record with the iterations IN THE DATABASE
