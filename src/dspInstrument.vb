@@ -1462,7 +1462,7 @@ Public Class dspInstrument
             If i.LastBarDate = Date.MinValue Then
                 cmd.Parameters.Add("@LastBarDate", SqlDbType.DateTime).Value = DBNull.Value
             Else
-                cmd.Parameters.Add("@LastBarDate", SqlDbType.DateTime).Value = Date.Now.AddYears(100)
+                cmd.Parameters.Add("@LastBarDate", SqlDbType.DateTime).Value = If(i.LastBarDate = Date.MaxValue, Date.Now.AddYears(100), i.LastBarDate)
             End If
             cmd.Parameters.Add("@PriceSourceID", SqlDbType.Int).Value = i.PriceSourceID
             ' Negative session times are the "none" marker (-1 from InitializeInstrumentRecord)
@@ -2438,10 +2438,10 @@ Public Class dspInstrument
         InstrumentFromSymbolMasterRow.PointValue = CType(r("PointValue"), Double)
         InstrumentFromSymbolMasterRow.MinMove = CType(r("MinMove"), Double)
         SetInvestmentType(InstrumentFromSymbolMasterRow)
-        ' Margin and MarginType are assigned after SetInvestmentType so the row's values replace
+        ' Margin and InvestmentType are assigned after SetInvestmentType so the row's values replace
         ' the defaults it sets for stocks (50) and currencies (100).
         InstrumentFromSymbolMasterRow.Margin = CType(r("Margin"), Double)
-        InstrumentFromSymbolMasterRow.MarginType = CType(r("InvestmentType"), Integer)
+        InstrumentFromSymbolMasterRow.InvestmentType = CType(r("InvestmentType"), Integer)
         InstrumentFromSymbolMasterRow.FirstBarDate = CType(r("FirstBarDate"), Date)
         InstrumentFromSymbolMasterRow.LastBarDate = CType(r("LastBarDate"), Date)
         If InstrumentFromSymbolMasterRow.LastBarDate > Today.AddDays(-5) Then InstrumentFromSymbolMasterRow.LastBarDate = Date.MaxValue

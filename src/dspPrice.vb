@@ -166,6 +166,8 @@ Public Class dspPrice
                 CurrentRecord.StartDate = CDate(sValue)
             Case "ENDDATE"
                 CurrentRecord.EndDate = CDate(sValue)
+            Case "INSTRUMENTID"
+                CurrentRecord.InstrumentID = CInt(sValue)
             Case "COMPRESSION"
                 ' Setting COMPRESSION updates both the name and the ID, so the two stay
                 ' consistent.

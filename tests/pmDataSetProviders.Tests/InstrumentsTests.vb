@@ -74,12 +74,14 @@ Public Class InstrumentsTests
         Assert.Equal(symbol, instruments.DetailName)
         instruments.Description = "Edited"
         instruments.FirstBarDate = mDay
+        instruments.LastBarDate = mDay.AddDays(9)
         Assert.True(instruments.SaveDetails(prompt:=False))
         instruments.FirstBarDate = mDay.AddDays(-3)
         instruments.UpdateInstrumentFirstBarDate()
         Dim stored As InstrumentRecord = New dspInstrument().InstrumentByID(id)
         Assert.Equal("Edited", stored.Description)
         Assert.Equal(mDay.AddDays(-3), stored.FirstBarDate)
+        Assert.Equal(mDay.AddDays(9), stored.LastBarDate)
         Assert.Contains(instruments.DetailList(Stock).Tables(0).Rows.Cast(Of DataRow), Function(r) CStr(r("Name")) = symbol)
         Assert.Equal(pmResources.Properties.Resources.DISPLAY_COMPONENT_TYPE_INSTRUMENT, instruments.PrettyType())
 
@@ -252,6 +254,12 @@ Public Class InstrumentsTests
             Assert.Equal({1, 50}, {instruments.GetInstrumentBySymbol(symbols(1), PriceSourceID.TradeStation).InvestmentType,
                                    Scalar("SELECT Margin FROM Instrument WHERE Name='" & symbols(1) & "'")})
             Assert.True(instruments.GetInstrumentID(symbols(2), PriceSourceID.TradeStation, 0) > 0)
+            Dim master As New DataTable()
+            For Each column As String In {"Name", "SymbolRoot", "BaseCurrency", "Exchange", "InstrumentCategory", "PointValue", "MinMove", "Margin", "InvestmentType", "FirstBarDate", "LastBarDate", "Description", "PriceSource", "PriceSourceID", "SessionStartTime", "SessionEndTime", "DisplayType"}
+                master.Columns.Add(column, GetType(Object))
+            Next
+            Dim row As DataRow = master.Rows.Add(symbols(0), symbols(0), "USD", "NYMEX", 0, 1.0, 1.0, 10.0, 1, mDay, mDay, "m", "TS", PriceSourceID.TradeStation, DBNull.Value, DBNull.Value, DBNull.Value)
+            Assert.Equal({1, 1}, {instruments.InstrumentFromSymbolMasterRow(row).InvestmentType, instruments.InstrumentFromSymbolMasterRow(row).MarginType})
 
             ' The plug-in reads the symbol file in the platform's Templates folder, where
             ' SymbolDataFileName puts it.
@@ -405,6 +413,10 @@ Public Class InstrumentsTests
         prices.LoadDetails(priceID)
         Assert.True(prices.SaveDetails())
         Assert.Equal(priceID, prices.PriceIdByCompressionID(instrumentID, 3, 0, 2).ID)
+        Dim otherID As Integer = New dspInstrument().Add(NewStock(Unique("VOL")))
+        prices.InstrumentId = otherID
+        Assert.True(prices.SaveDetails())
+        Assert.Equal(otherID, prices.PriceByID(priceID).InstrumentID)
     End Sub
 
     <Fact>
