@@ -207,6 +207,9 @@ Public Class dspSystemGroup
         Select Case sColumn.ToUpper
             Case "NAME"
                 CurrentRecord.Name = CStr(sValue)
+            Case "COMPRESSIONID"
+                CurrentRecord.Compression = CInt(sValue)
+                CurrentRecord.CompressionName = GetCompressionFromID(CurrentRecord.Compression)
             Case "COMPRESSION"
                 CurrentRecord.CompressionName = Convert.ToString(sValue)
                 CurrentRecord.Compression = GetCompressionIDFromName(CurrentRecord.CompressionName)
@@ -982,7 +985,7 @@ Public Class dspSystemGroup
         End Get
         Set(ByVal value As Int32)
             Me.SetInfoValue("VolumeType", value)
-            If mProperties.AdjustLimitOrderFillType(CType(VolumeType, pmStruct.pmData.enumVolumeType)) Then
+            If Not IsNothing(mProperties) AndAlso mProperties.AdjustLimitOrderFillType(CType(VolumeType, pmStruct.pmData.enumVolumeType)) Then
                 PexErrorLog.Write("dspSystemGroup.VolumeType setter - Automatically adjusted the Limit Order Fill Type based on the current settings for the Volume")
             End If
         End Set
@@ -2078,6 +2081,8 @@ Public Class dspSystemGroup
                         CurrentRecord.RankingFilterLimit = GetDBDouble(RS, "RankingFilterLimit")
                         CurrentRecord.RankingBarsRequired = GetDBInteger(RS, "RankingBarsRequired")
                         CurrentRecord.AssetClass = GetDBInteger(RS, "AssetClass")
+                        CurrentRecord.SessionStartTime = GetDBInteger(RS, "SessionStartTime")
+                        CurrentRecord.SessionEndTime = GetDBInteger(RS, "SessionEndTime")
                         CurrentRecord.MoneyManagementComponentID = GetDBInteger(RS, "MMType")
                     End If
                 End Using

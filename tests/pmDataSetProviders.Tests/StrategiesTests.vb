@@ -267,7 +267,7 @@ Public Class StrategiesTests
         Dim listID As Integer = NewSymbolList()
         Dim mmID As Integer = ComponentID(enumComponentType.eMoneyManagement, "Quantity per Amount")
         Dim rankingID As Integer = ComponentID(enumComponentType.eEntryRankingMethod, "Volatility Std Dev")
-        Dim record As New SystemGroupRecord With {.Name = Unique("G"), .Compression = 3, .AssetClass = 3, .VolumeType = 1, .MoneyManagementComponentID = mmID, .RankingComponentID = rankingID, .RankingFilterLimit = 2.5}
+        Dim record As New SystemGroupRecord With {.Name = Unique("G"), .Compression = 3, .AssetClass = 3, .VolumeType = 1, .MoneyManagementComponentID = mmID, .RankingComponentID = rankingID, .RankingFilterLimit = 2.5, .SessionStartTime = 930, .SessionEndTime = 1600}
         Dim group As New dspSystemGroup
         group.StrategyInstanceIDs = {instanceID}
         group.InstrumentListIDs = {listID}
@@ -298,6 +298,15 @@ Public Class StrategiesTests
         Assert.Equal(record.Name & " data2", loaded.GetUndefinedReferenceSymbols())
         Assert.Equal("Night", loaded.GetSessionsTemplateName(5))
         Assert.Equal(String.Empty, loaded.GetSessionsTemplateName(6))
+        Assert.Equal({930, 1600}, {CInt(loaded.GetInfoValue("SessionStartTime")), CInt(loaded.GetInfoValue("SessionEndTime"))})
+        loaded.CompressionID = 4
+        Assert.True(loaded.SaveDetails())
+        Dim reloaded As New dspSystemGroup
+        reloaded.LoadDetails(id)
+        Assert.Equal({4, 930}, {reloaded.CompressionID, CInt(reloaded.GetInfoValue("SessionStartTime"))})
+        Dim fresh As New dspSystemGroup
+        fresh.VolumeType = 2
+        Assert.Equal(2, fresh.VolumeType)
 
         ' The light class reads and writes the same row.
         Dim light As dspStrategyGroup = dspStrategyGroup.Load(id)
