@@ -131,7 +131,7 @@ Public Class dspStrategyGroup
     ''' <summary>
     ''' Tries the update first. Zero affected rows (a new object with ID -1, or a row deleted since
     ''' loading) leads to an insert that assigns a new ID. The group row is written before the
-    ''' properties are saved.
+    ''' properties are saved under the group's ID.
     ''' </summary>
     Private Sub Serialize(ByVal theConnection As SqlCeConnection)
 
@@ -167,6 +167,7 @@ Public Class dspStrategyGroup
             End If
         End Using
         If Not IsNothing(m_Properties) Then
+            m_Properties.ID = ID
             m_Properties.Save()
         End If
     End Sub
@@ -388,8 +389,8 @@ Public Class dspStrategyGroup
     End Property
 
     ''' <summary>
-    ''' Deserialize replaces this object. Save saves whatever object is held here unless it is
-    ''' Nothing.
+    ''' Deserialize replaces this object. Save saves whatever object is held here, under this
+    ''' group's ID, unless it is Nothing.
     ''' </summary>
     Public Property Properties() As pcStrategyGroupProperties
         Get

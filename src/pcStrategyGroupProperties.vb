@@ -12,7 +12,8 @@ Imports pmError
 ''' </summary>
 Public Class pcStrategyGroupProperties
     ''' <summary>
-    ''' Stays -1 until a constructor or factory assigns a group ID; CopyTo never changes it.
+    ''' Stays -1 until a constructor, a factory or the group's save assigns a group ID; CopyTo never
+    ''' changes it.
     ''' </summary>
     Private mID As Integer = -1
     Private mAssetClass As Integer = pmIF.iASSET_CLASS_STOCKS
@@ -491,10 +492,13 @@ Public Class pcStrategyGroupProperties
     '************************************************
     '   Properties
     '************************************************
-    Public ReadOnly Property ID() As Integer
+    Public Property ID() As Integer
         Get
             ID = mID
         End Get
+        Friend Set(ByVal value As Integer)
+            mID = value
+        End Set
     End Property
     Public Property AllowPyramid() As Boolean
         Get

@@ -315,6 +315,10 @@ Public Class StrategiesTests
         light.RankingFilterLimit = 1.5
         light.Save()
         Assert.Equal(1.5, dspStrategyGroup.Load(id).RankingFilterLimit)
+        Dim created As New dspStrategyGroup With {.Name = Unique("G"), .Properties = pcStrategyGroupProperties.CreateDefault(-1, 3)}
+        created.Properties.MaxBars = 66
+        created.Save()
+        Assert.Equal(66, dspStrategyGroup.Load(created.ID).Properties.MaxBars)
 
         Dim newName As String = Unique("G")
         loaded.Rename(id, newName)
