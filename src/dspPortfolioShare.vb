@@ -17,6 +17,19 @@ Public Class dspPortfolioShare
     '4.3: Asset Classes
     Dim mStratGroupAssetClass As Dictionary(Of Integer, Integer) = Nothing
 
+    ''' <summary>Binds only the types of a DataSet saved in binary remoting format; any other type is refused.</summary>
+    Private Class DataSetBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Private Shared ReadOnly allowed As Type() = {GetType(DataSet), GetType(PropertyCollection), GetType(SerializationFormat), GetType(Collections.ArrayList), GetType(Collections.BitArray), GetType(Collections.Hashtable), GetType(Version)}
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim t As Type = Array.Find(allowed, Function(a) a.FullName = typeName)
+            If t Is Nothing Then Throw New System.Runtime.Serialization.SerializationException("Type not allowed in a portfolio file: " & typeName)
+            Return t
+        End Function
+    End Class
+
     Public ReadOnly Property Conn As SqlCeConnection
         Get
             If _conn Is Nothing Then
@@ -218,6 +231,7 @@ Public Class dspPortfolioShare
         Dim ds As DataSet
 
         Dim bf As BinaryFormatter = New BinaryFormatter()
+        bf.Binder = New DataSetBinder()
 
         Using f As FileStream = New FileStream(filePath, FileMode.Open, FileAccess.Read)
             ds = CType(bf.Deserialize(f), DataSet)
@@ -260,6 +274,7 @@ Public Class dspPortfolioShare
         portName = ""
 
         Dim bf As BinaryFormatter = New BinaryFormatter()
+        bf.Binder = New DataSetBinder()
         Dim excludeCols As List(Of String) = New List(Of String)
         Dim addedCols As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
@@ -338,6 +353,7 @@ Public Class dspPortfolioShare
         portName = ""
 
         Dim bf As BinaryFormatter = New BinaryFormatter()
+        bf.Binder = New DataSetBinder()
         Dim excludeCols As List(Of String) = New List(Of String)
         Dim addedCols As Dictionary(Of String, String) = New Dictionary(Of String, String)
 

@@ -345,6 +345,13 @@ Public Class PortfoliosTests
             Assert.Equal(4.0, imported.Constraints.Single().Ratio)
             Assert.Equal("900", CStr(imported.PortfolioStops.Single().Parms.Single().Value))
         Next
+
+        ' A file holding anything but a portfolio data set is refused before it is read.
+        Dim other As String = Path.Combine(TestData.Root(), Unique("PF") & ".pmp")
+        Using stream As New FileStream(other, FileMode.Create)
+            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, New List(Of Integer) From {1})
+        End Using
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() share.GetVersion(other))
         share.Dispose()
     End Sub
 
