@@ -459,8 +459,8 @@ Public Class teldeviaCustomization
         m_ColorDisplayedValue = System.Drawing.Color.FromArgb(255, System.Drawing.ColorTranslator.FromWin32(DefaultBackgroundColor))
         ' RGB packs a Win32 COLORREF with red in the low byte. FromWin32 decodes that order,
         ' and FromArgb(255, ...) forces full opacity.
-        Dim rgbPos = RGB(255, 0, 0)
-        Dim rgbNeg = RGB(0, 255, 0)
+        Dim rgbPos = RGB(0, 255, 0)
+        Dim rgbNeg = RGB(255, 0, 0)
         Dim rgbNoChange = RGB(255, 255, 255)
         m_ColorPositiveValue = System.Drawing.Color.FromArgb(255, System.Drawing.ColorTranslator.FromWin32(rgbPos))
         m_ColorNegativeValue = System.Drawing.Color.FromArgb(255, System.Drawing.ColorTranslator.FromWin32(rgbNeg))

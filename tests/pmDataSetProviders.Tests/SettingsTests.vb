@@ -245,6 +245,7 @@ Public Class SettingsTests
         Assert.Equal(CultureInfo.CurrentCulture.LCID, aCustomization.UILocaleID)
         Assert.False(aCustomization.IsMaestroEnabled)
         Assert.Equal(New Uri("http://localhost/"), aCustomization.HostURL)
+        Assert.Equal({Drawing.Color.FromArgb(0, 255, 0).ToArgb(), Drawing.Color.FromArgb(255, 0, 0).ToArgb()}, {aCustomization.ColorPositiveValue.ToArgb(), aCustomization.ColorNegativeValue.ToArgb()})
 
         Assert.Equal(1234.5.ToString("0.00", aCulture), aCustomization.Format(1234.5, 2))
         Assert.Equal("n/a", aCustomization.Format(Double.NaN, "n/a"))
