@@ -301,7 +301,7 @@ Partial Public Class dspVersion
             Data.DatabasePool.Instance(DATABASENAME).ExecuteReader(SqlStr, Function(dr)
                                             Try
                                                 Dim CSRec As New InstrumentCommissionSlippageDefaultRecord1(dr)
-                                                If CSRec.CSCategory <> lastCSCateg Then
+                                                If Not lastCSCateg.HasValue OrElse CSRec.CSCategory <> lastCSCateg Then
                                                     ' Just finished a category, calculate the weighted average and adjust all commissions
                                                     For Each cs As InstrumentCommissionSlippageDefaultRecord1 In colCShares
                                                         ' This guard avoids dividing by zero. A category
@@ -319,7 +319,7 @@ Partial Public Class dspVersion
                                                     Next
 
                                                     ' Save the Currently records
-                                                    m_CSRecList = colCShares
+                                                    m_CSRecList.AddRange(colCShares)
 
                                                     ' Starting a new chain of records
                                                     colCShares = New List(Of InstrumentCommissionSlippageDefaultRecord1)
@@ -328,13 +328,12 @@ Partial Public Class dspVersion
                                                     ' Clear the sum values
                                                     sumCommission = 0
                                                     sumPosValue = 0
-                                                Else
-                                                    ' Just add the assets to the chain
-                                                    Dim nTotalPos As Integer = GetTotalPositionsForCategory(CSRec.CSCategory)
-                                                    sumPosValue += CSRec.CommissionAmount * nTotalPos
-                                                    sumCommission += CSRec.CommissionAmount * nTotalPos
-                                                    colCShares.Add(CSRec)
                                                 End If
+                                                ' Every row, the first of its category too, adds its assets to the chain
+                                                Dim nTotalPos As Integer = GetTotalPositionsForCategory(CSRec.CSCategory)
+                                                sumPosValue += nTotalPos
+                                                sumCommission += CSRec.CommissionAmount * nTotalPos
+                                                colCShares.Add(CSRec)
 
                                                 Return True
                                             Catch ex As Exception
@@ -344,9 +343,21 @@ Partial Public Class dspVersion
                                             End Try
                                         End Function)
 
-            PexErrorLog.Write("Update 211: Categories to update commission for : " & Convert.ToString(colCShares.Count))
+            ' The last category has no row after it, so its chain is averaged here.
+            For Each cs As InstrumentCommissionSlippageDefaultRecord1 In colCShares
+                If sumPosValue > 0 Then
+                    cs.CommissionAmount = sumCommission / sumPosValue
+                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerContract
+                Else
+                    cs.CommissionAmount = 4
+                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerTrade
+                End If
+            Next
+            m_CSRecList.AddRange(colCShares)
 
-            If colCShares.Count > 0 Then
+            PexErrorLog.Write("Update 211: Categories to update commission for : " & Convert.ToString(m_CSRecList.Count))
+
+            If m_CSRecList.Count > 0 Then
                 ' The WHERE clause matches on CSCategory, so each update applies to every row of
                 ' that category.
                 Dim fSqlCmd As New SqlCeCommand("UPDATE CommissionSlippage SET CommissionMethod=@CommissionMethod, CommissionAmount=@CommissionAmount WHERE CSCategory=@CSCategory")
@@ -354,7 +365,7 @@ Partial Public Class dspVersion
                 fSqlCmd.Parameters.Add("@CommissionAmount", SqlDbType.Float)
                 fSqlCmd.Parameters.Add("@CSCategory", SqlDbType.Int)
 
-                For Each comSlipRecord As InstrumentCommissionSlippageDefaultRecord1 In colCShares
+                For Each comSlipRecord As InstrumentCommissionSlippageDefaultRecord1 In m_CSRecList
                     fSqlCmd.Parameters("@CommissionMethod").Value = comSlipRecord.CommissionCalculationMethod
                     fSqlCmd.Parameters("@CommissionAmount").Value = comSlipRecord.CommissionAmount
                     fSqlCmd.Parameters("@CSCategory").Value = comSlipRecord.CSCategory
@@ -491,7 +502,7 @@ Partial Public Class dspVersion
         End If
     End Sub
 
-    Private m_CSRecList As List(Of InstrumentCommissionSlippageDefaultRecord1)
+    Private m_CSRecList As New List(Of InstrumentCommissionSlippageDefaultRecord1)
 
     ''' <summary>
     ''' Adds the descriptions of the commission and slippage a backtest ran with to Execution. A

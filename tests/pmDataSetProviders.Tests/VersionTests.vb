@@ -99,9 +99,20 @@ Public Class VersionTests
         aResults.ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (1, 'CommissionPerContract', '3'), (1, 'CommissionPerTrade', '7'), (2, 'CommissionPerContract', '" & anAmount & "'), (2, 'DisableTrades', 'True')")
         Dim aGroup As Integer = 2000000000 + New Random().Next(1, 99999)
         Db().ExecuteNonQuerySql("INSERT INTO StrategyGroup_Config (StrategyGroupID, ConfigKey, ConfigValue) VALUES (" & aGroup & ", 'CommissionPerContract', '" & anAmount & "')")
+        ' Each category with instruments gets the weighted average of its commission, per contract.
+        Dim aDefaults As pmStruct.pmData.InstrumentCommissionSlippageDefaultRecord1() = New dspConfig().CommissionSlippageList()
+        Db().ExecuteNonQuerySql("INSERT INTO Instrument (Modified, [Name], InstrumentCategory, PriceSourceID) VALUES (GETDATE(), '" & aName & "F', 0, 1), (GETDATE(), '" & aName & "S', 2, 1)")
+        Db().ExecuteNonQuerySql("UPDATE CommissionSlippage SET CommissionAmount = CSCategory + 2")
         SetVersion(2, 0, 210)
 
-        Assert.Equal({"Database|Version 2.0.211", "Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
+        Try
+            Assert.Equal({"Database|Version 2.0.211", "Database|Version 2.0.212", "Database|Version 2.0.213", "Database|Version 2.0.214", "|"}, RunUpgrade())
+            Assert.Equal({"1:0:3", "3:0:5"}, From c In New dspConfig().CommissionSlippageList() Where c.CSCategory <> pmStruct.pmData.enumCSCategory.Currency
+                                             Select CInt(c.CSCategory) & ":" & CInt(c.CommissionCalculationMethod) & ":" & c.CommissionAmount)
+        Finally
+            Call New dspConfig().SaveCommissionSlippage(aDefaults)
+            Db().ExecuteNonQuerySql("DELETE FROM Instrument WHERE [Name] LIKE '" & aName & "%'")
+        End Try
 
         Assert.Equal(Current, StoredVersion())
         Assert.Equal("CommissionAmount=7;CommissionMethod=1;CommissionPercent=0;", ConfigOf(aResults, 1))
