@@ -418,8 +418,6 @@ Public Class PriceBar
             md = md - 1
             If md >= 0 Then
               Exit While
-            Else
-              md = 0
             End If
             Exit While
           ' An exact hit for GreaterThan steps forward one bar; if that passes the last record,

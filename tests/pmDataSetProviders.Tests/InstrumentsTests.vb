@@ -469,6 +469,7 @@ Public Class InstrumentsTests
         Dim bars As New PriceBar(priceID)
         Assert.Equal({mDay}, bars.GetBarsForDateRange(mDay.AddDays(-10), mDay.AddDays(1)).Select(Function(b) b.PriceDate))
         Assert.Null(bars.GetBarsForDateRange(mDay.AddDays(5), mDay.AddDays(9)))
+        Assert.Null(bars.GetBarsForDateRange(mDay.AddDays(-10), mDay))
         Dim startDate, endDate As Date
         bars.GetPriceFileDateRange(FileID(), startDate, endDate)
         Assert.Equal({Date.MaxValue, Date.MaxValue}, {startDate, endDate})
