@@ -936,7 +936,7 @@ Public Class PriceBar
     Dim fileAskPath As String = ""
     Dim firstDate As DateTime = DateTime.MinValue
     Dim startBarIdx As Integer = 0, endBarIdx As Integer = 0
-    ' -1 keeps the ask part of the loop condition false when there is no ask file.
+    ' -1 leaves the ask side with no bars in range when there is no ask file.
     Dim startAskBarIdx As Integer = 0, endAskBarIdx As Integer = -1
     Dim hasAsk As Boolean = False
     'Open bidPrice
@@ -997,7 +997,7 @@ Public Class PriceBar
       Dim winningPrice As Double = Double.MinValue
       Dim losingPrice As Double = Double.MinValue
       'Read the price/ask files
-      While barIdx <= endBarIdx Or askIdx <= endAskBarIdx
+      While curBarID.PriceDate <> DateTime.MaxValue Or (hasAsk And curAskBar.PriceDate <> DateTime.MaxValue)
         If getNewBar Then
           curBarID = ReadPriceBarRecord(prID, barReader)
           barIdx += 1
@@ -1033,11 +1033,14 @@ Public Class PriceBar
           getNewAskBar = False
         End If
         ' Once a side has read its last bar in range it stops reading, and that bar stays current
-        ' while the other side finishes.
+        ' until used; its date then becomes MaxValue, so the other side's remaining bars come first
+        ' and carry its last value. The loop ends when both sides are used up.
         If barIdx > endBarIdx Then
+          If getNewBar Then curBarID.PriceDate = DateTime.MaxValue
           getNewBar = False
         End If
         If askIdx > endAskBarIdx Then
+          If getNewAskBar Then curAskBar.PriceDate = DateTime.MaxValue
           getNewAskBar = False
         End If
         If bInverse = False Then
@@ -1066,10 +1069,6 @@ Public Class PriceBar
         ' Carried values feed the next pass when one side has no bar for that date.
         lastPrice = winningPrice
         lastAsk = losingPrice
-        ' Stops once neither side has bars left to read.
-        If getNewBar = False And getNewAskBar = False Then
-          Exit While
-        End If
       End While
       'Close the bar file
       If Not barReader Is Nothing Then

@@ -563,6 +563,27 @@ Public Class InstrumentsTests
         currency.GetEffectiveRatesForDate(mDay.AddDays(-1))
         Assert.Equal({1 / 4, 1 / 2}, {currency.WinningExchangeRate, currency.LosingExchangeRate})
         currency.TerminateExchangeRate()
+
+        ' Bid and ask days (the range is their overlap, days 0 to 4), then the rates built as
+        ' "day:bid/ask". When one side's bars in range end first, the other side's later days still
+        ' come, each once, carrying that side's last close.
+        Dim cases(,) As String = {{"01234", "01256", "0:10/20 1:11/21 2:12/22 3:13/22 4:14/22"},
+            {"01256", "01234", "0:10/20 1:11/21 2:12/22 3:12/23 4:12/24"}, {"0124", "01235", "0:10/20 1:11/21 2:12/22 3:12/23 4:14/23"}}
+        For c As Integer = 0 To 2
+            For side As Integer = 0 To 1
+                Using bars As New PriceBar({bid, ask}(side))
+                    Assert.True(bars.CreatePriceFile())
+                    For Each day As Char In cases(c, side)
+                        bars.AppendBar(mDay.AddDays(Val(day)), 1, 1, 1, 10 + 10 * side + Val(day), 1, 1)
+                    Next
+                End Using
+            Next
+            currency.CalculateExchangeRateDates(New CurrencyExchangeRecord With {.ExchangeRateID = rateID, .IsDailyRate = True,
+                                                .PriceID1 = bid, .PriceAskID1 = ask}, mDay, mDay.AddDays(4))
+            Dim rates As Byte() = File.ReadAllBytes(Path.Combine(dspDirectoryMapper.Instance().DataCacheDir, "pm-" & rateID & "-daily.erb"))
+            Assert.Equal(cases(c, 2), String.Join(" ", Enumerable.Range(0, rates.Length \ 24).Select(Function(i) _
+                Date.FromBinary(BitConverter.ToInt64(rates, 24 * i)).Subtract(mDay).Days & ":" & BitConverter.ToDouble(rates, 24 * i + 8) & "/" & BitConverter.ToDouble(rates, 24 * i + 16))))
+        Next
     End Sub
 
     <Fact>
