@@ -516,8 +516,10 @@ Public Class PriceBar
       md = CInt((mn + mx) / 2)
       'If the position is beyond the end of the file then the entire record data isn't available yet.
       If md * priceBarFileRecSize < mFileStream.Length Then
-        ' On the slot past the end, mdDate keeps the previous probe's date.
         mdDate = GetBarDateFromFile(md)
+      Else
+        ' The slot past the end counts as later than any date.
+        mdDate = DateTime.MaxValue
       End If
       If mdDate > inDate Then      'The mid date is after the FindDate so move the Top/Max point
         mx = md - 1

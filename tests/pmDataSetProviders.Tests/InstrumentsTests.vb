@@ -466,6 +466,14 @@ Public Class InstrumentsTests
         Assert.Equal({mDay.AddDays(2), mDay.AddDays(3)}, inside.GetDates())
         Dim outside As New PriceBar(priceID, mDay.AddDays(-10), mDay.AddDays(10))
         Assert.Equal({0, 4}, {outside.StartPriceIdx, outside.EndPriceIdx})
+        Dim gapID As Integer = FileID()
+        Using gap As New PriceBar(gapID)
+            Assert.True(gap.CreatePriceFile())
+            For Each day As Integer In {0, 1, 2, 5}
+                gap.AppendBar(mDay.AddDays(day), 1, 1, 1, 1, 1, 1)
+            Next
+        End Using
+        Assert.Equal({mDay, mDay.AddDays(1), mDay.AddDays(2)}, New PriceBar(gapID, mDay, mDay.AddDays(4)).GetDates())
         Dim bars As New PriceBar(priceID)
         Assert.Equal({mDay}, bars.GetBarsForDateRange(mDay.AddDays(-10), mDay.AddDays(1)).Select(Function(b) b.PriceDate))
         Assert.Null(bars.GetBarsForDateRange(mDay.AddDays(5), mDay.AddDays(9)))
