@@ -1146,7 +1146,7 @@ Public Class dspSystemGroup
             End If
 
             ' save the propperties including Limit Order settings
-            mProperties.Save()
+            If Not IsNothing(mProperties) Then mProperties.Save()
 
             ' save the SystemGroupID
             Me.DetailId = DetailId

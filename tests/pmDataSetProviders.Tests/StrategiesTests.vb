@@ -348,6 +348,8 @@ Public Class StrategiesTests
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() instance.CheckNameForDupe(name))
         Dim group As dspSystemGroup = NewGroup(Nothing, Nothing)
         Assert.Throws(Of dspExceptions.DuplicateDetailName)(Sub() group.CheckNameForDupe(group.SystemGroups()(group.DetailId)))
+        ' A new object saved under a stored group's name updates that group.
+        Assert.Equal(group.DetailId, New dspSystemGroup().Save(New SystemGroupRecord With {.Name = group.SystemGroups()(group.DetailId), .Compression = 3, .AssetClass = 3}))
         Call New dspStrategy().CheckNameForDupe(Unique("D"))
     End Sub
 
