@@ -414,11 +414,10 @@ Public Class PriceBar
         Select Case comparisonOperator
           Case BarDateComparison.EqualTo, BarDateComparison.LessThanOrEqualTo
             Exit While
+          ' An exact hit for LessThan steps back one bar; on the first record the bounds check
+          ' below throws.
           Case BarDateComparison.LessThan
             md = md - 1
-            If md >= 0 Then
-              Exit While
-            End If
             Exit While
           ' An exact hit for GreaterThan steps forward one bar; if that passes the last record,
           ' the bounds check below throws.
