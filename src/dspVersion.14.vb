@@ -292,6 +292,28 @@ Partial Public Class dspVersion
         Dim sumPosValue As Double = 0
         Dim sumCommission As Double = 0
 
+        ' Just finished a category, calculate the weighted average and adjust all commissions.
+        ' Called when a row starts a new category, and after the read for the last one.
+        Dim finishCategory As Action = Sub()
+            For Each cs As InstrumentCommissionSlippageDefaultRecord1 In colCShares
+                ' This guard avoids dividing by zero. A category
+                ' with no positions falls back to 4 per trade.
+                If sumPosValue > 0 Then
+                    ' Avoid divide by zero, based on multiplication value of CommissionPerContract.
+                    Dim avgCommission As Double = sumCommission / sumPosValue
+                    cs.CommissionAmount = avgCommission
+                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerContract
+                Else
+                    ' For those categories that have no assets, then simply set commission to their default values.
+                    cs.CommissionAmount = 4
+                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerTrade
+                End If
+            Next
+
+            ' Save the Currently records
+            m_CSRecList.AddRange(colCShares)
+        End Sub
+
         Try
             ' Query all existing records
             Dim SqlStr As String
@@ -302,24 +324,7 @@ Partial Public Class dspVersion
                                             Try
                                                 Dim CSRec As New InstrumentCommissionSlippageDefaultRecord1(dr)
                                                 If Not lastCSCateg.HasValue OrElse CSRec.CSCategory <> lastCSCateg Then
-                                                    ' Just finished a category, calculate the weighted average and adjust all commissions
-                                                    For Each cs As InstrumentCommissionSlippageDefaultRecord1 In colCShares
-                                                        ' This guard avoids dividing by zero. A category
-                                                        ' with no positions falls back to 4 per trade.
-                                                        If sumPosValue > 0 Then
-                                                            ' Avoid divide by zero, based on multiplication value of CommissionPerContract.
-                                                            Dim avgCommission As Double = sumCommission / sumPosValue
-                                                            cs.CommissionAmount = avgCommission
-                                                            cs.CommissionCalculationMethod = enumCommissionMethod.cmPerContract
-                                                        Else
-                                                            ' For those categories that have no assets, then simply set commission to their default values.
-                                                            cs.CommissionAmount = 4
-                                                            cs.CommissionCalculationMethod = enumCommissionMethod.cmPerTrade
-                                                        End If
-                                                    Next
-
-                                                    ' Save the Currently records
-                                                    m_CSRecList.AddRange(colCShares)
+                                                    finishCategory()
 
                                                     ' Starting a new chain of records
                                                     colCShares = New List(Of InstrumentCommissionSlippageDefaultRecord1)
@@ -343,17 +348,8 @@ Partial Public Class dspVersion
                                             End Try
                                         End Function)
 
-            ' The last category has no row after it, so its chain is averaged here.
-            For Each cs As InstrumentCommissionSlippageDefaultRecord1 In colCShares
-                If sumPosValue > 0 Then
-                    cs.CommissionAmount = sumCommission / sumPosValue
-                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerContract
-                Else
-                    cs.CommissionAmount = 4
-                    cs.CommissionCalculationMethod = enumCommissionMethod.cmPerTrade
-                End If
-            Next
-            m_CSRecList.AddRange(colCShares)
+            ' The last category has no row after it, so it is finished here.
+            finishCategory()
 
             PexErrorLog.Write("Update 211: Categories to update commission for : " & Convert.ToString(m_CSRecList.Count))
 
