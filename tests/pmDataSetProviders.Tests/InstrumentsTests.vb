@@ -259,7 +259,8 @@ Public Class InstrumentsTests
                 master.Columns.Add(column, GetType(Object))
             Next
             Dim row As DataRow = master.Rows.Add(symbols(0), symbols(0), "USD", "NYMEX", 0, 1.0, 1.0, 10.0, 1, mDay, mDay, "m", "TS", PriceSourceID.TradeStation, DBNull.Value, DBNull.Value, DBNull.Value)
-            Assert.Equal({1, 1}, {instruments.InstrumentFromSymbolMasterRow(row).InvestmentType, instruments.InstrumentFromSymbolMasterRow(row).MarginType})
+            Dim fromMaster As InstrumentRecord = instruments.InstrumentFromSymbolMasterRow(row)
+            Assert.Equal({1, 1}, {fromMaster.InvestmentType, fromMaster.MarginType})
 
             ' The plug-in reads the symbol file in the platform's Templates folder, where
             ' SymbolDataFileName puts it.
