@@ -479,6 +479,7 @@ Public Class dspPortfolioShare
         Try
 
             If ds.Tables.Contains(tableName) Then
+                Dim relinked As New HashSet(Of Tuple(Of Integer, DataRow))
                 For i As Integer = 0 To ds.Tables(tableName).Rows.Count - 1
                     Dim oi As DataRow = ds.Tables(tableName).Rows(i)
                     Dim ni As DataRow = If(bCreateNew, CreateNewRecordAlways(oi, excludeCols, addedCols, compareCols, autoIncCol, bRename), CreateNewOrUseExistingRecord(oi, excludeCols, addedCols, compareCols, autoIncCol))
@@ -532,7 +533,7 @@ Public Class dspPortfolioShare
                         End If
 
                         ' relink ID
-                        ReLinkID(ds, relinkTables, relinkCols, oi(autoIncCol), ni(autoIncCol))
+                        ReLinkID(ds, relinkTables, relinkCols, oi(autoIncCol), ni(autoIncCol), relinked)
                     End If
                 Next
             End If
@@ -541,13 +542,17 @@ Public Class dspPortfolioShare
         End Try
     End Sub
 
-    Private Sub ReLinkID(ByVal ds As DataSet, ByVal relinkTables() As String, ByVal relinkCols() As String, ByVal oldVal As Object, ByVal newVal As Object)
+    ''' <summary>
+    ''' Rows in relinked already hold the new ID of an earlier record, so a later record whose old
+    ''' ID equals that new ID leaves them alone.
+    ''' </summary>
+    Private Sub ReLinkID(ByVal ds As DataSet, ByVal relinkTables() As String, ByVal relinkCols() As String, ByVal oldVal As Object, ByVal newVal As Object, ByVal relinked As HashSet(Of Tuple(Of Integer, DataRow)))
         For i As Integer = 0 To relinkTables.Length - 1
             If ds.Tables.Contains(relinkTables(i)) Then
                 Dim tb As DataTable = ds.Tables(relinkTables(i))
                 For t As Integer = 0 To tb.Rows.Count - 1
                     Dim r As DataRow = tb.Rows(t)
-                    If CInt(r(relinkCols(i))) = CInt(oldVal) Then
+                    If CInt(r(relinkCols(i))) = CInt(oldVal) AndAlso relinked.Add(Tuple.Create(i, r)) Then
                         r(relinkCols(i)) = newVal
                     End If
                 Next
@@ -644,6 +649,7 @@ Public Class dspPortfolioShare
         Dim newID As Integer
 
         If ds.Tables.Contains("InstrumentList") Then
+            Dim relinked As New HashSet(Of Tuple(Of Integer, DataRow))
             For i As Integer = 0 To ds.Tables("InstrumentList").Rows.Count - 1
                 oi = ds.Tables("InstrumentList").Rows(i)
                 ilType = oi("ILType")
@@ -699,7 +705,7 @@ Public Class dspPortfolioShare
 
                 newID = CreateInstrumentListRecord(oi, ilName)
                 If ilID <> newID Then
-                    ReLinkID(ds, New String() {"SystemGroup_InstrumentList"}, New String() {"InstrumentListId"}, ilID, newID)
+                    ReLinkID(ds, New String() {"SystemGroup_InstrumentList"}, New String() {"InstrumentListId"}, ilID, newID, relinked)
                 End If
             Next
         End If

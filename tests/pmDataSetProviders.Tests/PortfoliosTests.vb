@@ -352,7 +352,38 @@ Public Class PortfoliosTests
             Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, New List(Of Integer) From {1})
         End Using
         Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() share.GetVersion(other))
+
+        ' A file from another database, where the second group and the second list hold the IDs
+        ' that the first ones get here.
+        Dim symbols As String() = {Unique("X"), Unique("X")}
+        Dim lists As Integer() = symbols.Select(Function(s) NewList(s)).ToArray()
+        Array.ForEach(symbols, Sub(s) NewStock(s))
+        Dim file As DataSet = share.GenerateDS(NewPortfolio(lists.Select(Function(l) NewGroup(l)).ToArray()).DetailId, Nothing)
+        Renumber(file, "SystemGroup", {"SystemGroupId", "StrategyGroupId"}, NewGroup(lists(0)) + 1)
+        Renumber(file, "InstrumentList", {"InstrumentListId"}, NewList() + 1)
+        file.DataSetName = version
+        file.RemotingFormat = SerializationFormat.Binary
+        Using stream As New FileStream(other, FileMode.Create)
+            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, file)
+        End Using
+        Dim otherName As String = Nothing
+        Dim otherID As Integer
+        Assert.Equal("", share.Load(other, otherName, otherID, version))
+        Dim otherImport As New dspPortfolio
+        otherImport.LoadDetails(otherID)
+        Assert.Equal(symbols.OrderBy(Function(s) s), otherImport.SystemGroups.Select(Function(g) g.InstrumentLists.Single().Instruments.Single().Symbol).OrderBy(Function(s) s))
         share.Dispose()
+    End Sub
+
+    ''' <summary>Gives the second row of a file's table the ID newID, there and in the link columns.</summary>
+    Private Shared Sub Renumber(ByVal file As DataSet, ByVal table As String, ByVal links As String(), ByVal newID As Integer)
+        Dim oldID As Integer = CInt(file.Tables(table).Rows(1)("Id"))
+        file.Tables(table).Rows(1)("Id") = newID
+        For Each link As DataColumn In From t In file.Tables.Cast(Of DataTable)() From c In t.Columns.Cast(Of DataColumn)() Where links.Contains(c.ColumnName, StringComparer.OrdinalIgnoreCase) Select c
+            For Each row As DataRow In link.Table.Select(link.ColumnName & "=" & oldID)
+                row(link) = newID
+            Next
+        Next
     End Sub
 
     <Fact>
