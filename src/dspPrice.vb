@@ -168,9 +168,9 @@ Public Class dspPrice
                 CurrentRecord.EndDate = CDate(sValue)
             Case "INSTRUMENTID"
                 CurrentRecord.InstrumentID = CInt(sValue)
-            Case "COMPRESSION"
-                ' Setting COMPRESSION updates both the name and the ID, so the two stay
-                ' consistent.
+            Case "COMPRESSION", "COMPRESSIONNAME"
+                ' Setting COMPRESSION or COMPRESSIONNAME updates both the name and the ID, so the
+                ' two stay consistent.
                 CurrentRecord.CompressionName = CStr(sValue)
                 CurrentRecord.CompressionID = GetCompressionIDFromName(CurrentRecord.CompressionName)
             Case "MINUTES"

@@ -418,6 +418,9 @@ Public Class InstrumentsTests
         prices.InstrumentId = otherID
         Assert.True(prices.SaveDetails())
         Assert.Equal(otherID, prices.PriceByID(priceID).InstrumentID)
+        prices.CompressionName = dspBase.GetCompressionFromID(4)
+        Assert.True(prices.SaveDetails())
+        Assert.Equal(4, prices.PriceByID(priceID).CompressionID)
     End Sub
 
     <Fact>
