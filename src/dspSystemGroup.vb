@@ -352,7 +352,10 @@ Public Class dspSystemGroup
             End Select
         End If
 
-        DetailId = Save(CurrentRecord)
+        ' Save returns -2 when it writes nothing, as for an empty name.
+        Dim savedId As Integer = Save(CurrentRecord)
+        If savedId < 0 Then Return False
+        DetailId = savedId
 
         ' Don't reload the object, just update the modified date since it wipes out the user entered values
         ' if the user is saving from the ssgcontrol
@@ -2477,7 +2480,7 @@ Public Class dspSystemGroup
     Public Function SystemGroupStrategies(ByVal systemGroupID As Int32) As Dictionary(Of Int32, String)
         Dim dic As New Dictionary(Of Int32, String)
         Try
-            If Me.mStratInsts.Length > 0 Then
+            If Me.mStratInsts IsNot Nothing AndAlso Me.mStratInsts.Length > 0 Then
                 For Each Si As dspStrategyInstance In Me.mStratInsts
                     ' Add the item from the query
                     dic.Add(Si.DetailId, Si.DetailName)
@@ -2493,7 +2496,7 @@ Public Class dspSystemGroup
     Public Function SystemGroupSymbolLists(ByVal systemGroupID As Int32) As Dictionary(Of Int32, String)
         Dim dic As New Dictionary(Of Int32, String)
         Try
-            If Me.mInstLists.Length > 0 Then
+            If Me.mInstLists IsNot Nothing AndAlso Me.mInstLists.Length > 0 Then
                 For Each lij As dspInstrumentList In Me.mInstLists
                     ' Add the item from the query
                     dic.Add(lij.DetailId, lij.DetailName)

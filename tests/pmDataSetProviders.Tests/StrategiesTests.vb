@@ -301,6 +301,10 @@ Public Class StrategiesTests
         Assert.Equal({930, 1600}, {CInt(loaded.GetInfoValue("SessionStartTime")), CInt(loaded.GetInfoValue("SessionEndTime"))})
         loaded.CompressionID = 4
         Assert.True(loaded.SaveDetails())
+        ' A group whose name was cleared is not saved, and keeps its ID.
+        loaded.SetInfoValue("Name", "")
+        Assert.False(loaded.SaveDetails())
+        Assert.Equal(id, loaded.DetailId)
         Dim reloaded As New dspSystemGroup
         reloaded.LoadDetails(id)
         Assert.Equal({4, 930}, {reloaded.CompressionID, CInt(reloaded.GetInfoValue("SessionStartTime"))})
@@ -390,8 +394,10 @@ Public Class StrategiesTests
         Setup()
         Dim instanceID As Integer = NewInstance(NewStrategy(Unique("S")))
         Dim group As dspSystemGroup = NewGroup(Nothing, Nothing)
+        Assert.Empty(group.SystemGroupStrategies(group.DetailId))
         group.LoadDetails(group.DetailId, forceReload:=True)
         Assert.Equal(dspSystemGroup.StrategyGroupStatus.MissingStrategies, group.GetStatus())
+        Assert.Empty(group.SystemGroupSymbolLists(group.DetailId))
 
         group = NewGroup({instanceID}, Nothing)
         group.LoadDetails(group.DetailId, forceReload:=True)
