@@ -191,9 +191,7 @@ Partial Public Class dspVersion
                     PexErrorLog.WriteArgs("Upgrade208: Fixing the root symbol for ", instRecord.Symbol, " to ", instRecord.SymbolRoot)
                     Data.DatabasePool.Instance(DATABASENAME).ExecuteNonQueryCmd(fSqlCmd)
 
-                    ' The margin row is looked up and added using the instrument's Symbol, not its
-                    ' SymbolRoot.
-                    If dspConfig.IsRootMarginExist(instRecord.Symbol) = False Then
+                    If dspConfig.IsRootMarginExist(instRecord.SymbolRoot) = False Then
                         ' Add missing symbol root margin in case it doesn't exist before.
                         Dim curSymbol As String = teldeviaCustomization.Instance().UserCurrencySymbol
                         If instRecord.Margin = 0 Then
@@ -203,7 +201,7 @@ Partial Public Class dspVersion
                         ' curSymbol is preset to the user's currency symbol before the lookup on
                         ' the instrument's base currency.
                         dspCurrency.TryGetCurrencySymbol(instRecord.BaseCurrency, curSymbol)
-                        dspConfig.AddSymbolRootMargin(instRecord.Symbol, instRecord.Margin, instRecord.Description, curSymbol, False)
+                        dspConfig.AddSymbolRootMargin(instRecord.SymbolRoot, instRecord.Margin, instRecord.Description, curSymbol, False)
                     End If
                 Next
 

@@ -46,7 +46,7 @@ Public Class MarketDataTests
     ''' <summary>
     ''' A fresh provider logged on as "tester"; entitled only when the caller asks, and only for this logon.
     ''' </summary>
-    Private Shared Function LogOn(ByVal entitled As Boolean) As dspMarketDataProvider
+    Friend Shared Function LogOn(ByVal entitled As Boolean) As dspMarketDataProvider
         WriteMarketData()
         dspMarketDataProvider.DisposeInstance()
         If entitled Then

@@ -121,6 +121,25 @@ Public Class VersionTests
     End Sub
 
     <Fact>
+    Public Sub FuturesGetTheirRootSymbolAndARootMarginRow()
+        Db().ExecuteNonQuerySql("DELETE FROM SymbolRootMargin WHERE SymbolRoot IN ('ES', 'ESH24')")
+        Db().ExecuteNonQuerySql("DELETE FROM Instrument WHERE [Name]='ESH24'")
+        Db().ExecuteNonQuerySql("INSERT INTO Instrument (Modified, [Name], InstrumentCategory, PriceSourceID) VALUES (GETDATE(), 'ESH24', 0, 1)")
+        Db().ExecuteNonQuerySql("ALTER TABLE SymbolRootMargin DROP COLUMN DateModified")
+        SetVersion(2, 0, 207)
+        MarketDataTests.LogOn(True)
+        Try
+            Assert.Equal("Database|Version 2.0.208", RunUpgrade()(0))
+        Finally
+            dspMarketDataProvider.DisposeInstance()
+        End Try
+
+        Assert.Equal(Current, StoredVersion())
+        Assert.Equal("ES", Db().ExecuteScalar("SELECT SymbolRoot FROM Instrument WHERE [Name]='ESH24'"))
+        Assert.Equal(12000.0, Convert.ToDouble(Db().ExecuteScalar("SELECT MarginPerContract FROM SymbolRootMargin WHERE SymbolRoot='ES'")))
+    End Sub
+
+    <Fact>
     Public Sub LaterMinorVersionSkipsTheSteps()
         Dim aHistory As Integer = Count("SELECT COUNT(*) FROM VersionHistory")
         SetVersion(2, 1, 0)
