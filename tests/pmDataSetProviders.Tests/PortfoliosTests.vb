@@ -348,9 +348,7 @@ Public Class PortfoliosTests
 
         ' A file holding anything but a portfolio data set is refused before it is read.
         Dim other As String = Path.Combine(TestData.Root(), Unique("PF") & ".pmp")
-        Using stream As New FileStream(other, FileMode.Create)
-            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, New List(Of Integer) From {1})
-        End Using
+        WriteFile(other, New List(Of Integer) From {1})
         Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() share.GetVersion(other))
 
         ' A file from another database, where the second group and the second list hold the IDs
@@ -363,9 +361,7 @@ Public Class PortfoliosTests
         Renumber(file, "InstrumentList", {"InstrumentListId"}, NewList() + 1)
         file.DataSetName = version
         file.RemotingFormat = SerializationFormat.Binary
-        Using stream As New FileStream(other, FileMode.Create)
-            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, file)
-        End Using
+        WriteFile(other, file)
         Dim otherName As String = Nothing
         Dim otherID As Integer
         Assert.Equal("", share.Load(other, otherName, otherID, version))
@@ -373,6 +369,13 @@ Public Class PortfoliosTests
         otherImport.LoadDetails(otherID)
         Assert.Equal(symbols.OrderBy(Function(s) s), otherImport.SystemGroups.Select(Function(g) g.InstrumentLists.Single().Instruments.Single().Symbol).OrderBy(Function(s) s))
         share.Dispose()
+    End Sub
+
+    ''' <summary>Writes graph to fileName as the BinaryFormatter writes a portfolio file.</summary>
+    Private Shared Sub WriteFile(ByVal fileName As String, ByVal graph As Object)
+        Using stream As New FileStream(fileName, FileMode.Create)
+            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, graph)
+        End Using
     End Sub
 
     ''' <summary>Gives the second row of a file's table the ID newID, there and in the link columns.</summary>
@@ -416,9 +419,7 @@ Public Class PortfoliosTests
         file.Tables.Add(parameters)
         file.RemotingFormat = SerializationFormat.Binary
         Dim fileName As String = Path.Combine(TestData.Root(), Unique("PF") & ".pmp")
-        Using stream As New FileStream(fileName, FileMode.Create)
-            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, file)
-        End Using
+        WriteFile(fileName, file)
 
         Dim version As String = share.GetVersion(fileName)
         Assert.Equal("3.6.0", version)
