@@ -352,7 +352,7 @@ Public Class dspSystemGroup
             End Select
         End If
 
-        ' Save returns -2 when it writes nothing, as for an empty name.
+        ' Save returns -2 when it has no group ID to give, as for an empty name.
         Dim savedId As Integer = Save(CurrentRecord)
         If savedId < 0 Then Return False
         DetailId = savedId
